@@ -84,7 +84,7 @@ Public Class maketask
             lit.Value = ""
             lit.Text = "-选择-"
             dplImport.Items.Insert(0, lit)
-            dplClass.DataSource = CType(bc.ClientSide.Vars("taskType"), String).Split(";", "；")
+            dplClass.DataSource = CType(bc.ClientSide.Vars("taskType"), String).Split(";"c, "；"c)
             dplClass.DataBind()
             If Not Me.Session("userInfo")("enUpload") Then
                 content.CustomConfigurationsPath = Me.Request.ApplicationPath.TrimEnd("/") & "/Fckeditor/disall.js"
@@ -207,12 +207,12 @@ Public Class maketask
             sql = "insert into wf (MakerID,Users,class,subject,taskCont,startTime,endTime,importLev,enOtherJoin) values (" &
                     Me.Session("userInfo")("ID") & ",'" & userString & "','" & SqlText(dplClass.SelectedValue) & "','" &
                     subject & "','" & taskCont & "'," & SqlDate(startTime) & "," & _
-                    IIf(endTime = "", "null", SqlDate(endTime)) & ",'" & SqlText(impLev) & "'," & enOtherJoin.Checked.ToString() & ")"
+                    If(endTime = "", "null", SqlDate(endTime)) & ",'" & SqlText(impLev) & "'," & enOtherJoin.Checked.ToString() & ")"
         Else
             isEdit = True
             sql = "update wf set Users = '" & userString & "',subject = '" & subject _
                 & "',taskCont = '" & taskCont & "',startTime = " & SqlDate(startTime) & ",endTime = " & _
-                IIf(endTime = "", "null", SqlDate(endTime)) & _
+                If(endTime = "", "null", SqlDate(endTime)) & _
                 ",lastModify = Now,edited = true,importLev = '" & SqlText(impLev) & "',class = '" &
                 SqlText(dplClass.SelectedValue) & "',enOtherJoin = " & enOtherJoin.Checked.ToString() & " where ID = " & ViewState("taskid")
         End If

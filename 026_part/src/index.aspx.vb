@@ -161,8 +161,7 @@ Public Class index
         ' the message.
         DB.Conn.Open()
         Try
-            ' If Fill fails, dt stays empty and the page shows the "no tasks" label instead of an
-            ' error list.
+            ' If Fill fails, ToShowMsg shows the error and ends the request.
             da.Fill(dt)
         Catch ex As Exception
             ToShowMsg("数据读取错误！", "err")

@@ -1,0 +1,20 @@
+<%@ Page Language="C#" Inherits="msgdetail_outbox" AutoEventWireup="false" %>
+<html>
+<head>
+<title>已发送的消息</title>
+</head>
+<body>
+<form id="Form1" runat="server">
+<table width="100%">
+    <tr><td width="60">主题：</td><td><asp:Label id="lblSubj" runat="server" Font-Bold="True"></asp:Label> （编号：<asp:Label id="lblNum" runat="server"></asp:Label>）</td></tr>
+    <tr><td>接收人：</td><td><asp:Label id="lblTo" runat="server"></asp:Label></td></tr>
+    <tr><td>时间：</td><td><asp:Label id="lblSendTime" runat="server"></asp:Label></td></tr>
+    <tr id="FilesTr" runat="server"><td>附件：</td><td id="FilesTd" runat="server"></td></tr>
+    <tr><td colspan="2" id="conTd" runat="server"></td></tr>
+</table>
+<div>
+    <asp:Button id="btnDelSms" runat="server" Text="删除" OnClientClick="return confirm('确定要删除该消息吗？');"></asp:Button>
+</div>
+</form>
+</body>
+</html>
