@@ -85,7 +85,7 @@ Public Class Browser
 
     ''' <summary>Posts the current page's form back with its own fields, changed by pairs of name and value;
     ''' target and argument fill __EVENTTARGET/__EVENTARGUMENT (link buttons, tabs, grid commands).</summary>
-    Public Function PostBack(Optional target As String = "", Optional argument As String = "", Optional ParamArray pairs() As String) As String
+    Public Function PostBack(target As String, argument As String, ParamArray pairs() As String) As String
         Dim fields As List(Of KeyValuePair(Of String, String)) = FormFields()
         fields.RemoveAll(Function(f) f.Key = "__EVENTTARGET" OrElse f.Key = "__EVENTARGUMENT")
         fields.Add(New KeyValuePair(Of String, String)("__EVENTTARGET", target))
@@ -145,7 +145,7 @@ Public Class Browser
         Catch ex As WebException When ex.Response IsNot Nothing
             resp = CType(ex.Response, HttpWebResponse)
         End Try
-        Using resp, r As New StreamReader(resp.GetResponseStream(), Text.Encoding.UTF8)
+        Using r As New StreamReader(resp.GetResponseStream(), Text.Encoding.UTF8)
             Status = CInt(resp.StatusCode)
             Url = resp.ResponseUri.ToString()
             Html = r.ReadToEnd()

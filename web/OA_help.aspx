@@ -15,7 +15,7 @@
 <p>填写标题、类别、密级和正文后发布信息；可指定阅读人，不指定时按密级开放；可设置是否允许评论。</p>
 </asp:Panel>
 <asp:Panel ID="tasklist" runat="server" Visible="false">
-<p>按页签查看待办、已完成、我布置的等任务，点击任务标题在下方查看详细内容并处理。</p>
+<p>按页签查看进行中、已超期、未开始、已完成的任务和我发布的任务，点击任务标题在下方查看详细内容并处理。</p>
 </asp:Panel>
 <asp:Panel ID="makeTask" runat="server" Visible="false">
 <p>填写任务主题、起止时间、类别、重要程度、执行人和内容后保存。</p>

@@ -1,4 +1,4 @@
-<%@ Page Language="C#" Inherits="taskList" AutoEventWireup="false" %>
+<%@ Page Language="C#" Inherits="taskList" AutoEventWireup="false" EnableEventValidation="false" %>
 <%@ Register TagPrefix="iewc" Namespace="Microsoft.Web.UI.WebControls" Assembly="Microsoft.Web.UI.WebControls" %>
 <html>
 <head>
