@@ -46,6 +46,7 @@ http {
     location / {
       fastcgi_pass 127.0.0.1:$((PORT + 1));
       include /etc/nginx/fastcgi_params;
+      fastcgi_param HTTP_HOST \$http_host;
       fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
       fastcgi_param PATH_INFO "";
       fastcgi_read_timeout 600;

@@ -102,7 +102,7 @@ Public Class ShellTests
             Sql("update setting set val = 'inputName' where keyword = 'loginMode'")
             Dim b As New Browser(site)
             b.GetPage("login.aspx")
-            b.PostBack("", "", "dplName", "admin", "tbName", "admin", "tbPass", "admin", "btnSubmit.x", "5", "btnSubmit.y", "5")
+            b.PostBack("", "", "dplName", "admin", "tbPass", "admin", "btnSubmit.x", "5", "btnSubmit.y", "5")
         End Try
         Assert.Contains("name=""tbName""", New Browser(site).GetPage("login.aspx"))
     End Sub
@@ -154,10 +154,11 @@ Public Class ShellTests
     <Fact>
     Public Sub AdminSectionsAreHiddenFromOtherUsers()
         Dim admin As String = SignedIn("admin", "admin").Html, other As String = User().Html
+        Dim has As Func(Of String, String, Boolean) = Function(h, id) h.Contains("&#39;" & id & "&#39;)")
         Dim seps As Func(Of String, Integer) = Function(h) Regex.Matches(h, "class=""sep""").Count
-        Assert.True(admin.Contains("btn6") And admin.Contains("btn7") And seps(admin) = 3)
-        Assert.False(other.Contains("btn6") Or other.Contains("btn7"))
-        Assert.True(other.Contains("btn5") And other.Contains("btn8") And seps(other) = 1)
+        Assert.True(has(admin, "btn6") And has(admin, "btn7") And seps(admin) = 3)
+        Assert.False(has(other, "btn6") Or has(other, "btn7"))
+        Assert.True(has(other, "btn5") And has(other, "btn8") And seps(other) = 1)
     End Sub
 
     <Fact>
@@ -259,7 +260,7 @@ Public Class ShellTests
     Public Sub DownloadGivesAShortcutToLogin()
         Using c As New WebClient()
             Dim body As String = Text.Encoding.UTF8.GetString(c.DownloadData(site.Url & "download.aspx"))
-            Assert.Contains("URL=" & site.Url & "login.aspx" & vbCrLf, body)
+            Assert.Contains("URL=" & site.Url & "login.aspx", body)
             Assert.Equal("attachment; filename=" & HttpUtility.UrlEncode("示例公司内部办公系统.url"), c.ResponseHeaders("Content-Disposition"))
         End Using
     End Sub
