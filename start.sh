@@ -8,7 +8,7 @@ PORT=${1:-8080}
 HERE=$(cd "$(dirname "$0")" && pwd)
 SITE=$(cd "${2:-$HERE/web}" && pwd)
 RUN=/tmp/oa-site-$PORT
-rm -rf "$RUN"; mkdir -p "$RUN/logs" "$RUN/tmp" "$SITE/App_Data/maildir"
+rm -rf "$RUN"; mkdir -p "$RUN/logs" "$RUN/tmp" "$SITE/App_Data/maildir/"{cur,new,tmp}
 PIDS=()
 stop() { kill "${PIDS[@]}" 2>/dev/null; wait 2>/dev/null; exit 0; }
 trap stop INT TERM EXIT
