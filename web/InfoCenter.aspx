@@ -33,7 +33,6 @@ function chkEnterKey() {
     <asp:ImageButton id="ibRestore" runat="server" ImageUrl="images/restore.gif" ImageAlign="AbsMiddle"></asp:ImageButton>
 </div>
 <asp:Label id="lblMsg" runat="server"></asp:Label>
-<asp:DropDownList id="dplPager" runat="server" AutoPostBack="True"></asp:DropDownList>
 <asp:DataGrid id="dgDocs" runat="server" AutoGenerateColumns="False" AllowPaging="True" PageSize="15" Width="100%">
     <HeaderStyle Font-Bold="True"></HeaderStyle>
     <PagerStyle Mode="NumericPages" HorizontalAlign="Right"></PagerStyle>
@@ -58,6 +57,8 @@ function chkEnterKey() {
         </asp:TemplateColumn>
     </Columns>
 </asp:DataGrid>
+<%-- Moved into the grid's pager at run time; last in the form so the view state of the others keeps its place. --%>
+<asp:DropDownList id="dplPager" runat="server" AutoPostBack="True"></asp:DropDownList>
 </form>
 </body>
 </html>

@@ -1,10 +1,20 @@
 <%@ Page Language="C#" Inherits="InfoDetail" AutoEventWireup="false" %>
 <%@ Register TagPrefix="FCKeditorV2" Namespace="FredCK.FCKeditorV2" Assembly="FredCK.FCKeditorV2" %>
+<script runat="server">
+// Mono keeps a naming container's name table when a child's ID changes after a lookup (.NET refreshes it),
+// so the delete buttons renamed in ItemDataBound are not found when their click comes back; adding a control
+// to each comment refreshes it.
+protected override void OnLoad(EventArgs e) {
+    base.OnLoad(e);
+    foreach (Control item in rptOpition.Controls) item.Controls.Add(new LiteralControl());
+}
+</script>
 <html>
 <head>
 <title><%= ViewState["title"] %></title>
 <script type="text/javascript">
-function showReply() { document.getElementById('writeOpin').style.display = ''; document.getElementById('content').focus(); }
+// The comment editor is absent while the user may not comment (disOpin shows why).
+function showReply() { var w = document.getElementById('writeOpin'); if (w) { w.style.display = ''; document.getElementById('content').focus(); } }
 </script>
 </head>
 <body>

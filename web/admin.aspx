@@ -32,7 +32,7 @@ window.onload = function () {
   <iewc:Tab Text="软件注册" />
 </iewc:TabStrip>
 <iewc:MultiPage id="theMP" runat="server">
-<iewc:PageView>
+<iewc:PageView runat="server">
 <table>
 <tr><td>公司简称：</td><td><asp:TextBox id="tbname" runat="server" MaxLength="50" /></td></tr>
 <tr><td>公司全称：</td><td><asp:TextBox id="tbFullname" runat="server" MaxLength="100" Width="300px" /></td></tr>
@@ -70,7 +70,7 @@ window.onload = function () {
 </table>
 <div id="prom" runat="server">局域网内可用以下地址访问本系统：<ul id="urlul" runat="server"></ul></div>
 </iewc:PageView>
-<iewc:PageView>
+<iewc:PageView runat="server">
 <asp:CheckBox id="cbEnSms" runat="server" Text="启用手机短信功能" />
 <div id="smsArea">
 <table>
@@ -94,7 +94,7 @@ window.onload = function () {
 <asp:Button id="btnDelLog" runat="server" Text="删除短信日志" />
 <asp:Button id="btnErrLog" runat="server" Text="查看错误日志" />
 </iewc:PageView>
-<iewc:PageView>
+<iewc:PageView runat="server">
 <table>
 <tr><td>发件邮箱：</td><td><asp:TextBox id="tbFromEamil" runat="server" Width="200px" /></td></tr>
 <tr><td>发件人名称：</td><td><asp:TextBox id="tbDisplayName" runat="server" /></td></tr>
@@ -111,7 +111,7 @@ window.onload = function () {
   <asp:Button id="smtpTest" runat="server" Text="发送测试邮件" /></td></tr>
 </table>
 </iewc:PageView>
-<iewc:PageView>
+<iewc:PageView runat="server">
 <asp:Label id="lblMsg" runat="server" Text="本软件已注册。" />
 <asp:Panel id="pnlReg" runat="server">
 <table>
