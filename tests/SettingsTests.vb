@@ -121,7 +121,7 @@ Public Class SettingsTests
 
             Uncheck(a)
             a.PostBack("", "", "btnSet", "x", "tbname", "简称" & u, "tbFullname", "全称" & u, "tbSysName", "系统" & u, "tbInitpass", "pw" & u,
-                       "dplAssignMode", "3", "dplBrowseMode", "1", "cbSameGrade2", "on", "dplLoginMode", "selectName", "cbEnDelReply$1", "on",
+                       "dplAssignMode", "3", "dplBrowseMode", "1", "cbSameGrade2", "on", "dplLoginMode", "selectName", "cbEnDelReply$1", "2",
                        "tbTaskType", " 会议;出差'; ", "tbInfoType", "通知", "tbUrl1", "http://a.example/", "tbTxt1", "甲站",
                        "tbUrl2", "no url", "tbTxt2", "乙站", "tbUrl3", "http://c.example/x", "tbTxt3", "丙站")
             Assert.Equal("保存成功！", Alerts(a))

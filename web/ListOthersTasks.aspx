@@ -17,8 +17,8 @@ function preFilter() {
 </script>
 </head>
 <body onload="preFilter();">
-<form id="Form1" runat="server">
 <h3><%= ViewState["title"] %></h3>
+<form id="Form1" runat="server">
 <iewc:TabStrip id="mytab" runat="server" AutoPostBack="True">
     <iewc:Tab Text="进行中"></iewc:Tab>
     <iewc:Tab Text="已超期"></iewc:Tab>

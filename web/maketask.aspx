@@ -53,7 +53,7 @@ function formVal() {
 <tr><td>执行人：</td><td><asp:TextBox id="tbUsers" runat="server" Width="320px"></asp:TextBox>
     <asp:DropDownList id="dplUsers" runat="server"></asp:DropDownList></td></tr>
 <tr><td>内容：</td><td><FCKeditorV2:FCKeditor id="content" runat="server"></FCKeditorV2:FCKeditor>
-    <div id="prompt" runat="server">可在编辑器中插入图片和附件。</div></td></tr>
+    <div id="prompt" runat="server">内容可包含 HTML 格式。</div></td></tr>
 <tr><td></td><td><asp:CheckBox id="enOtherJoin" runat="server" Text="允许其他可查看者参与讨论"></asp:CheckBox></td></tr>
 <tr><td></td><td><asp:Button id="btnSubmit" runat="server" Text="提交"></asp:Button></td></tr>
 </table>
