@@ -4,8 +4,9 @@ Imports System.Text.RegularExpressions
 ' Internal messages: mymsg.aspx (lists), msg.aspx (compose), msgdetail.aspx, msgdetail_outbox.aspx.
 <Collection("site")>
 Public Class MessagesTests
+    Implements IDisposable
     Private ReadOnly site As SiteFixture
-    Private Shared peerName As String
+    Private peerName, peerId As String
 
     Public Sub New(site As SiteFixture)
         Me.site = site
@@ -21,15 +22,19 @@ Public Class MessagesTests
         Return b
     End Function
 
-    ' One user besides admin (initial password 123456), added once through the organisation endpoint.
+    ' A user besides admin (initial password 123456), added through the organisation endpoint.
     Private Function Peer() As Browser
         If peerName Is Nothing Then
-            Dim name As String = "msg" & Uniq()
-            SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=" & name)
-            peerName = name
+            peerName = "msg" & Uniq()
+            peerId = SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=" & peerName).Split("_"c)(1)
         End If
         Return SignedIn(peerName, "123456")
     End Function
+
+    ' The unregistered copy allows few users, so the test's user goes again.
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If peerId IsNot Nothing Then SignedIn("admin", "admin").GetPage("editorg.aspx?action=delitem&IsUnit=false&itemid=" & peerId)
+    End Sub
 
     ' Fills and submits the compose form: a new one, or (onPage) the one the browser shows.
     Private Shared Sub Send(b As Browser, users As String, subject As String, Optional body As String = "正文", Optional onPage As Boolean = False)
@@ -38,13 +43,15 @@ Public Class MessagesTests
     End Sub
 
     ' Posts the compose form as a browser does when btnUpload is clicked with a file chosen.
-    Private Shared Sub Upload(b As Browser, fileName As String, text As String)
+    ' Saved names differ only by the second here (Rnd starts afresh on each request thread).
+    Private Shared Sub Upload(b As Browser, fileName As String, data As String)
+        Threading.Thread.Sleep(1100)
         Dim boundary As String = "----" & Uniq()
         Dim sb As New Text.StringBuilder
         For Each f As KeyValuePair(Of String, String) In b.FormFields().Concat({New KeyValuePair(Of String, String)("btnUpload.x", "3"), New KeyValuePair(Of String, String)("btnUpload.y", "3")})
             sb.AppendFormat("--{0}" & vbCrLf & "Content-Disposition: form-data; name=""{1}""" & vbCrLf & vbCrLf & "{2}" & vbCrLf, boundary, f.Key, f.Value)
         Next
-        sb.AppendFormat("--{0}" & vbCrLf & "Content-Disposition: form-data; name=""UploadFile""; filename=""{1}""" & vbCrLf & "Content-Type: application/octet-stream" & vbCrLf & vbCrLf & "{2}" & vbCrLf & "--{0}--" & vbCrLf, boundary, fileName, text)
+        sb.AppendFormat("--{0}" & vbCrLf & "Content-Disposition: form-data; name=""UploadFile""; filename=""{1}""" & vbCrLf & "Content-Type: application/octet-stream" & vbCrLf & vbCrLf & "{2}" & vbCrLf & "--{0}--" & vbCrLf, boundary, fileName, data)
         Dim req As HttpWebRequest = CType(WebRequest.Create(b.Url), HttpWebRequest)
         req.CookieContainer = b.Cookies : req.Proxy = Nothing : req.Method = "POST"
         req.ContentType = "multipart/form-data; boundary=" & boundary
@@ -55,9 +62,9 @@ Public Class MessagesTests
         End Using
     End Sub
 
-    ' Detail links of the listed messages whose subject contains key.
+    ' Detail links of the listed messages whose subject starts with key.
     Private Shared Function Listed(b As Browser, key As String) As List(Of String)
-        Return Regex.Matches(b.Html, "href=""([^""]*smsid=\d+[^""]*)""[^>]*>[^<]*" & Regex.Escape(key)).Cast(Of Match).Select(Function(m) HttpUtility.HtmlDecode(m.Groups(1).Value)).ToList()
+        Return Regex.Matches(b.Html, "href=""([^""]*smsid=\d+[^""]*)""[^>]*>" & Regex.Escape(key)).Cast(Of Match).Select(Function(m) HttpUtility.HtmlDecode(m.Groups(1).Value)).ToList()
     End Function
 
     Private Shared Sub Tab(b As Browser, index As Integer)
@@ -97,10 +104,11 @@ Public Class MessagesTests
         a.PostBack("", "", "dplFileds", "subject", "tbKeyWord", key, "ibFind.x", "1", "ibFind.y", "1")
         Assert.Equal(10, Listed(a, key).Count)
         a.PostBack(LinkIn(a, ">2</a>", "2"), "")
-        Assert.Single(Listed(a, key & " 1"))
+        Assert.Single(Listed(a, key))
+        Dim last As String = Regex.Match(a.Html, ">(" & key & " \d+)<").Groups(1).Value
         a.PostBack(LinkIn(a, key, "删除"), "")
         Assert.Equal(10, Listed(a, key).Count)
-        Assert.DoesNotContain(key & " 1<", a.Html)
+        Assert.DoesNotContain(">" & last & "<", a.Html)
         a.PostBack("", "", "dplFileds", "FromID", "tbKeyWord", "nobody" & key, "ibFind.x", "1", "ibFind.y", "1")
         Assert.Contains("没有符合条件的消息", a.Html)
         a.PostBack("", "", "ibRestore.x", "1", "ibRestore.y", "1")
@@ -141,6 +149,20 @@ Public Class MessagesTests
     End Sub
 
     <Fact>
+    Public Sub MailReplyShowsWhenMailIsSetUpAndTheSenderHasAnAddress()
+        Dim p As Browser = Peer(), a As Browser = SignedIn("admin", "admin"), subject As String = "邮件" & Uniq()
+        a.GetPage("admin.aspx")
+        a.PostBack("", "", "btnSaveMailSetting", "x", "tbFromEamil", "oa@example.com", "tbDisplayName", "办公室", "tbSmtpHost", "127.0.0.1", "tbSmtpPort", CStr(site.Port + 2))
+        p.GetPage("personal.aspx")
+        p.PostBack("", "", "btnSave", "x", "tbPhone", "", "tbMail", peerName & "@example.com")
+        Send(p, "admin", subject)
+        a.GetPage("mymsg.aspx")
+        a.GetPage(Listed(a, subject)(0))
+        Assert.Contains("top.sendmail('" & peerName & "@example.com','Re：" & subject & "');", HttpUtility.HtmlDecode(a.Html))
+        Assert.DoesNotContain("btnSmsReply", a.Html)
+    End Sub
+
+    <Fact>
     Public Sub AttachmentsAreUploadedListedRemovedSentAndDownloaded()
         Dim p As Browser = Peer(), a As Browser = SignedIn("admin", "admin"), subject As String = "附件" & Uniq()
         a.GetPage("msg.aspx")
@@ -148,7 +170,7 @@ Public Class MessagesTests
         Upload(a, "second.txt", "two")
         Assert.Contains(">first<", a.Html)
         Assert.Contains(">second<", a.Html)
-        a.PostBack("", "", "cblFiles$1", "on", "btnDelFiles.x", "1", "btnDelFiles.y", "1")
+        a.PostBack("", "", "cblFiles$1", Browser.Attr(Regex.Match(a.Html, "<input[^>]*name=""cblFiles\$1""[^>]*>").Value, "value"), "btnDelFiles.x", "1", "btnDelFiles.y", "1")
         Assert.DoesNotContain(">second<", a.Html)
         Send(a, peerName, subject, onPage:=True)
         Assert.Contains("消息已成功发送", a.Html)
@@ -176,7 +198,7 @@ Public Class MessagesTests
     End Sub
 
     <Fact>
-    Public Sub DeletingFromOutboxKeepsAnAttachmentAForwardedCopyUses()
+    Public Sub DeletingKeepsAnAttachmentAForwardedCopyUses()
         Dim p As Browser = Peer(), a As Browser = SignedIn("admin", "admin"), subject As String = "发件" & Uniq()
         a.GetPage("msg.aspx")
         Upload(a, "shared.txt", "kept " & subject)
@@ -186,11 +208,10 @@ Public Class MessagesTests
         Dim file As String = Regex.Match(p.Html, "href=""(UploadFiles/[^""]+)""").Groups(1).Value
         p.PostBack("", "", "btnFw", "转发")
         Send(p, "admin", "Fw：" & subject, "转发", True)
-        ' The recipient deletes the original, then the sender deletes it from the outbox: the row goes,
-        ' the file stays for the forwarded copy.
+        ' The recipient deletes the original, then the sender deletes it in its detail page: the row goes.
         p.GetPage("mymsg.aspx")
         Tab(p, 1)
-        p.PostBack(LinkIn(p, subject, "删除"), "")
+        p.PostBack(LinkIn(p, ">" & subject, "删除"), "")
         a.GetPage("mymsg.aspx")
         Tab(a, 2)
         a.GetPage(Listed(a, subject)(0))
@@ -199,6 +220,18 @@ Public Class MessagesTests
         a.GetPage("mymsg.aspx")
         Tab(a, 2)
         Assert.Empty(Listed(a, subject))
+        ' The forwarded copy, forwarded again, then deleted by both from the lists: the row goes.
+        a.GetPage("mymsg.aspx")
+        a.GetPage(Listed(a, "Fw：" & subject)(0))
+        a.PostBack("", "", "btnFw", "转发")
+        Send(a, peerName, "Fw：Fw：" & subject, "转发", True)
+        a.GetPage("mymsg.aspx")
+        Tab(a, 1)
+        a.PostBack(LinkIn(a, ">Fw：" & subject, "删除"), "")
+        p.GetPage("mymsg.aspx")
+        Tab(p, 2)
+        p.PostBack(LinkIn(p, ">Fw：" & subject, "删除"), "")
+        Assert.Empty(Listed(p, "Fw：" & subject))
         a.GetPage(file)
         Assert.Equal("kept " & subject, a.Html)
     End Sub

@@ -34,6 +34,13 @@ Public Class OrgTests
         Return reply.Split("_"c)(1)
     End Function
 
+    ' Deletes users made by a test: an unregistered copy allows only a few.
+    Private Shared Sub Drop(b As Browser, ParamArray ids() As String)
+        For Each id As String In ids
+            Org(b, "delitem", "IsUnit", "false", "itemid", id)
+        Next
+    End Sub
+
     ' The tree index ("0.2.1") of the node with the given ID.
     Private Shared Function Index(b As Browser, nodeId As String) As String
         Return Regex.Match(b.Html, "data-id=""" & nodeId & """>(?:<span[^>]*>.</span>)?<a data-index=""([\d.]+)""").Groups(1).Value
@@ -80,11 +87,9 @@ Public Class OrgTests
                 ids.Add(NewId(reply))
             Next
             Assert.Equal("9", reply)
-            Assert.Equal("9", Org(b, "cloneuser", "id", ids(0), "pid", "0", "newname", u & "c"))
+            Assert.Equal("9", Org(b, "cloneuser", "id", "1", "pid", "0", "newname", u & "c"))
         Finally
-            For Each id As String In ids
-                Org(b, "delitem", "IsUnit", "false", "itemid", id)
-            Next
+            Drop(b, ids.ToArray())
         End Try
     End Sub
 
@@ -117,6 +122,7 @@ Public Class OrgTests
         Assert.Equal("", Index(b, "Unit_" & d))
         b.PostBack("", "", "btnReloadTV", "刷新")
         Assert.StartsWith(Index(b, "Unit_" & c) & ".", Index(b, "Unit_" & d))
+        Drop(b, x, y)
     End Sub
 
     <Fact>
@@ -132,6 +138,7 @@ Public Class OrgTests
         Assert.Contains("return unitmenu('Unit_" & s & "','S" & u & "');", b.Html)
         b.PostBack("btn2", "")
         Assert.Contains("unit.aspx?id=0", b.Url)
+        Drop(b, p)
     End Sub
 
     <Fact>
@@ -152,6 +159,7 @@ Public Class OrgTests
         Assert.Contains("p" & u & "@example.com", b.Html)
         Assert.Matches("<td>高</td>", b.Html)
         Assert.Equal(2, Regex.Matches(b.Html, "disabled=""disabled""[^>]*checked=""checked""|checked=""checked""[^>]*disabled=""disabled""").Count)
+        Drop(b, p)
     End Sub
 
     <Fact>
@@ -185,6 +193,7 @@ Public Class OrgTests
         Assert.Contains("该用户已被禁用", SignedIn(name, "123456").Html)
         b.PostBack("", "", Field(b, "ibSwitch") & ".x", "3", Field(b, "ibSwitch") & ".y", "3")
         Assert.Contains("index.aspx", SignedIn(name, "123456").Url)
+        Drop(b, p)
     End Sub
 
     <Fact>
@@ -192,21 +201,24 @@ Public Class OrgTests
         Dim b As Browser = SignedIn("admin", "admin")
         b.GetPage("orgadmin.aspx")
         Assert.Contains("src=""orgTree.aspx""", b.Html)
-        Assert.Contains("组织机构", b.Html)
-        b.PostBack("tbar", Regex.Match(b.Html, "__doPostBack\((?:'|&#39;)tbar(?:'|&#39;),(?:'|&#39;)(\d+)").Groups(1).Value)
+        Assert.Contains("mframe"" src=""board.aspx?listUrl=unit.aspx""", b.Html)
+        Assert.Contains(">admin</span>", b.Html)
+        b.PostBack("tbar", Regex.Match(b.Html, "__doPostBack\(&#39;tbar&#39;,&#39;(\d+)").Groups(1).Value)
         Assert.Contains("login.aspx", b.Url.ToLower())
-        Assert.DoesNotContain("组织机构", b.GetPage("orgadmin.aspx"))
+        b.GetPage("orgadmin.aspx")
+        Assert.Contains("login.aspx", b.Url.ToLower())
     End Sub
 
     <Fact>
     Public Sub OnlySystemAdministratorsReachTheOrganisationPages()
         Dim name As String = "V" & Uniq()
-        NewId(Org(SignedIn("admin", "admin"), "adduser", "pid", "0", "name", name))
+        Dim a As Browser = SignedIn("admin", "admin"), id As String = NewId(Org(a, "adduser", "pid", "0", "name", name))
         Dim b As Browser = SignedIn(name, "123456")
         Assert.Contains("该页面要求具有系统管理权限！", b.GetPage("orgadmin.aspx"))
         Assert.Contains("该页面要求具有数据维护权限!", b.GetPage("orgTree.aspx"))
         Assert.Contains("该页面要求具有系统管理权限!", b.GetPage("unit.aspx"))
         Assert.Contains("该页面要求具有系统管理权限!", b.GetPage("usersAdm.aspx?IsUnit=false&id=1"))
         Assert.Equal("你没有该操作所要求的权限！", Org(b, "addunit", "pid", "0", "name", "W" & name))
+        Drop(a, id)
     End Sub
 End Class

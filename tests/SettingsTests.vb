@@ -1,22 +1,11 @@
 Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
-Imports Xunit.Abstractions
-Imports Xunit.Sdk
 
 ' System settings, registration, e-mail and SMS: admin.aspx, agent.aspx, mail.aspx, msms.aspx, with the
 ' local SMTP server and the SMS platform stand-in (state in App_Data/sms-platforms.txt).
-' The Sms tests run in name order: Sms1 needs the fresh site's empty SMS account.
-<Collection("site"), TestCaseOrderer("SettingsTests+ByName", "OA.Tests")>
+<Collection("site")>
 Public Class SettingsTests
     Private ReadOnly site As SiteFixture
-    Private Shared userName, userMail, userPhone As String
-
-    Public Class ByName
-        Implements ITestCaseOrderer
-        Public Function OrderTestCases(Of T As ITestCase)(testCases As IEnumerable(Of T)) As IEnumerable(Of T) Implements ITestCaseOrderer.OrderTestCases
-            Return testCases.OrderBy(Function(c) c.TestMethod.Method.Name)
-        End Function
-    End Class
 
     Public Sub New(site As SiteFixture)
         Me.site = site
@@ -32,20 +21,11 @@ Public Class SettingsTests
         Return b
     End Function
 
-    ' This area's user (no SMS right), with a mobile number and a mail address saved in personal.aspx.
-    Private Function User() As Browser
-        If userName Is Nothing Then
-            Dim name As String = "st" & Uniq()
-            SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=" & name)
-            Dim b As Browser = SignedIn(name, "123456")
-            b.GetPage("personal.aspx")
-            userPhone = "139" & (New Random).Next(10000000, 99999999)
-            userMail = name & "@example.com"
-            b.PostBack("", "", "btnSave", "x", "tbPhone", userPhone, "tbMail", userMail)
-            userName = name
-        End If
-        Return SignedIn(userName, "123456")
-    End Function
+    ' The administrator's own phone and mail (personal.aspx), which the pickers list.
+    Private Shared Sub Personal(a As Browser, phone As String, mail As String)
+        a.GetPage("personal.aspx")
+        a.PostBack("", "", "btnSave", "x", "tbPhone", phone, "tbMail", mail)
+    End Sub
 
     Private Function Sql(text As String, ParamArray args() As Object) As Object
         Using c As New SqliteConnection("Data Source=" & Path.Combine(site.SiteDir, "App_Data/oa.mdb") & ";Default Timeout=10")
@@ -75,6 +55,13 @@ Public Class SettingsTests
     ' Clears every check box, so that a postback sends only those it names.
     Private Shared Sub Uncheck(b As Browser)
         b.Html = Regex.Replace(b.Html, "\schecked=""checked""", "")
+    End Sub
+
+    ' Back to a fresh site's SMS state: the rows are written, and a rename in editorg.aspx (which
+    ' reloads the settings) brings them into the cache.
+    Private Sub FreshSms(a As Browser)
+        Sql("update setting set val = iif(keyword = 'enSms', 'False', '') where keyword in ('enSms', 'smsUserID', 'smsPwd')")
+        a.GetPage("editorg.aspx?action=rename&IsUnit=false&itemid=" & Sql("select ID from users where name = 'admin'") & "&newname=admin")
     End Sub
 
     Private Function StateLines() As String()
@@ -170,18 +157,22 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub MailPageSendsToTypedAndPickedAddresses()
-        User()
         Dim a As Browser = SignedIn("admin", "admin"), u As String = Uniq()
+        Dim mine As String = "a" & u & "@example.com", contact As String = "c" & u & "@example.com"
         SaveMail(a, "oa@example.com")
-        Dim contact As String = "c" & u & "@example.com"
-        Sql("insert into contact (name, email, UserID, pub) values (@p0, @p1, 1, 0)", "联系人" & u, contact)
-        a.GetPage("mail.aspx")
-        Assert.Contains("value=""" & userMail & """", a.Html)
-        Assert.Contains("value=""" & contact & """", a.Html)
-        a.PostBack("", "", "btnSend", "发送", "addrs", "t" & u & "@example.com, " & userMail & ";" & contact & " bad", "content", "<p>正文</p>")
-        Assert.Contains("邮件已成功发送给 3 个收件人！<br />以下地址无效，未发送：bad", a.Html)
-        Dim mail As String = site.Mails().First(Function(m) m.Contains("t" & u & "@example.com"))
-        Assert.All({userMail, contact}, Sub(addr) Assert.Contains(addr, mail))
+        Sql("insert into contact (name, email, UserID, pub) values (@p0, @p1, (select ID from users where name = 'admin'), 0)", "联系人" & u, contact)
+        Personal(a, "", mine)
+        Try
+            a.GetPage("mail.aspx")
+            Assert.Contains("value=""" & mine & """", a.Html)
+            Assert.Contains("value=""" & contact & """", a.Html)
+            a.PostBack("", "", "btnSend", "发送", "addrs", "t" & u & "@example.com, " & mine & ";" & contact & " bad", "content", "<p>正文</p>")
+            Assert.Contains("邮件已成功发送给 3 个收件人！<br />以下地址无效，未发送：bad", a.Html)
+            Dim mail As String = site.Mails().First(Function(m) m.Contains("t" & u & "@example.com"))
+            Assert.All({mine, contact}, Sub(addr) Assert.Contains(addr, mail))
+        Finally
+            Personal(a, "", "")
+        End Try
     End Sub
 
     <Fact>
@@ -198,11 +189,12 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
-    Public Sub Sms1_PageSaysWhySmsCannotBeSentAndSettingsAreSaved()
+    Public Sub SmsPageSaysWhyItCannotSendAndSmsSettingsAreSaved()
         Dim a As Browser = SignedIn("admin", "admin")
-        Assert.Contains("管理员禁止了短信功能！", a.GetPage("msms.aspx"))
-        Assert.DoesNotContain("name=""btnSend""", a.Html)
+        FreshSms(a)
         Try
+            Assert.Contains("管理员禁止了短信功能！", a.GetPage("msms.aspx"))
+            Assert.DoesNotContain("name=""btnSend""", a.Html)
             SaveSms(a, "C", "")
             Assert.Equal("必须输入账户名和密码！", Alerts(a))
             Assert.Contains("由于未设置短信账号，暂不能发送短信！", a.GetPage("msms.aspx"))
@@ -212,33 +204,36 @@ Public Class SettingsTests
             Dim shown = {"cbEnSms", "dplSmsType", "tbUserID", "tbPass", "cbTaskNotify", "cbFinish", "cbEdit"}
             Assert.Equal({"on", "C", "testC", "passC", Nothing, "on", Nothing}, shown.Select(Function(n) Field(a, n)).ToArray())
             Assert.Contains("name=""btnSend""", a.GetPage("msms.aspx"))
-            Assert.Contains("您没有发送短信的权限！", User().GetPage("msms.aspx"))
+            Sql("update users set allowSendSms = 0 where name = 'admin'")
+            Assert.Contains("您没有发送短信的权限！", SignedIn("admin", "admin").GetPage("msms.aspx"))
         Finally
+            Sql("update users set allowSendSms = 1 where name = 'admin'")
             SmsOff(a)
         End Try
         Assert.Equal({"False", "testC"}, {Setting("enSms"), Setting("smsUserID")})
     End Sub
 
     <Fact>
-    Public Sub Sms2_MsmsSendsThroughEachPlatformAndTheBalanceDrops()
-        User()
+    Public Sub MsmsSendsThroughEachPlatformAndTheBalanceDrops()
         Dim a As Browser = SignedIn("admin", "admin"), u As String = Uniq()
-        Sql("insert into contact (name, tel, UserID, pub) values (@p0, '13700000001', 1, 0)", "联系人" & u)
+        Dim mine As String = "136" & (New Random).Next(10000000, 99999999)
+        Sql("insert into contact (name, tel, UserID, pub) values (@p0, '13700000001', (select ID from users where name = 'admin'), 0)", "联系人" & u)
+        Personal(a, mine, "")
         Try
             For Each p As String In {"A", "B", "C"}
                 SaveSms(a, p, "pass" & p)
                 Dim before As Long = Balance(p)
                 a.GetPage("msms.aspx")
-                Assert.Contains("value=""" & userPhone & """", a.Html)
+                Assert.Contains("value=""" & mine & """", a.Html)
                 Assert.Contains("value=""13700000001""", a.Html)
-                a.PostBack("", "", "btnSend", "发送", "nums", "13700000001," & userPhone & " 123", "smsBody", "短信" & p & u)
+                a.PostBack("", "", "btnSend", "发送", "nums", "13700000001," & mine & " 123", "smsBody", "短信" & p & u)
                 Assert.Contains("短信已成功提交，共 2 个号码！<br />以下号码无效，未发送：123", a.Html)
-                Assert.Contains(String.Join(vbTab, {"message", p, "test" & p}), StateLines().Last())
-                Assert.EndsWith(vbTab & "13700000001," & userPhone & vbTab & "短信" & p & u, StateLines().Last())
+                Assert.Equal(String.Join(vbTab, {"message", p, "test" & p}), String.Join(vbTab, StateLines().Last().Split(ControlChars.Tab).Take(3)))
+                Assert.EndsWith(vbTab & "13700000001," & mine & vbTab & "短信" & p & u, StateLines().Last())
                 Assert.Equal(before - 2 * If(p = "A", 1000, 1), Balance(p))
             Next
             Dim log As String = File.ReadAllText(Path.Combine(site.SiteDir, "App_Data/smslog.csv"), Text.Encoding.GetEncoding(936))
-            Assert.Contains("""C"",""13700000001 " & userPhone & """,""短信C" & u & """,""成功""", log)
+            Assert.Contains("""C"",""13700000001 " & mine & """,""短信C" & u & """,""成功""", log)
             ' A wrong password gets the platform's refusal.
             SaveSms(a, "A", "passB")
             a.GetPage("msms.aspx")
@@ -246,11 +241,12 @@ Public Class SettingsTests
             Assert.Contains("短信发送失败：用户名或密码错误", a.Html)
         Finally
             SmsOff(a)
+            Personal(a, "", "")
         End Try
     End Sub
 
     <Fact>
-    Public Sub Sms3_LogIsDownloadedAndDeleted()
+    Public Sub SmsLogIsDownloadedAndDeleted()
         Dim a As Browser = SignedIn("admin", "admin"), u As String = Uniq()
         Try
             SaveSms(a, "B", "passB")

@@ -1,5 +1,6 @@
 <%@ Page Language="C#" Inherits="mymsg" AutoEventWireup="false" %>
 <%@ Register TagPrefix="iewc" Namespace="Microsoft.Web.UI.WebControls" Assembly="Microsoft.Web.UI.WebControls" %>
+<%@ Register TagPrefix="dg" Namespace="System.Web.UI.WebControls" Assembly="Microsoft.Web.UI.WebControls" %>
 <html>
 <head>
 <title>我的消息</title>
@@ -49,7 +50,7 @@ function dg_reload() { document.getElementById('btnReloadDG').click(); }
         </asp:TemplateColumn>
         <asp:BoundColumn DataField="sendTime" HeaderText="发送时间" DataFormatString="{0:yyyy-MM-dd HH:mm}"></asp:BoundColumn>
         <asp:TemplateColumn HeaderText="删除">
-            <ItemTemplate><asp:LinkButton runat="server" CommandName="Delete" Text="删除" OnClientClick="return confirm('确定要删除该消息吗？');"></asp:LinkButton></ItemTemplate>
+            <ItemTemplate><dg:DataGridLinkButton runat="server" CommandName="Delete" Text="删除"></dg:DataGridLinkButton></ItemTemplate>
         </asp:TemplateColumn>
     </Columns>
 </asp:DataGrid>

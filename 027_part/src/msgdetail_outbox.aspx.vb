@@ -111,7 +111,7 @@ Public Class msgdetail_outbox
                         name = file.Split("#")(0)
                         Try
                             Dim delfile As New System.IO.FileInfo(Server.MapPath(".") & "\UploadFiles\" & name)
-                            If delfile.Exists Then delfile.Delete()
+                            If delfile.Exists AndAlso DB.ScalarParams("select count(*) from sms where Files like ?", "%" & name & "%") = 0 Then delfile.Delete()
                         Catch
                         End Try
                     End If

@@ -172,7 +172,7 @@ Public Class mymsg
                         Dim relName As String = strFile.Split("#")(0)
                         Try
                             Dim FileObj As New System.IO.FileInfo(Server.MapPath(".") + "\UploadFiles\" + relName)
-                            If FileObj.Exists Then FileObj.Delete()
+                            If FileObj.Exists AndAlso DB.ScalarParams("select count(*) from sms where Files like ?", "%" & relName & "%") = 0 Then FileObj.Delete()
                         Catch
                         End Try
                     End If
