@@ -16,9 +16,13 @@ trap stop INT TERM EXIT
 
 /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:$((PORT + 2)) -c aiosmtpd.handlers.Mailbox "$SITE/App_Data/maildir" &
 PIDS+=($!)
+# Encoding.Default is the ANSI code page of the Chinese Windows the code was written for (936, GBK):
+# a GBK locale for the site and the SMS stand-in (contacts' first letters, platform replies).
+localedef -i zh_CN -f GBK "$RUN/zh_CN.GBK" 2>/dev/null || true
+export LOCPATH="$RUN"
 SMS="$HERE/web/bin/SmsPlatforms.exe"
 if [ -f "$SMS" ]; then
-  mono "$SMS" $((PORT + 3)) "$SITE/App_Data/sms-platforms.txt" &
+  LC_CTYPE=zh_CN.GBK mono "$SMS" $((PORT + 3)) "$SITE/App_Data/sms-platforms.txt" &
   PIDS+=($!)
 fi
 
@@ -57,7 +61,7 @@ http {
 CONF
 
 # The site process reaches outside hosts (the SMS platforms) through the stand-in, acting as its HTTP proxy.
-MONO_IOMAP=all http_proxy=http://127.0.0.1:$((PORT + 3))/ no_proxy=127.0.0.1,localhost \
+MONO_IOMAP=all LC_CTYPE=zh_CN.GBK http_proxy=http://127.0.0.1:$((PORT + 3))/ no_proxy=127.0.0.1,localhost \
   fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:$((PORT + 1)) /printlog=false \
   > "$RUN/logs/mono.log" 2>&1 &
 PIDS+=($!)

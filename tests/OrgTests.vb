@@ -70,6 +70,7 @@ Public Class OrgTests
         Assert.Contains("丙" & u, b.Html)
 
         Assert.Equal("该机构存在下级机构或用户，不能删除！", Org(b, "delitem", "IsUnit", "true", "itemid", unitId))
+        Assert.Equal("不允许删除当前登录的用户！", Org(b, "delitem", "IsUnit", "false", "itemid", "1"))
         Assert.Equal("1", Org(b, "delitem", "IsUnit", "false", "itemid", userId))
         Assert.Equal("1", Org(b, "delitem", "IsUnit", "false", "itemid", cloneId))
         Assert.Equal("1", Org(b, "delitem", "IsUnit", "true", "itemid", unitId))
@@ -103,6 +104,7 @@ Public Class OrgTests
         Dim x As String = NewId(Org(b, "adduser", "pid", a, "name", "x" & u))
         Dim y As String = NewId(Org(b, "adduser", "pid", a, "name", "y" & u))
         b.GetPage("orgTree.aspx")
+        Assert.Contains("href=""board.aspx?listUrl=usersAdm.aspx%3fIsUnit%3dfalse%26id%3d" & x & """ target=""mframe""", b.Html)
         Assert.True(b.Html.IndexOf(">x" & u) < b.Html.IndexOf(">y" & u))
         b.PostBack("btnUp", "", "srcIndex", Index(b, "User_" & y))
         Assert.True(b.Html.IndexOf(">y" & u) < b.Html.IndexOf(">x" & u))
@@ -118,7 +120,7 @@ Public Class OrgTests
         b.PostBack("btnPaste", "", "idxToMove", Index(b, "User_" & x), "srcIndex", Index(b, "Unit_" & r))
         Assert.Matches("^0\.\d+\.\d+$", Index(b, "User_" & x))
 
-        Dim d As String = NewId(Org(b, "addunit", "pid", c, "name", "D" & u))
+        Dim d As String = NewId(Org(SignedIn("admin", "admin"), "addunit", "pid", c, "name", "D" & u))
         Assert.Equal("", Index(b, "Unit_" & d))
         b.PostBack("", "", "btnReloadTV", "刷新")
         Assert.StartsWith(Index(b, "Unit_" & c) & ".", Index(b, "Unit_" & d))
@@ -135,7 +137,7 @@ Public Class OrgTests
         Assert.Contains("<b>U" & u & "</b>", b.Html)
         Assert.Contains("loading.aspx?tourl=unit.aspx?id=" & s & "&NodeTxt=S" & u, b.Html)
         Assert.Contains("javascript:parent.detail('usersAdm.aspx?IsUnit=false&id=" & p & "');", b.Html)
-        Assert.Contains("return unitmenu('Unit_" & s & "','S" & u & "');", b.Html)
+        Assert.Contains("return unitmenu(&#39;Unit_" & s & "&#39;,&#39;S" & u & "&#39;);", b.Html)
         b.PostBack("btn2", "")
         Assert.Contains("unit.aspx?id=0", b.Url)
         Drop(b, p)

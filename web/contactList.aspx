@@ -1,5 +1,6 @@
 <%@ Page Language="C#" Inherits="contactList" AutoEventWireup="false" %>
 <%@ Register TagPrefix="iewc" Namespace="Microsoft.Web.UI.WebControls" Assembly="Microsoft.Web.UI.WebControls" %>
+<%@ Register TagPrefix="dg" Namespace="System.Web.UI.WebControls" Assembly="Microsoft.Web.UI.WebControls" %>
 <html>
 <head>
 <title>通讯录</title>
@@ -61,7 +62,7 @@ function dg_reload() { $f('btnReloadDG').click(); }
         <asp:BoundColumn DataField="class" HeaderText="分类"></asp:BoundColumn>
         <asp:TemplateColumn HeaderText="照片"><ItemTemplate><a href="<%# getHref(Eval("photo")) %>" target="detailframe">查看</a></ItemTemplate></asp:TemplateColumn>
         <asp:TemplateColumn HeaderText="编辑"><ItemTemplate><%# makeEditLink((System.Data.DataRowView)Container.DataItem) %></ItemTemplate></asp:TemplateColumn>
-        <asp:ButtonColumn HeaderText="删除" Text="<img src='images/delete.gif' border='0' alt='删除' />" CommandName="Delete"></asp:ButtonColumn>
+        <asp:TemplateColumn HeaderText="删除"><ItemTemplate><dg:DataGridLinkButton runat="server" CommandName="Delete" Text="<img src='images/delete.gif' border='0' alt='删除' />"></dg:DataGridLinkButton></ItemTemplate></asp:TemplateColumn>
     </Columns>
 </asp:DataGrid>
 <asp:Panel id="pnlSetting" runat="server">

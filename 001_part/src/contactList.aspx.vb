@@ -319,6 +319,7 @@ Public Class contactList
                 If dt Is Nothing Then
                     ToShowMsg("读取数据库出错!", "err")
                 End If
+                dgContact.CurrentPageIndex = Math.Min(dgContact.CurrentPageIndex, Math.Max(0, Math.Ceiling(dt.Rows.Count / dgContact.PageSize) - 1))
                 dgContact.DataSource = dt
                 dgContact.DataBind()
         End Select

@@ -30,7 +30,7 @@ create table users (
   mobilePhone varchar(20),
   Mail varchar(100),
   visibleFileds varchar(255),
-  contactClass memo
+  contactClass memo default ''
 );
 
 create table wf (
