@@ -4,7 +4,7 @@
 #   ./start.sh [port] [site dir]     (defaults: 8080, ./web)   Ctrl-C or SIGTERM stops it all.
 # Ports: site = port, FastCGI = port+1, SMTP = port+2, SMS platform stand-in (an HTTP proxy) = port+3.
 set -e
-export LANG=${LANG:-C.UTF-8}   # Mono reads platform replies with the default encoding
+export LANG=${LANG:-C.UTF-8}
 PORT=${1:-8080}
 HERE=$(cd "$(dirname "$0")" && pwd)
 SITE=$(cd "${2:-$HERE/web}" && pwd)
