@@ -45,6 +45,7 @@ http {
   server {
     listen 127.0.0.1:$PORT;
     root $SITE;
+    charset utf-8;   # the site answers in UTF-8 (web.config), Mono leaves the charset out
     location = / { return 302 /login.aspx; }
     location ~* ^/(bin|App_Data)/ { deny all; }
     location ~* \.(gif|jpe?g|png|ico|css|js|html?|xml|txt)\$ { }
