@@ -10,24 +10,14 @@ Public Class CalendarTests
         Me.site = site
     End Sub
 
-    Private Shared Function Uniq() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
-    Private Function SignedIn(name As String, pass As String) As Browser
-        Dim b As New Browser(site)
-        b.SignIn(name, pass)
-        Return b
-    End Function
-
     ' The one user of this area (initial password 123456), in admin's unit so admin may browse his calendar.
     Private Function CalUser() As Browser
         If Not userMade Then
-            Dim b As Browser = SignedIn("cal_user", "123456")
-            If Not b.Url.Contains("index.aspx") Then SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=cal_user")
+            Dim b As Browser = site.SignedIn("cal_user", "123456")
+            If Not b.Url.Contains("index.aspx") Then site.SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=cal_user")
             userMade = True
         End If
-        Return SignedIn("cal_user", "123456")
+        Return site.SignedIn("cal_user", "123456")
     End Function
 
     Private Shared Sub Save(b As Browser, subject As String, time As String, Optional cls As String = "日常工作", Optional body As String = "内容")
@@ -53,17 +43,9 @@ Public Class CalendarTests
         Return ""
     End Function
 
-    Private Shared Sub Find(b As Browser, field As String, key As String)
-        b.PostBack("", "", "dplFileds", field, "tbKeyWord", key, "ibFind.x", "1", "ibFind.y", "1")
-    End Sub
-
-    Private Shared Function Alerts(b As Browser) As String
-        Return String.Join("|", Regex.Matches(b.Html, "alert\(""([^""]*)""\)").Cast(Of Match).Select(Function(m) m.Groups(1).Value))
-    End Function
-
     <Fact>
     Public Sub NewEntryTakesItsSubjectFromTheContentAndCanBeEdited()
-        Dim a As Browser = SignedIn("admin", "admin"), key As String = "新建" & Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), key As String = "新建" & Uniq()
         Save(a, "", "2032-01-05 08:30", "会议", "<p>" & key & "<br>第二行很长很长很长很长</p>")
         Assert.Contains("日程记录已成功保存", a.Html)
         a.GetPage("myCalendar.aspx")
@@ -85,7 +67,7 @@ Public Class CalendarTests
 
     <Fact>
     Public Sub EntryWithoutContentOrWithABadTimeIsRefused()
-        Dim a As Browser = SignedIn("admin", "admin"), key As String = "拒绝" & Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), key As String = "拒绝" & Uniq()
         Save(a, key, "2032-01-06 08:00", body:="")
         Assert.Equal("必须输入日程内容！", Alerts(a))
         a.PostBack("", "", "content", "x", "tbStartTime", "2032-13-45", "btnSubmit", "保存")
@@ -99,7 +81,7 @@ Public Class CalendarTests
 
     <Fact>
     Public Sub MyCalendarSearchesPagesAndFiltersByDate()
-        Dim a As Browser = SignedIn("admin", "admin"), key As String = "查找" & Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), key As String = "查找" & Uniq()
         For i As Integer = 1 To 11
             Save(a, key & " " & i, String.Format("2033-05-{0:00} 09:00", i))
         Next
@@ -126,7 +108,7 @@ Public Class CalendarTests
 
     <Fact>
     Public Sub MyCalendarMarksEntriesDoneAndBackAndDeletes()
-        Dim a As Browser = SignedIn("admin", "admin"), key As String = "标记" & Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), key As String = "标记" & Uniq()
         Save(a, key & " a", "2034-06-01 09:00")
         Save(a, key & " b", "2034-06-02 09:00")
         a.GetPage("myCalendar.aspx")
@@ -148,7 +130,7 @@ Public Class CalendarTests
 
     <Fact>
     Public Sub DetailChangesStateGoesToEditAndDeletes()
-        Dim a As Browser = SignedIn("admin", "admin"), key As String = "详情" & Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), key As String = "详情" & Uniq()
         Save(a, key, "2035-07-01 10:00")
         a.GetPage("myCalendar.aspx")
         Find(a, "subject", key)
@@ -179,7 +161,7 @@ Public Class CalendarTests
         u.GetPage("ListOthersRcs.aspx")
         Assert.Contains("没有下属用户可供查看!", u.Html)
 
-        Dim a As Browser = SignedIn("admin", "admin")
+        Dim a As Browser = site.SignedIn("admin", "admin")
         a.GetPage("myCalendar.aspx")
         a.PostBack("", "", "btnVOT", "查看他人日程")
         Assert.Equal({key & " 会", key & " 差"}, Listed(a, key))

@@ -1,6 +1,4 @@
-Imports System.Net
 Imports System.Text.RegularExpressions
-Imports Mono.Data.Sqlite
 
 ' Contacts: contactList.aspx (list, filters, column settings, delete), makeContact.aspx (new and edited
 ' contacts, photo, contact classes) and contactdetail.aspx.
@@ -14,62 +12,31 @@ Public Class ContactsTests
         Me.site = site
     End Sub
 
-    Private Shared Function Uniq() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
-    Private Function SignedIn(name As String, pass As String) As Browser
-        Dim b As New Browser(site)
-        b.SignIn(name, pass)
-        Return b
-    End Function
-
     ' A plain user (initial password 123456, no upload right), added through the organisation endpoint.
     Private Function User() As Browser
         If userName Is Nothing Then
             userName = "ct" & Uniq()
-            userId = SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=" & userName).Split("_"c)(1)
+            userId = site.SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=" & userName).Split("_"c)(1)
         End If
-        Return SignedIn(userName, "123456")
+        Return site.SignedIn(userName, "123456")
     End Function
 
     ' The unregistered copy allows few users, so the test's user goes again.
     Public Sub Dispose() Implements IDisposable.Dispose
-        If userId IsNot Nothing Then SignedIn("admin", "admin").GetPage("editorg.aspx?action=delitem&IsUnit=false&itemid=" & userId)
+        If userId IsNot Nothing Then site.SignedIn("admin", "admin").GetPage("editorg.aspx?action=delitem&IsUnit=false&itemid=" & userId)
     End Sub
-
-    Private Function Sql(text As String, ParamArray args() As Object) As Object
-        Using c As New SqliteConnection("Data Source=" & Path.Combine(site.SiteDir, "App_Data/oa.mdb") & ";Default Timeout=10")
-            c.Open()
-            Using cmd As New SqliteCommand(text, c)
-                For i As Integer = 0 To args.Length - 1
-                    cmd.Parameters.AddWithValue("@p" & i, args(i))
-                Next
-                Return cmd.ExecuteScalar()
-            End Using
-        End Using
-    End Function
 
     ' A contact row as makeContact writes it; returns its ID.
     Private Function AddContact(owner As String, name As String, firstChar As String, Optional pub As Boolean = False,
                                 Optional cls As String = "", Optional email As String = "", Optional tel As String = "") As String
-        Sql("insert into contact (UserID, name, firstChar, pub, class, email, tel) values (@p0, @p1, @p2, @p3, @p4, @p5, @p6)",
+        site.Sql("insert into contact (UserID, name, firstChar, pub, class, email, tel) values (@p0, @p1, @p2, @p3, @p4, @p5, @p6)",
             owner, name, firstChar, pub, cls, email, tel)
-        Return CStr(Sql("select max(ID) from contact where name = @p0", name))
-    End Function
-
-    Private Shared Function Alerts(b As Browser) As String
-        Return String.Join("|", Regex.Matches(b.Html, "alert\(""([^""]*)""\)").Cast(Of Match).Select(Function(m) m.Groups(1).Value))
+        Return CStr(site.Sql("select max(ID) from contact where name = @p0", name))
     End Function
 
     ' Names the contact grid lists.
     Private Shared Function Listed(b As Browser) As List(Of String)
         Return Regex.Matches(b.Html, "contactdetail\.aspx\?id=\d+'\);return false;"">([^<]*)<").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToList()
-    End Function
-
-    ' The postback target of the link with the given text (letters, pager, delete).
-    Private Shared Function LinkTarget(html As String, text As String) As String
-        Return Regex.Match(html, "__doPostBack\((?:'|&#39;)([^'&]*)(?:'|&#39;),(?:'|&#39;){2}\)"">" & text).Groups(1).Value
     End Function
 
     Private Shared Sub Letter(b As Browser, text As String)
@@ -82,39 +49,13 @@ Public Class ContactsTests
         b.PostBack(name, "", name, value)
     End Sub
 
-    Private Shared Sub Tab(b As Browser, index As Integer)
-        b.PostBack("mytab", "", "mytab", CStr(index))
-    End Sub
-
-    ' Clears every check box, so that a postback sends only those it names.
-    Private Shared Sub Uncheck(b As Browser)
-        b.Html = Regex.Replace(b.Html, "\schecked=""checked""", "")
-    End Sub
-
-    ' Posts makeContact's form as a browser does when btnUpload is clicked with a file chosen.
-    Private Shared Sub Upload(b As Browser, fileName As String, data As Byte())
-        Dim boundary As String = "----" & Uniq(), sb As New Text.StringBuilder
-        For Each f As KeyValuePair(Of String, String) In b.FormFields()
-            sb.AppendFormat("--{0}" & vbCrLf & "Content-Disposition: form-data; name=""{1}""" & vbCrLf & vbCrLf & "{2}" & vbCrLf, boundary, f.Key, f.Value)
-        Next
-        sb.AppendFormat("--{0}" & vbCrLf & "Content-Disposition: form-data; name=""btnUpload.x""" & vbCrLf & vbCrLf & "3" & vbCrLf, boundary)
-        sb.AppendFormat("--{0}" & vbCrLf & "Content-Disposition: form-data; name=""btnUpload.y""" & vbCrLf & vbCrLf & "3" & vbCrLf, boundary)
-        sb.AppendFormat("--{0}" & vbCrLf & "Content-Disposition: form-data; name=""UploadFile""; filename=""{1}""" & vbCrLf & "Content-Type: application/octet-stream" & vbCrLf & vbCrLf, boundary, fileName)
-        Dim body As New List(Of Byte)(Text.Encoding.UTF8.GetBytes(sb.ToString()))
-        body.AddRange(data)
-        body.AddRange(Text.Encoding.UTF8.GetBytes(vbCrLf & "--" & boundary & "--" & vbCrLf))
-        Dim req As HttpWebRequest = CType(WebRequest.Create(b.Url), HttpWebRequest)
-        req.CookieContainer = b.Cookies : req.Proxy = Nothing : req.Method = "POST"
-        req.ContentType = "multipart/form-data; boundary=" & boundary
-        Using s As Stream = req.GetRequestStream() : s.Write(body.ToArray(), 0, body.Count) : End Using
-        Using resp As HttpWebResponse = CType(req.GetResponse(), HttpWebResponse), r As New StreamReader(resp.GetResponseStream())
-            b.Html = r.ReadToEnd()
-        End Using
+    Private Shared Sub Search(b As Browser, key As String)
+        b.PostBack("", "", "tbKeyWord", key, "ibFind.x", "3", "ibFind.y", "3")
     End Sub
 
     <Fact>
     Public Sub MakeContactSavesNewAndEditedContactsWithTheirFirstLetter()
-        Dim a As Browser = SignedIn("admin", "admin"), u As String = Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), u As String = Uniq()
         a.GetPage("makeContact.aspx")
         Assert.Contains("<h3>新建联系人</h3>", a.Html)
         a.PostBack("", "", "tbName", " ", "btnSubmit2", "保存")
@@ -129,7 +70,7 @@ Public Class ContactsTests
         a.PostBack("", "", "tbName", "王" & u, "btnSubmit2", "保存")
         Assert.Equal("该联系人已存在！", Alerts(a))
 
-        Dim id As String = CStr(Sql("select ID from contact where name = @p0", "王" & u))
+        Dim id As String = CStr(site.Sql("select ID from contact where name = @p0", "王" & u))
         a.GetPage("makeContact.aspx?id=" & id)
         Assert.Contains("<h3>编辑联系人：王" & u & "</h3>", a.Html)
         Assert.Equal("021-1234", a.FormFields().First(Function(f) f.Key = "tbTel").Value)
@@ -172,13 +113,13 @@ Public Class ContactsTests
         Assert.Equal({"Ann" & u}, Listed(b))
         ClassFilter(b, "")
         Assert.Equal({"Amy" & u}, Listed(b))
-        b.PostBack("", "", "tbKeyWord", "my" & u, "ibFind.x", "3", "ibFind.y", "3")
+        Search(b, "my" & u)
         Assert.Equal({"Amy" & u}, Listed(b))
-        b.PostBack("", "", "tbKeyWord", " ", "ibFind.x", "3", "ibFind.y", "3")
+        Search(b, " ")
         Assert.Equal("请输入要查找的联系人的名称关键字！", Alerts(b))
         Tab(b, 1)
         Assert.DoesNotContain("dplClassFilter", b.Html)
-        b.PostBack("", "", "tbKeyWord", u, "ibFind.x", "3", "ibFind.y", "3")
+        Search(b, u)
         Assert.Equal({"Ada" & u}, Listed(b))
     End Sub
 
@@ -195,38 +136,38 @@ Public Class ContactsTests
         Assert.Contains("return confirm(&#39;确定要删除该联系人吗？&#39;);", b.Html)
         b.PostBack(LinkTarget(b.Html, "<img src='images/delete.gif'"), "")
         Assert.Equal(Enumerable.Range(0, 10).Select(Function(i) "P" & i.ToString("00") & u), Listed(b))
-        Assert.Equal(0L, Sql("select count(*) from contact where name = @p0", "P10" & u))
+        Assert.Equal(0L, site.Sql("select count(*) from contact where name = @p0", "P10" & u))
     End Sub
 
     <Fact>
     Public Sub OthersContactsAreLockedAndOnlyTheAdministratorDeletesThem()
         Dim b As Browser = User(), u As String = Uniq()
-        Dim adminId As String = CStr(Sql("select ID from users where name = 'admin'"))
+        Dim adminId As String = CStr(site.Sql("select ID from users where name = 'admin'"))
         Dim pubId As String = AddContact(adminId, "公" & u, "G", pub:=True)
         Dim privId As String = AddContact(adminId, "私" & u, "S")
         b.GetPage("contactList.aspx")
         Tab(b, 1)
-        b.PostBack("", "", "tbKeyWord", u, "ibFind.x", "3", "ibFind.y", "3")
+        Search(b, u)
         Assert.Equal({"公" & u}, Listed(b))
         Assert.Contains("images/lock.gif", b.Html)
         Assert.Contains("<a class=""aspNetDisabled""><img src='images/del_gray.gif' /></a>", b.Html)
         Assert.Contains("公" & u, b.GetPage("contactdetail.aspx?id=" & pubId))
         Assert.Contains("你无权查看该联系人！", b.GetPage("contactdetail.aspx?id=" & privId))
 
-        Dim a As Browser = SignedIn("admin", "admin")
+        Dim a As Browser = site.SignedIn("admin", "admin")
         a.GetPage("contactList.aspx")
         Tab(a, 1)
-        a.PostBack("", "", "tbKeyWord", u, "ibFind.x", "3", "ibFind.y", "3")
+        Search(a, u)
         a.PostBack(LinkTarget(a.Html, "<img src='images/delete.gif'"), "")
         Assert.Empty(Listed(a))
     End Sub
 
     <Fact>
     Public Sub ContactDetailShowsLinksAndRefusesBadIds()
-        Dim a As Browser = SignedIn("admin", "admin"), u As String = Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), u As String = Uniq()
         a.GetPage("makeContact.aspx")
         a.PostBack("", "", "tbName", "详" & u, "tbEmail", "x" & u & "@example.com", "tbWeb", "http://w.example/" & u, "btnSubmit2", "保存")
-        Dim id As String = CStr(Sql("select ID from contact where name = @p0", "详" & u))
+        Dim id As String = CStr(site.Sql("select ID from contact where name = @p0", "详" & u))
         a.GetPage("contactdetail.aspx?id=" & id)
         Assert.Contains("<title>联系人：详" & u & "</title>", a.Html)
         Assert.Contains("<a href=""mailto:x" & u & "@example.com"">", a.Html)
@@ -257,18 +198,18 @@ Public Class ContactsTests
 
     <Fact>
     Public Sub PhotoIsUploadedShownAndRemoved()
-        Dim a As Browser = SignedIn("admin", "admin"), u As String = Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), u As String = Uniq()
         Dim gif As Byte() = File.ReadAllBytes(Path.Combine(site.SiteDir, "images/info.gif"))
         a.GetPage("makeContact.aspx")
-        Upload(a, "me.txt", gif)
+        a.Upload("me.txt", gif)
         Assert.Equal("文件格式不符合要求，请重新选择文件！", Alerts(a))
-        Upload(a, "me.gif", gif)
+        a.Upload("me.gif", gif)
         Dim photo As String = Regex.Match(a.Html, "src=""img\.aspx\?rule=120&amp;src=images\\photo\\(\d+\.gif)""").Groups(1).Value
         Dim saved As String = Path.Combine(site.SiteDir, "images/photo", photo)
         Assert.True(File.Exists(saved))
         Assert.Contains("id=""ibDelPict""", a.Html)
         a.PostBack("", "", "tbName", "照" & u, "btnSubmit2", "保存")
-        Dim id As String = CStr(Sql("select ID from contact where name = @p0", "照" & u))
+        Dim id As String = CStr(site.Sql("select ID from contact where name = @p0", "照" & u))
         Assert.Contains("<a href=""images/photo/" & photo & """ target=""_blank""><img id=""imgPict""", a.GetPage("contactdetail.aspx?id=" & id))
 
         a.GetPage("makeContact.aspx?id=" & id)
@@ -276,18 +217,18 @@ Public Class ContactsTests
         Assert.False(File.Exists(saved))
         Assert.Contains("src=""images/nopict.gif""", a.Html)
         a.PostBack("", "", "btnSubmit2", "保存")
-        Assert.Equal("", Sql("select photo from contact where ID = @p0", id))
+        Assert.Equal("", site.Sql("select photo from contact where ID = @p0", id))
 
         Dim b As Browser = User()
         b.GetPage("makeContact.aspx")
-        Upload(b, "me.gif", gif)
+        b.Upload("me.gif", gif)
         Assert.Equal("你无权进行该操作！", Alerts(b))
     End Sub
 
     <Fact>
     Public Sub MailAndPhoneLinksFollowTheMailAndSmsSettings()
-        Dim a As Browser = SignedIn("admin", "admin"), u As String = Uniq()
-        Dim adminId As String = CStr(Sql("select ID from users where name = 'admin'"))
+        Dim a As Browser = site.SignedIn("admin", "admin"), u As String = Uniq()
+        Dim adminId As String = CStr(site.Sql("select ID from users where name = 'admin'"))
         AddContact(adminId, "链" & u, "L", email:="l" & u & "@example.com", tel:="13912345678")
         a.GetPage("admin.aspx")
         a.PostBack("", "", "btnSaveMailSetting", "x", "tbFromEamil", "oa@example.com", "tbSmtpHost", "127.0.0.1", "tbSmtpPort", CStr(site.Port + 2))
@@ -295,9 +236,9 @@ Public Class ContactsTests
         Uncheck(a)
         a.PostBack("", "", "btnSmsSet", "x", "cbEnSms", "on", "dplSmsType", "C", "tbUserID", "testC", "tbPass", "passC")
         Try
-            a = SignedIn("admin", "admin")
+            a = site.SignedIn("admin", "admin")
             a.GetPage("contactList.aspx")
-            a.PostBack("", "", "tbKeyWord", u, "ibFind.x", "3", "ibFind.y", "3")
+            Search(a, u)
             Assert.Contains("<a href='#' onclick='top.sendmail(""l" & u & "@example.com"");'>", a.Html)
             Assert.Contains("<a href='#' title='发送手机短信' onclick=""top.sendsms('13912345678');"">", a.Html)
         Finally
@@ -305,9 +246,9 @@ Public Class ContactsTests
             Uncheck(a)
             a.PostBack("", "", "btnSmsSet", "x")
         End Try
-        a = SignedIn("admin", "admin")
+        a = site.SignedIn("admin", "admin")
         a.GetPage("contactList.aspx")
-        a.PostBack("", "", "tbKeyWord", u, "ibFind.x", "3", "ibFind.y", "3")
+        Search(a, u)
         Assert.DoesNotContain("top.sendsms", a.Html)
         Assert.Contains("<td>13912345678</td>", a.Html)
     End Sub

@@ -10,31 +10,21 @@ Public Class InfoTests
         Me.site = site
     End Sub
 
-    Private Shared Function Uniq() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
-    Private Function SignedIn(name As String, pass As String) As Browser
-        Dim b As New Browser(site)
-        b.SignIn(name, pass)
-        Return b
-    End Function
-
     ' Two users of this area (security level 低, not administrators, initial password 123456), added once.
     Private Function Reader() As Browser
         If readerName Is Nothing Then
-            Dim a As Browser = SignedIn("admin", "admin"), u As String = Uniq()
+            Dim a As Browser = site.SignedIn("admin", "admin"), u As String = Uniq()
             a.GetPage("editorg.aspx?action=adduser&pid=0&name=ir" & u)
             a.GetPage("editorg.aspx?action=adduser&pid=0&name=io" & u)
             otherName = "io" & u
             readerName = "ir" & u
         End If
-        Return SignedIn(readerName, "123456")
+        Return site.SignedIn(readerName, "123456")
     End Function
 
     Private Function Other() As Browser
         Reader()
-        Return SignedIn(otherName, "123456")
+        Return site.SignedIn(otherName, "123456")
     End Function
 
     Private Shared Sub Publish(b As Browser, title As String, Optional readers As String = "", Optional secLev As String = "低", Optional type As String = "通知")
@@ -76,7 +66,7 @@ Public Class InfoTests
 
     <Fact>
     Public Sub ListPagesFiltersByTypeSearchesAndRestores()
-        Dim a As Browser = SignedIn("admin", "admin"), key As String = "页" & Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), key As String = "页" & Uniq()
         For i As Integer = 1 To 16
             Publish(a, key & "-" & i, type:=If(i = 16, "公告", "新闻"))
         Next
@@ -99,7 +89,7 @@ Public Class InfoTests
 
     <Fact>
     Public Sub AuthorOrAdministratorDeletesAnItemAndMyTabListsMine()
-        Dim a As Browser = SignedIn("admin", "admin"), o As Browser = Other(), key As String = "删" & Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), o As Browser = Other(), key As String = "删" & Uniq()
         Publish(a, key & "a")
         Publish(o, key & "o")
         Publish(o, key & "p")
@@ -120,7 +110,7 @@ Public Class InfoTests
 
     <Fact>
     Public Sub AuthorPublishesAndEditsAnItemOthersCannotEditIt()
-        Dim a As Browser = SignedIn("admin", "admin"), r As Browser = Reader(), title As String = "编" & Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), r As Browser = Reader(), title As String = "编" & Uniq()
         Publish(a, title, readerName & ",admin", "中", "公告")
         Dim id As String = IdOf(a, title)
         Assert.Contains("edit.gif", Cells(a, title)(5))
@@ -144,7 +134,7 @@ Public Class InfoTests
 
     <Fact>
     Public Sub OnlyChosenReadersOrReadersOfEnoughSecurityLevelSeeAnItem()
-        Dim a As Browser = SignedIn("admin", "admin"), r As Browser = Reader(), o As Browser = Other(), key As String = "读" & Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), r As Browser = Reader(), o As Browser = Other(), key As String = "读" & Uniq()
         Publish(a, key & "r", readerName)
         Publish(a, key & "m", secLev:="中")
         Publish(a, key & "l")
@@ -162,7 +152,7 @@ Public Class InfoTests
 
     <Fact>
     Public Sub ReadingCountsAClickAndCommentsAreCountedAndDeletedByAnAdministrator()
-        Dim a As Browser = SignedIn("admin", "admin"), o As Browser = Other(), title As String = "评" & Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), o As Browser = Other(), title As String = "评" & Uniq()
         Publish(a, title)
         Dim id As String = IdOf(a, title)
         o.GetPage("InfoDetail.aspx?id=" & id)
@@ -182,7 +172,7 @@ Public Class InfoTests
 
     <Fact>
     Public Sub ThreeOwnCommentsInARowAmongFiveStopFurtherCommentsUntilSomeoneElseComments()
-        Dim a As Browser = SignedIn("admin", "admin"), o As Browser = Other(), title As String = "限" & Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), o As Browser = Other(), title As String = "限" & Uniq()
         Publish(a, title)
         Dim id As String = IdOf(a, title)
         For i As Integer = 1 To 4

@@ -1,4 +1,3 @@
-Imports System.Net
 Imports System.Text.RegularExpressions
 
 ' Internal messages: mymsg.aspx (lists), msg.aspx (compose), msgdetail.aspx, msgdetail_outbox.aspx.
@@ -12,28 +11,18 @@ Public Class MessagesTests
         Me.site = site
     End Sub
 
-    Private Shared Function Uniq() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
-    Private Function SignedIn(name As String, pass As String) As Browser
-        Dim b As New Browser(site)
-        b.SignIn(name, pass)
-        Return b
-    End Function
-
     ' A user besides admin (initial password 123456), added through the organisation endpoint.
     Private Function Peer() As Browser
         If peerName Is Nothing Then
             peerName = "msg" & Uniq()
-            peerId = SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=" & peerName).Split("_"c)(1)
+            peerId = site.SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=" & peerName).Split("_"c)(1)
         End If
-        Return SignedIn(peerName, "123456")
+        Return site.SignedIn(peerName, "123456")
     End Function
 
     ' The unregistered copy allows few users, so the test's user goes again.
     Public Sub Dispose() Implements IDisposable.Dispose
-        If peerId IsNot Nothing Then SignedIn("admin", "admin").GetPage("editorg.aspx?action=delitem&IsUnit=false&itemid=" & peerId)
+        If peerId IsNot Nothing Then site.SignedIn("admin", "admin").GetPage("editorg.aspx?action=delitem&IsUnit=false&itemid=" & peerId)
     End Sub
 
     ' Fills and submits the compose form: a new one, or (onPage) the one the browser shows.
@@ -46,20 +35,7 @@ Public Class MessagesTests
     ' Saved names differ only by the second here (Rnd starts afresh on each request thread).
     Private Shared Sub Upload(b As Browser, fileName As String, data As String)
         Threading.Thread.Sleep(1100)
-        Dim boundary As String = "----" & Uniq()
-        Dim sb As New Text.StringBuilder
-        For Each f As KeyValuePair(Of String, String) In b.FormFields().Concat({New KeyValuePair(Of String, String)("btnUpload.x", "3"), New KeyValuePair(Of String, String)("btnUpload.y", "3")})
-            sb.AppendFormat("--{0}" & vbCrLf & "Content-Disposition: form-data; name=""{1}""" & vbCrLf & vbCrLf & "{2}" & vbCrLf, boundary, f.Key, f.Value)
-        Next
-        sb.AppendFormat("--{0}" & vbCrLf & "Content-Disposition: form-data; name=""UploadFile""; filename=""{1}""" & vbCrLf & "Content-Type: application/octet-stream" & vbCrLf & vbCrLf & "{2}" & vbCrLf & "--{0}--" & vbCrLf, boundary, fileName, data)
-        Dim req As HttpWebRequest = CType(WebRequest.Create(b.Url), HttpWebRequest)
-        req.CookieContainer = b.Cookies : req.Proxy = Nothing : req.Method = "POST"
-        req.ContentType = "multipart/form-data; boundary=" & boundary
-        Dim bytes As Byte() = Text.Encoding.UTF8.GetBytes(sb.ToString())
-        Using s As Stream = req.GetRequestStream() : s.Write(bytes, 0, bytes.Length) : End Using
-        Using resp As HttpWebResponse = CType(req.GetResponse(), HttpWebResponse), r As New StreamReader(resp.GetResponseStream())
-            b.Html = r.ReadToEnd()
-        End Using
+        b.Upload(fileName, Text.Encoding.UTF8.GetBytes(data))
     End Sub
 
     ' Detail links of the listed messages whose subject starts with key.
@@ -67,14 +43,10 @@ Public Class MessagesTests
         Return Regex.Matches(b.Html, "href=""([^""]*smsid=\d+[^""]*)""[^>]*>" & Regex.Escape(key)).Cast(Of Match).Select(Function(m) HttpUtility.HtmlDecode(m.Groups(1).Value)).ToList()
     End Function
 
-    Private Shared Sub Tab(b As Browser, index As Integer)
-        b.PostBack("mytab", "", "mytab", CStr(index))
-    End Sub
-
     ' The postback target of the link with the given text in the first grid row that holds key.
     Private Shared Function LinkIn(b As Browser, key As String, text As String) As String
         For Each row As Match In Regex.Matches(b.Html, "<tr[^>]*>.*?</tr>", RegexOptions.Singleline)
-            If row.Value.Contains(key) Then Return Regex.Match(row.Value, "__doPostBack\((?:'|&#39;)([^'&]*)(?:'|&#39;),(?:'|&#39;){2}\)"">" & text & "<").Groups(1).Value
+            If row.Value.Contains(key) Then Return LinkTarget(row.Value, text & "<")
         Next
         Return ""
     End Function
@@ -82,7 +54,7 @@ Public Class MessagesTests
     <Fact>
     Public Sub SentMessageReachesEveryRecipientsInboxAndNewMessagesBox()
         Dim p As Browser = Peer(), subject As String = "到达" & Uniq()
-        Dim a As Browser = SignedIn("admin", "admin")
+        Dim a As Browser = site.SignedIn("admin", "admin")
         Send(a, peerName & "，admin,nobody" & subject, subject)
         Assert.Contains("消息已成功发送", a.Html)
         Assert.Contains("nobody" & subject, a.Html)
@@ -96,12 +68,12 @@ Public Class MessagesTests
 
     <Fact>
     Public Sub ListsSearchPageTabsAndDelete()
-        Dim a As Browser = SignedIn("admin", "admin"), key As String = "列表" & Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), key As String = "列表" & Uniq()
         For i As Integer = 1 To 11
             Send(a, "admin", key & " " & i)
         Next
         a.GetPage("mymsg.aspx")
-        a.PostBack("", "", "dplFileds", "subject", "tbKeyWord", key, "ibFind.x", "1", "ibFind.y", "1")
+        Find(a, "subject", key)
         Assert.Equal(10, Listed(a, key).Count)
         a.PostBack(LinkIn(a, ">2</a>", "2"), "")
         Assert.Single(Listed(a, key))
@@ -109,7 +81,7 @@ Public Class MessagesTests
         a.PostBack(LinkIn(a, key, "删除"), "")
         Assert.Equal(10, Listed(a, key).Count)
         Assert.DoesNotContain(">" & last & "<", a.Html)
-        a.PostBack("", "", "dplFileds", "FromID", "tbKeyWord", "nobody" & key, "ibFind.x", "1", "ibFind.y", "1")
+        Find(a, "FromID", "nobody" & key)
         Assert.Contains("没有符合条件的消息", a.Html)
         a.PostBack("", "", "ibRestore.x", "1", "ibRestore.y", "1")
         Assert.NotEmpty(Listed(a, key))
@@ -121,7 +93,7 @@ Public Class MessagesTests
 
     <Fact>
     Public Sub ReadMessageIsMarkedReadAndCanBeRepliedForwardedDeleted()
-        Dim p As Browser = Peer(), a As Browser = SignedIn("admin", "admin"), subject As String = "阅读" & Uniq()
+        Dim p As Browser = Peer(), a As Browser = site.SignedIn("admin", "admin"), subject As String = "阅读" & Uniq()
         Send(a, peerName, subject, "<b>内容" & subject & "</b>")
         p.GetPage("mymsg.aspx")
         Dim url As String = Listed(p, subject)(0)
@@ -150,7 +122,7 @@ Public Class MessagesTests
 
     <Fact>
     Public Sub MailReplyShowsWhenMailIsSetUpAndTheSenderHasAnAddress()
-        Dim p As Browser = Peer(), a As Browser = SignedIn("admin", "admin"), subject As String = "邮件" & Uniq()
+        Dim p As Browser = Peer(), a As Browser = site.SignedIn("admin", "admin"), subject As String = "邮件" & Uniq()
         a.GetPage("admin.aspx")
         a.PostBack("", "", "btnSaveMailSetting", "x", "tbFromEamil", "oa@example.com", "tbDisplayName", "办公室", "tbSmtpHost", "127.0.0.1", "tbSmtpPort", CStr(site.Port + 2))
         p.GetPage("personal.aspx")
@@ -164,7 +136,7 @@ Public Class MessagesTests
 
     <Fact>
     Public Sub AttachmentsAreUploadedListedRemovedSentAndDownloaded()
-        Dim p As Browser = Peer(), a As Browser = SignedIn("admin", "admin"), subject As String = "附件" & Uniq()
+        Dim p As Browser = Peer(), a As Browser = site.SignedIn("admin", "admin"), subject As String = "附件" & Uniq()
         a.GetPage("msg.aspx")
         Upload(a, "first.txt", "one " & subject)
         Upload(a, "second.txt", "two")
@@ -185,7 +157,7 @@ Public Class MessagesTests
 
     <Fact>
     Public Sub UploadRefusesOtherFileTypesAndAFourthFile()
-        Dim a As Browser = SignedIn("admin", "admin")
+        Dim a As Browser = site.SignedIn("admin", "admin")
         a.GetPage("msg.aspx")
         Upload(a, "tool.exe", "x")
         Assert.Contains("不允许的文件类型", a.Html)
@@ -199,7 +171,7 @@ Public Class MessagesTests
 
     <Fact>
     Public Sub DeletingKeepsAnAttachmentAForwardedCopyUses()
-        Dim p As Browser = Peer(), a As Browser = SignedIn("admin", "admin"), subject As String = "发件" & Uniq()
+        Dim p As Browser = Peer(), a As Browser = site.SignedIn("admin", "admin"), subject As String = "发件" & Uniq()
         a.GetPage("msg.aspx")
         Upload(a, "shared.txt", "kept " & subject)
         Send(a, peerName, subject, onPage:=True)

@@ -9,16 +9,6 @@ Public Class OrgTests
         Me.site = site
     End Sub
 
-    Private Shared Function Uniq() As String
-        Return "o" & Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
-    Private Function SignedIn(name As String, pass As String) As Browser
-        Dim b As New Browser(site)
-        b.SignIn(name, pass)
-        Return b
-    End Function
-
     ' Calls editorg.aspx as the pages' script does: text values are encoded twice.
     Private Shared Function Org(b As Browser, action As String, ParamArray pairs() As String) As String
         Dim q As String = "editorg.aspx?action=" & action
@@ -51,20 +41,16 @@ Public Class OrgTests
         Return Regex.Match(b.Html, "name=""([^""]*\$" & id & ")""").Groups(1).Value
     End Function
 
-    Private Shared Function LinkTarget(b As Browser, text As String) As String
-        Return Regex.Match(b.Html, "__doPostBack\((?:'|&#39;)([^'&]*)(?:'|&#39;),(?:'|&#39;){2}\)"">" & text & "<").Groups(1).Value
-    End Function
-
     <Fact>
     Public Sub EditorgAddsClonesRenamesAndDeletesUnitsAndUsers()
-        Dim b As Browser = SignedIn("admin", "admin"), u As String = Uniq()
+        Dim b As Browser = site.SignedIn("admin", "admin"), u As String = "o" & Uniq()
         Dim unitId As String = NewId(Org(b, "addunit", "pid", "0", "name", "部门" & u))
         Assert.Equal("指定的名称与现有机构重名!", Org(b, "addunit", "pid", "0", "name", "部门" & u))
         Dim userId As String = NewId(Org(b, "adduser", "pid", unitId, "name", "甲" & u))
         Assert.Equal("指定的名称与已有的用户重名!", Org(b, "adduser", "pid", unitId, "name", "甲" & u))
         Dim cloneId As String = NewId(Org(b, "cloneuser", "id", userId, "pid", unitId, "newname", "乙" & u))
         Assert.Equal("1_丙" & u, Org(b, "rename", "IsUnit", "false", "itemid", cloneId, "newname", "丙" & u))
-        Assert.Contains("index.aspx", SignedIn("丙" & u, "123456").Url)
+        Assert.Contains("index.aspx", site.SignedIn("丙" & u, "123456").Url)
         b.GetPage("usersAdm.aspx?IsUnit=true&id=" & unitId)
         Assert.Contains("甲" & u, b.Html)
         Assert.Contains("丙" & u, b.Html)
@@ -74,12 +60,12 @@ Public Class OrgTests
         Assert.Equal("1", Org(b, "delitem", "IsUnit", "false", "itemid", userId))
         Assert.Equal("1", Org(b, "delitem", "IsUnit", "false", "itemid", cloneId))
         Assert.Equal("1", Org(b, "delitem", "IsUnit", "true", "itemid", unitId))
-        Assert.Contains("该用户不存在", SignedIn("丙" & u, "123456").Html)
+        Assert.Contains("该用户不存在", site.SignedIn("丙" & u, "123456").Html)
     End Sub
 
     <Fact>
     Public Sub EditorgAnswers9WhenTheUnregisteredUserLimitIsReached()
-        Dim b As Browser = SignedIn("admin", "admin"), u As String = Uniq()
+        Dim b As Browser = site.SignedIn("admin", "admin"), u As String = "o" & Uniq()
         Dim ids As New List(Of String), reply As String = ""
         Try
             For i As Integer = 1 To 300
@@ -96,7 +82,7 @@ Public Class OrgTests
 
     <Fact>
     Public Sub TreeMovesNodesUpAndDownPastesIntoAnotherUnitAndReloads()
-        Dim b As Browser = SignedIn("admin", "admin"), u As String = Uniq()
+        Dim b As Browser = site.SignedIn("admin", "admin"), u As String = "o" & Uniq()
         Dim r As String = NewId(Org(b, "addunit", "pid", "0", "name", "R" & u))
         Dim a As String = NewId(Org(b, "addunit", "pid", r, "name", "A" & u))
         Dim c As String = NewId(Org(b, "addunit", "pid", r, "name", "C" & u))
@@ -120,7 +106,7 @@ Public Class OrgTests
         b.PostBack("btnPaste", "", "idxToMove", Index(b, "User_" & x), "srcIndex", Index(b, "Unit_" & r))
         Assert.Matches("^0\.\d+\.\d+$", Index(b, "User_" & x))
 
-        Dim d As String = NewId(Org(SignedIn("admin", "admin"), "addunit", "pid", c, "name", "D" & u))
+        Dim d As String = NewId(Org(site.SignedIn("admin", "admin"), "addunit", "pid", c, "name", "D" & u))
         Assert.Equal("", Index(b, "Unit_" & d))
         b.PostBack("", "", "btnReloadTV", "刷新")
         Assert.StartsWith(Index(b, "Unit_" & c) & ".", Index(b, "Unit_" & d))
@@ -129,7 +115,7 @@ Public Class OrgTests
 
     <Fact>
     Public Sub UnitPageListsSubunitsAndUsersWithLinksAndGoesUpOneLevel()
-        Dim b As Browser = SignedIn("admin", "admin"), u As String = Uniq()
+        Dim b As Browser = site.SignedIn("admin", "admin"), u As String = "o" & Uniq()
         Dim a As String = NewId(Org(b, "addunit", "pid", "0", "name", "U" & u))
         Dim s As String = NewId(Org(b, "addunit", "pid", a, "name", "S" & u))
         Dim p As String = NewId(Org(b, "adduser", "pid", a, "name", "P" & u))
@@ -145,17 +131,17 @@ Public Class OrgTests
 
     <Fact>
     Public Sub UsersAdmUpdatesRightsManagedUnitsPhoneAndMail()
-        Dim b As Browser = SignedIn("admin", "admin"), u As String = Uniq()
+        Dim b As Browser = site.SignedIn("admin", "admin"), u As String = "o" & Uniq()
         Dim a As String = NewId(Org(b, "addunit", "pid", "0", "name", "M" & u))
         Org(b, "addunit", "pid", a, "name", "N" & u)
         Dim p As String = NewId(Org(b, "adduser", "pid", a, "name", "P" & u))
         b.GetPage("usersAdm.aspx?IsUnit=false&id=" & p)
-        b.PostBack(LinkTarget(b, "编辑"), "")
-        b.PostBack(LinkTarget(b, "更新"), "", Field(b, "tb2"), "123")
+        b.PostBack(LinkTarget(b.Html, "编辑<"), "")
+        b.PostBack(LinkTarget(b.Html, "更新<"), "", Field(b, "tb2"), "123")
         Assert.Contains("手机号码输入无效！", b.Html)
-        b.PostBack(LinkTarget(b, "更新"), "", Field(b, "Checkbox2"), "on", Field(b, "Checkbox4"), "on", Field(b, "Dropdownlist5"), "高",
+        b.PostBack(LinkTarget(b.Html, "更新<"), "", Field(b, "Checkbox2"), "on", Field(b, "Checkbox4"), "on", Field(b, "Dropdownlist5"), "高",
                    Field(b, "Textbox1"), "N" & u, Field(b, "tb2"), "13800138000", Field(b, "tb3"), "p" & u & "@example.com")
-        Assert.Equal("", LinkTarget(b, "更新"))
+        Assert.Equal("", LinkTarget(b.Html, "更新<"))
         Assert.Contains(">N" & u & "<", b.Html)
         Assert.Contains("13800138000", b.Html)
         Assert.Contains("p" & u & "@example.com", b.Html)
@@ -166,41 +152,41 @@ Public Class OrgTests
 
     <Fact>
     Public Sub UsersAdmKeepsTheCurrentUsersAdminRight()
-        Dim b As Browser = SignedIn("admin", "admin")
+        Dim b As Browser = site.SignedIn("admin", "admin")
         b.GetPage("usersAdm.aspx?IsUnit=false&id=1")
-        b.PostBack(LinkTarget(b, "编辑"), "")
+        b.PostBack(LinkTarget(b.Html, "编辑<"), "")
         b.Html = b.Html.Replace("checked=""checked""", "")
-        b.PostBack(LinkTarget(b, "更新"), "")
+        b.PostBack(LinkTarget(b.Html, "更新<"), "")
         Assert.Contains("禁止取消当前用户的系统管理权限！", b.Html)
-        Assert.Contains("index.aspx", SignedIn("admin", "admin").Url)
+        Assert.Contains("index.aspx", site.SignedIn("admin", "admin").Url)
         Assert.DoesNotContain("该页面要求", b.GetPage("usersAdm.aspx?IsUnit=false&id=1"))
     End Sub
 
     <Fact>
     Public Sub UsersAdmResetsPasswordsAndDisablesSignIn()
-        Dim b As Browser = SignedIn("admin", "admin"), name As String = "Q" & Uniq()
+        Dim b As Browser = site.SignedIn("admin", "admin"), name As String = "Qo" & Uniq()
         Dim p As String = NewId(Org(b, "adduser", "pid", "0", "name", name))
-        Dim q As Browser = SignedIn(name, "123456")
+        Dim q As Browser = site.SignedIn(name, "123456")
         q.GetPage("PwdReset.aspx")
         q.PostBack("", "", "tbOldpass", "123456", "tbNewpass", "abcd1234", "tbRetype", "abcd1234", "btnSubmit", "修改密码")
-        Assert.Contains("密码错误", SignedIn(name, "123456").Html)
+        Assert.Contains("密码错误", site.SignedIn(name, "123456").Html)
 
         b.GetPage("usersAdm.aspx?IsUnit=false&id=" & p)
         b.PostBack("", "", Field(b, "ibPwdReset") & ".x", "3", Field(b, "ibPwdReset") & ".y", "3")
         Assert.Contains("的密码重置为初始密码", b.Html)
-        Assert.Contains("index.aspx", SignedIn(name, "123456").Url)
+        Assert.Contains("index.aspx", site.SignedIn(name, "123456").Url)
 
         b.PostBack("", "", Field(b, "ibSwitch") & ".x", "3", Field(b, "ibSwitch") & ".y", "3")
         Assert.Contains("images/enable.gif", b.Html)
-        Assert.Contains("该用户已被禁用", SignedIn(name, "123456").Html)
+        Assert.Contains("该用户已被禁用", site.SignedIn(name, "123456").Html)
         b.PostBack("", "", Field(b, "ibSwitch") & ".x", "3", Field(b, "ibSwitch") & ".y", "3")
-        Assert.Contains("index.aspx", SignedIn(name, "123456").Url)
+        Assert.Contains("index.aspx", site.SignedIn(name, "123456").Url)
         Drop(b, p)
     End Sub
 
     <Fact>
     Public Sub OrgadminShowsToolbarFramesAndSignsOut()
-        Dim b As Browser = SignedIn("admin", "admin")
+        Dim b As Browser = site.SignedIn("admin", "admin")
         b.GetPage("orgadmin.aspx")
         Assert.Contains("src=""orgTree.aspx""", b.Html)
         Assert.Contains("mframe"" src=""board.aspx?listUrl=unit.aspx""", b.Html)
@@ -213,9 +199,9 @@ Public Class OrgTests
 
     <Fact>
     Public Sub OnlySystemAdministratorsReachTheOrganisationPages()
-        Dim name As String = "V" & Uniq()
-        Dim a As Browser = SignedIn("admin", "admin"), id As String = NewId(Org(a, "adduser", "pid", "0", "name", name))
-        Dim b As Browser = SignedIn(name, "123456")
+        Dim name As String = "Vo" & Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), id As String = NewId(Org(a, "adduser", "pid", "0", "name", name))
+        Dim b As Browser = site.SignedIn(name, "123456")
         Assert.Contains("该页面要求具有系统管理权限！", b.GetPage("orgadmin.aspx"))
         Assert.Contains("该页面要求具有数据维护权限!", b.GetPage("orgTree.aspx"))
         Assert.Contains("该页面要求具有系统管理权限!", b.GetPage("unit.aspx"))

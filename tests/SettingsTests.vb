@@ -1,5 +1,4 @@
 Imports System.Text.RegularExpressions
-Imports Mono.Data.Sqlite
 
 ' System settings, registration, e-mail and SMS: admin.aspx, agent.aspx, mail.aspx, msms.aspx, with the
 ' local SMTP server and the SMS platform stand-in (state in App_Data/sms-platforms.txt).
@@ -11,40 +10,8 @@ Public Class SettingsTests
         Me.site = site
     End Sub
 
-    Private Shared Function Uniq() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
-    Private Function SignedIn(name As String, pass As String) As Browser
-        Dim b As New Browser(site)
-        b.SignIn(name, pass)
-        Return b
-    End Function
-
-    ' The administrator's own phone and mail (personal.aspx), which the pickers list.
-    Private Shared Sub Personal(a As Browser, phone As String, mail As String)
-        a.GetPage("personal.aspx")
-        a.PostBack("", "", "btnSave", "x", "tbPhone", phone, "tbMail", mail)
-    End Sub
-
-    Private Function Sql(text As String, ParamArray args() As Object) As Object
-        Using c As New SqliteConnection("Data Source=" & Path.Combine(site.SiteDir, "App_Data/oa.mdb") & ";Default Timeout=10")
-            c.Open()
-            Using cmd As New SqliteCommand(text, c)
-                For i As Integer = 0 To args.Length - 1
-                    cmd.Parameters.AddWithValue("@p" & i, args(i))
-                Next
-                Return cmd.ExecuteScalar()
-            End Using
-        End Using
-    End Function
-
     Private Function Setting(key As String) As String
-        Return Convert.ToString(Sql("select val from setting where keyword = @p0", key))
-    End Function
-
-    Private Shared Function Alerts(b As Browser) As String
-        Return String.Join("|", Regex.Matches(b.Html, "alert\(""([^""]*)""\)").Cast(Of Match).Select(Function(m) m.Groups(1).Value))
+        Return Convert.ToString(site.Sql("select val from setting where keyword = @p0", key))
     End Function
 
     ' What the form would post for a field (Nothing for an unchecked box).
@@ -52,16 +19,11 @@ Public Class SettingsTests
         Return b.FormFields().Where(Function(f) f.Key = name).Select(Function(f) f.Value).FirstOrDefault()
     End Function
 
-    ' Clears every check box, so that a postback sends only those it names.
-    Private Shared Sub Uncheck(b As Browser)
-        b.Html = Regex.Replace(b.Html, "\schecked=""checked""", "")
-    End Sub
-
     ' Back to a fresh site's SMS state: the rows are written, and a rename in editorg.aspx (which
     ' reloads the settings) brings them into the cache.
     Private Sub FreshSms(a As Browser)
-        Sql("update setting set val = iif(keyword = 'enSms', 'False', '') where keyword in ('enSms', 'smsUserID', 'smsPwd')")
-        a.GetPage("editorg.aspx?action=rename&IsUnit=false&itemid=" & Sql("select ID from users where name = 'admin'") & "&newname=admin")
+        site.Sql("update setting set val = iif(keyword = 'enSms', 'False', '') where keyword in ('enSms', 'smsUserID', 'smsPwd')")
+        a.GetPage("editorg.aspx?action=rename&IsUnit=false&itemid=" & site.Sql("select ID from users where name = 'admin'") & "&newname=admin")
     End Sub
 
     Private Function StateLines() As String()
@@ -93,7 +55,7 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub GeneralSettingsAreSavedTogetherAndShownAgain()
-        Dim a As Browser = SignedIn("admin", "admin"), u As String = Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), u As String = Uniq()
         a.GetPage("admin.aspx")
         Dim orig() As String = a.FormFields().Where(Function(f) Not f.Key.StartsWith("__")).SelectMany(Function(f) {f.Key, f.Value}).ToArray()
         Try
@@ -128,7 +90,7 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub RegistrationPanelShowsTheMachineCodeAndRefusesAWrongCode()
-        Dim a As Browser = SignedIn("admin", "admin")
+        Dim a As Browser = site.SignedIn("admin", "admin")
         a.GetPage("admin.aspx")
         Assert.Matches("^[0-9A-F]{4}(-[0-9A-F]{4}){4}$", Field(a, "tbMcode"))
         Assert.DoesNotContain("本软件已注册。", a.Html)
@@ -139,7 +101,7 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub MailSettingsAreCheckedSavedAndATestMailReachesTheSmtpServer()
-        Dim a As Browser = SignedIn("admin", "admin"), from As String = "oa" & Uniq() & "@example.com"
+        Dim a As Browser = site.SignedIn("admin", "admin"), from As String = "oa" & Uniq() & "@example.com"
         SaveMail(a, "oa@example")
         Assert.Equal("设置错误：发件邮箱地址输入无效！", Alerts(a))
         SaveMail(a, from, "tbSmtpPort", "25x")
@@ -157,11 +119,11 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub MailPageSendsToTypedAndPickedAddresses()
-        Dim a As Browser = SignedIn("admin", "admin"), u As String = Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), u As String = Uniq()
         Dim mine As String = "a" & u & "@example.com", contact As String = "c" & u & "@example.com"
         SaveMail(a, "oa@example.com")
-        Sql("insert into contact (name, email, UserID, pub) values (@p0, @p1, (select ID from users where name = 'admin'), 0)", "联系人" & u, contact)
-        Personal(a, "", mine)
+        site.Sql("insert into contact (name, email, UserID, pub) values (@p0, @p1, (select ID from users where name = 'admin'), 0)", "联系人" & u, contact)
+        a.Personal("", mine)
         Try
             a.GetPage("mail.aspx")
             Assert.Contains("value=""" & mine & """", a.Html)
@@ -171,13 +133,13 @@ Public Class SettingsTests
             Dim mail As String = site.Mails().First(Function(m) m.Contains("t" & u & "@example.com"))
             Assert.All({mine, contact}, Sub(addr) Assert.Contains(addr, mail))
         Finally
-            Personal(a, "", "")
+            a.Personal("", "")
         End Try
     End Sub
 
     <Fact>
     Public Sub AgentShowsEachPlatformsAccountFromTheStandIn()
-        Dim a As Browser = SignedIn("admin", "admin")
+        Dim a As Browser = site.SignedIn("admin", "admin")
         Assert.Contains("<li>账户余额：" & CStr(Balance("A") / 10000.0R) & "元</li>", a.GetPage("agent.aspx?plat=A&uid=testA&pwd=passA"))
         Assert.Contains("<li>剩余短信条数：" & Balance("B") & "</li>", a.GetPage("agent.aspx?plat=B&uid=testB&pwd=passB"))
         Assert.Contains("<li>短信余额：" & Balance("C") & "条</li>", a.GetPage("agent.aspx?plat=C&uid=testC&pwd=passC"))
@@ -190,7 +152,7 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub SmsPageSaysWhyItCannotSendAndSmsSettingsAreSaved()
-        Dim a As Browser = SignedIn("admin", "admin")
+        Dim a As Browser = site.SignedIn("admin", "admin")
         FreshSms(a)
         Try
             Assert.Contains("管理员禁止了短信功能！", a.GetPage("msms.aspx"))
@@ -204,10 +166,10 @@ Public Class SettingsTests
             Dim shown = {"cbEnSms", "dplSmsType", "tbUserID", "tbPass", "cbTaskNotify", "cbFinish", "cbEdit"}
             Assert.Equal({"on", "C", "testC", "passC", Nothing, "on", Nothing}, shown.Select(Function(n) Field(a, n)).ToArray())
             Assert.Contains("name=""btnSend""", a.GetPage("msms.aspx"))
-            Sql("update users set allowSendSms = 0 where name = 'admin'")
-            Assert.Contains("您没有发送短信的权限！", SignedIn("admin", "admin").GetPage("msms.aspx"))
+            site.Sql("update users set allowSendSms = 0 where name = 'admin'")
+            Assert.Contains("您没有发送短信的权限！", site.SignedIn("admin", "admin").GetPage("msms.aspx"))
         Finally
-            Sql("update users set allowSendSms = 1 where name = 'admin'")
+            site.Sql("update users set allowSendSms = 1 where name = 'admin'")
             SmsOff(a)
         End Try
         Assert.Equal({"False", "testC"}, {Setting("enSms"), Setting("smsUserID")})
@@ -215,10 +177,10 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub MsmsSendsThroughEachPlatformAndTheBalanceDrops()
-        Dim a As Browser = SignedIn("admin", "admin"), u As String = Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), u As String = Uniq()
         Dim mine As String = "136" & (New Random).Next(10000000, 99999999)
-        Sql("insert into contact (name, tel, UserID, pub) values (@p0, '13700000001', (select ID from users where name = 'admin'), 0)", "联系人" & u)
-        Personal(a, mine, "")
+        site.Sql("insert into contact (name, tel, UserID, pub) values (@p0, '13700000001', (select ID from users where name = 'admin'), 0)", "联系人" & u)
+        a.Personal(mine, "")
         Try
             For Each p As String In {"A", "B", "C"}
                 SaveSms(a, p, "pass" & p)
@@ -241,13 +203,13 @@ Public Class SettingsTests
             Assert.Contains("短信发送失败：用户名或密码错误", a.Html)
         Finally
             SmsOff(a)
-            Personal(a, "", "")
+            a.Personal("", "")
         End Try
     End Sub
 
     <Fact>
     Public Sub SmsLogIsDownloadedAndDeleted()
-        Dim a As Browser = SignedIn("admin", "admin"), u As String = Uniq()
+        Dim a As Browser = site.SignedIn("admin", "admin"), u As String = Uniq()
         Try
             SaveSms(a, "B", "passB")
             a.GetPage("msms.aspx")

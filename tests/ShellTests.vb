@@ -1,6 +1,5 @@
 Imports System.Net
 Imports System.Text.RegularExpressions
-Imports Mono.Data.Sqlite
 
 ' Sign-in and the shell: login.aspx, index.aspx, board.aspx, home.aspx, callback.aspx, PwdReset.aspx,
 ' personal.aspx, rereg.aspx, OA_help.aspx, notify.aspx, download.aspx, img.aspx.
@@ -13,51 +12,20 @@ Public Class ShellTests
         Me.site = site
     End Sub
 
-    Private Shared Function Uniq() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
-    Private Function SignedIn(name As String, pass As String) As Browser
-        Dim b As New Browser(site)
-        b.SignIn(name, pass)
-        Return b
-    End Function
-
     ' The one user of this area (not a system administrator, initial password 123456), added once.
     Private Function User() As Browser
         If userName Is Nothing Then
             Dim name As String = "sh" & Uniq()
-            Dim r As String = SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=" & name)
+            Dim r As String = site.SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=" & name)
             userId = r.Split("_"c)(1)
             userName = name
         End If
-        Return SignedIn(userName, "123456")
+        Return site.SignedIn(userName, "123456")
     End Function
-
-    ' Rows the jobs read, written straight into the site's database.
-    Private Function Sql(text As String, ParamArray args() As Object) As Object
-        Using c As New SqliteConnection("Data Source=" & Path.Combine(site.SiteDir, "App_Data/oa.mdb") & ";Default Timeout=10")
-            c.Open()
-            Using cmd As New SqliteCommand(text, c)
-                For i As Integer = 0 To args.Length - 1
-                    cmd.Parameters.AddWithValue("@p" & i, args(i))
-                Next
-                Return cmd.ExecuteScalar()
-            End Using
-        End Using
-    End Function
-
-    Private Shared Function Alerts(b As Browser) As String
-        Return String.Join("|", Regex.Matches(b.Html, "alert\(""([^""]*)""\)").Cast(Of Match).Select(Function(m) m.Groups(1).Value))
-    End Function
-
-    Private Shared Sub Login(b As Browser, name As String, pass As String)
-        b.PostBack("", "", "tbName", name, "tbPass", pass, "btnSubmit.x", "5", "btnSubmit.y", "5")
-    End Sub
 
     <Fact>
     Public Sub SignInOpensTheShellAndSignOutEndsIt()
-        Dim b As Browser = SignedIn("admin", "admin")
+        Dim b As Browser = site.SignedIn("admin", "admin")
         Assert.EndsWith("/index.aspx", b.Url)
         Assert.Contains("<img src='images/user.jpg' style='margin-right:2px' />admin</span>", b.Html)
         Assert.Contains("src=""board.aspx?listUrl=home.aspx""", b.Html)
@@ -72,26 +40,26 @@ Public Class ShellTests
         User()
         Dim b As New Browser(site)
         b.GetPage("login.aspx")
-        Login(b, userName, "bad")
+        b.Login(userName, "bad")
         Assert.Equal("密码错误！", Alerts(b))
-        Login(b, "nobody" & Uniq(), "123456")
+        b.Login("nobody" & Uniq(), "123456")
         Assert.Equal("该用户不存在!", Alerts(b))
-        Sql("update users set active = 0 where ID = @p0", userId)
+        site.Sql("update users set active = 0 where ID = @p0", userId)
         Try
-            Login(b, userName, "123456")
+            b.Login(userName, "123456")
             Assert.Equal("该用户已被禁用!", Alerts(b))
             Assert.EndsWith("/login.aspx", b.Url)
         Finally
-            Sql("update users set active = 1 where ID = @p0", userId)
+            site.Sql("update users set active = 1 where ID = @p0", userId)
         End Try
     End Sub
 
     <Fact>
     Public Sub SelectNameModeSignsInTheChosenUser()
         User()
-        Sql("update setting set val = 'selectName' where keyword = 'loginMode'")
+        site.Sql("update setting set val = 'selectName' where keyword = 'loginMode'")
         Try
-            SignedIn("admin", "admin") ' a sign-in reloads the settings
+            site.SignedIn("admin", "admin") ' a sign-in reloads the settings
             Dim b As New Browser(site)
             b.GetPage("login.aspx")
             Assert.DoesNotContain("name=""tbName""", b.Html)
@@ -99,7 +67,7 @@ Public Class ShellTests
             b.PostBack("", "", "dplName", userName, "tbPass", "123456", "btnSubmit.x", "5", "btnSubmit.y", "5")
             Assert.Contains("/>" & userName & "</span>", b.Html)
         Finally
-            Sql("update setting set val = 'inputName' where keyword = 'loginMode'")
+            site.Sql("update setting set val = 'inputName' where keyword = 'loginMode'")
             Dim b As New Browser(site)
             b.GetPage("login.aspx")
             b.PostBack("", "", "dplName", "admin", "tbPass", "admin", "btnSubmit.x", "5", "btnSubmit.y", "5")
@@ -114,9 +82,9 @@ Public Class ShellTests
         Assert.Contains("不允许直接访问该页面！", b.Html)
         Dim added As New List(Of String)
         Try
-            Do While CInt(Sql("select count(*) from users")) <= 10
+            Do While CInt(site.Sql("select count(*) from users")) <= 10
                 Dim name As String = "lim" & Uniq()
-                Sql("insert into users (name, pass) values (@p0, 'x')", name)
+                site.Sql("insert into users (name, pass) values (@p0, 'x')", name)
                 added.Add(name)
             Loop
             b.GetPage("login.aspx")
@@ -126,7 +94,7 @@ Public Class ShellTests
             Assert.StartsWith("注册码不正确!", Alerts(b))
         Finally
             For Each n As String In added
-                Sql("delete from users where name = @p0", n)
+                site.Sql("delete from users where name = @p0", n)
             Next
         End Try
         b.GetPage("login.aspx")
@@ -137,15 +105,15 @@ Public Class ShellTests
     Public Sub ShellBoxesShowTheUsersTasksMessagesAndCalendar()
         User()
         Dim key As String = Uniq()
-        Sql("insert into wf (MakerID, Users, subject, startTime, endTime) values (1, @p0, @p1, datetime('now','localtime','-2 days'), datetime('now','localtime','-1 days'))", "|" & userId & "|", "任务" & key)
-        Sql("insert into sms (FromID, Users, subject, content) values (1, @p0, @p1, 'x')", "|" & userId & "|", "消息" & key)
-        Sql("insert into calendar (UserID, subject, startTime) values (@p0, @p1, datetime('now','localtime','+2 days'))", userId, "日程" & key)
+        site.Sql("insert into wf (MakerID, Users, subject, startTime, endTime) values (1, @p0, @p1, datetime('now','localtime','-2 days'), datetime('now','localtime','-1 days'))", "|" & userId & "|", "任务" & key)
+        site.Sql("insert into sms (FromID, Users, subject, content) values (1, @p0, @p1, 'x')", "|" & userId & "|", "消息" & key)
+        site.Sql("insert into calendar (UserID, subject, startTime) values (@p0, @p1, datetime('now','localtime','+2 days'))", userId, "日程" & key)
         Dim b As Browser = User()
         Assert.Matches("color:#CC3333"">任务" & key & "<", b.Html)
         Assert.Matches("msgdetail.aspx\?smsid=\d+&yet=false'\)"">【admin】消息" & key & "<", b.Html)
         Assert.Matches("color:blue"">日程" & key & "<", b.Html)
         Assert.Contains("style=""visibility:hidden;""><a href=""board.aspx?listUrl=taskList.aspx""", b.Html)
-        Sql("insert into sms (FromID, Users, subject, content) values (1, @p0, @p1, 'x')", "|" & userId & "|", "回调" & key)
+        site.Sql("insert into sms (FromID, Users, subject, content) values (1, @p0, @p1, 'x')", "|" & userId & "|", "回调" & key)
         b.GetPage("callback.aspx")
         Assert.Contains("】回调" & key & "<", b.Html)
         Assert.Contains("】消息" & key & "<", b.Html)
@@ -153,7 +121,7 @@ Public Class ShellTests
 
     <Fact>
     Public Sub AdminSectionsAreHiddenFromOtherUsers()
-        Dim admin As String = SignedIn("admin", "admin").Html, other As String = User().Html
+        Dim admin As String = site.SignedIn("admin", "admin").Html, other As String = User().Html
         Dim has As Func(Of String, String, Boolean) = Function(h, id) h.Contains("&#39;" & id & "&#39;)")
         Dim seps As Func(Of String, Integer) = Function(h) Regex.Matches(h, "class=""sep""").Count
         Assert.True(has(admin, "btn6") And has(admin, "btn7") And seps(admin) = 3)
@@ -163,7 +131,7 @@ Public Class ShellTests
 
     <Fact>
     Public Sub BtnidxPicksTheStartingSectionAndBoardShowsIt()
-        Dim b As Browser = SignedIn("admin", "admin")
+        Dim b As Browser = site.SignedIn("admin", "admin")
         b.GetPage("index.aspx?btnidx=2")
         Assert.Contains("src=""board.aspx?listUrl=taskList.aspx""", b.Html)
         b.GetPage("index.aspx?btnidx=9")
@@ -175,13 +143,13 @@ Public Class ShellTests
 
     <Fact>
     Public Sub QuickLinksComeFromTheLinksSetting()
-        Sql("update setting set val = 'http://a.example/|甲;;http://b.example/;http://c.example/|丙;http://d.example/' where keyword = 'links'")
+        site.Sql("update setting set val = 'http://a.example/|甲;;http://b.example/;http://c.example/|丙;http://d.example/' where keyword = 'links'")
         Dim html As String
         Try
-            html = SignedIn("admin", "admin").Html
+            html = site.SignedIn("admin", "admin").Html
         Finally
-            Sql("update setting set val = '' where keyword = 'links'")
-            SignedIn("admin", "admin")
+            site.Sql("update setting set val = '' where keyword = 'links'")
+            site.SignedIn("admin", "admin")
         End Try
         Assert.Contains("<div id=""links"">·<a href='http://a.example/' target='_blank'>甲</a><br />·<a href='http://b.example/' target='_blank'>http://b.example/</a><br />·<a href='http://c.example/' target='_blank'>丙</a></div>", html)
     End Sub
@@ -190,15 +158,15 @@ Public Class ShellTests
     Public Sub HomeShowsTheNewestReadableInfoPerType()
         User()
         Dim key As String = Uniq()
-        Sql("insert into docs (title, authorID, authorName, secLev, infoType, readers) values (@p0, 1, 'admin', '低', '公告', '')", "公开" & key)
-        Sql("insert into docs (title, authorID, authorName, secLev, infoType, readers) values (@p0, 1, 'admin', '高', '公告', '')", "机密" & key)
-        Sql("insert into docs (title, authorID, authorName, secLev, infoType, readers) values (@p0, 1, 'admin', '低', '公告', '|1|')", "指定" & key)
+        site.Sql("insert into docs (title, authorID, authorName, secLev, infoType, readers) values (@p0, 1, 'admin', '低', '公告', '')", "公开" & key)
+        site.Sql("insert into docs (title, authorID, authorName, secLev, infoType, readers) values (@p0, 1, 'admin', '高', '公告', '')", "机密" & key)
+        site.Sql("insert into docs (title, authorID, authorName, secLev, infoType, readers) values (@p0, 1, 'admin', '低', '公告', '|1|')", "指定" & key)
         Dim html As String = User().GetPage("home.aspx")
         Assert.Contains("<span class='dot'>☉</span>公告</td>", html)
         Assert.Matches("【admin】<a href=""javascript:parent.detail\('InfoDetail.aspx\?id=\d+'\)"">公开" & key & "</a> \(0/0\)", html)
         Assert.DoesNotContain("机密" & key, html)
         Assert.DoesNotContain("指定" & key, html)
-        html = SignedIn("admin", "admin").GetPage("home.aspx")
+        html = site.SignedIn("admin", "admin").GetPage("home.aspx")
         Assert.Contains("机密" & key, html)
         Assert.Contains("指定" & key, html)
     End Sub
@@ -211,7 +179,7 @@ Public Class ShellTests
         Assert.Equal("密码错误！只有在输入了正确的原始密码之后才能修改密码！", Alerts(b))
         b.PostBack("", "", "tbOldpass", "123456", "tbNewpass", "654321", "tbRetype", "654321", "btnSubmit", "修改密码")
         Assert.Contains("密码修改成功!", b.Html)
-        b = SignedIn(userName, "654321")
+        b = site.SignedIn(userName, "654321")
         Assert.EndsWith("/index.aspx", b.Url)
         b.GetPage("PwdReset.aspx")
         b.PostBack("", "", "tbOldpass", "654321", "tbNewpass", "123456", "tbRetype", "123456", "btnSubmit", "修改密码")
@@ -229,7 +197,7 @@ Public Class ShellTests
         Assert.Equal("邮箱地址输入无效！", Alerts(b))
         b.PostBack("", "", "tbPhone", "13800138000", "tbMail", "sh@example.com", "btnSave", "保存")
         Assert.Contains("parent.$.fn.colorbox.close()", b.Html)
-        Assert.Equal("13800138000|sh@example.com", CStr(Sql("select mobilePhone || '|' || Mail from users where ID = @p0", userId)))
+        Assert.Equal("13800138000|sh@example.com", CStr(site.Sql("select mobilePhone || '|' || Mail from users where ID = @p0", userId)))
         b.GetPage("personal.aspx")
         Assert.Contains("value=""sh@example.com""", b.Html)
     End Sub

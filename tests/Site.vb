@@ -1,6 +1,7 @@
 Imports System.Diagnostics
 Imports System.Net
 Imports System.Text.RegularExpressions
+Imports Mono.Data.Sqlite
 
 ''' <summary>Starts the site as start.sh does, on its own port, from a copy of web/ with a fresh database.</summary>
 Public Class SiteFixture
@@ -54,6 +55,25 @@ Public Class SiteFixture
         Dim d As String = Path.Combine(SiteDir, "App_Data/maildir/new")
         If Not Directory.Exists(d) Then Return New String() {}
         Return Directory.GetFiles(d).OrderBy(Function(f) File.GetLastWriteTime(f)).Select(Function(f) File.ReadAllText(f)).ToArray()
+    End Function
+
+    Public Function SignedIn(name As String, pass As String) As Browser
+        Dim b As New Browser(Me)
+        b.SignIn(name, pass)
+        Return b
+    End Function
+
+    ''' <summary>Runs SQL (values as @p0, @p1...) on the site's database; returns the first value.</summary>
+    Public Function Sql(text As String, ParamArray args() As Object) As Object
+        Using c As New SqliteConnection("Data Source=" & Path.Combine(SiteDir, "App_Data/oa.mdb") & ";Default Timeout=10")
+            c.Open()
+            Using cmd As New SqliteCommand(text, c)
+                For i As Integer = 0 To args.Length - 1
+                    cmd.Parameters.AddWithValue("@p" & i, args(i))
+                Next
+                Return cmd.ExecuteScalar()
+            End Using
+        End Using
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -156,6 +176,68 @@ Public Class Browser
     ''' <summary>Signs in through login.aspx as a user types name and password.</summary>
     Public Function SignIn(name As String, pass As String) As String
         GetPage("login.aspx")
+        Return Login(name, pass)
+    End Function
+
+    ''' <summary>Saves the user's own phone and mail (personal.aspx).</summary>
+    Public Sub Personal(phone As String, mail As String)
+        GetPage("personal.aspx")
+        PostBack("", "", "btnSave", "x", "tbPhone", phone, "tbMail", mail)
+    End Sub
+
+    ''' <summary>Posts the login form the browser shows.</summary>
+    Public Function Login(name As String, pass As String) As String
         Return PostBack("", "", "tbName", name, "tbPass", pass, "btnSubmit.x", "5", "btnSubmit.y", "5")
     End Function
+
+    ''' <summary>Posts the current form as a browser does when btnUpload is clicked with a file chosen.</summary>
+    Public Sub Upload(fileName As String, data As Byte())
+        Dim boundary As String = "----" & Uniq(), sb As New Text.StringBuilder
+        For Each f As KeyValuePair(Of String, String) In FormFields()
+            sb.AppendFormat("--{0}" & vbCrLf & "Content-Disposition: form-data; name=""{1}""" & vbCrLf & vbCrLf & "{2}" & vbCrLf, boundary, f.Key, f.Value)
+        Next
+        sb.AppendFormat("--{0}" & vbCrLf & "Content-Disposition: form-data; name=""btnUpload.x""" & vbCrLf & vbCrLf & "3" & vbCrLf, boundary)
+        sb.AppendFormat("--{0}" & vbCrLf & "Content-Disposition: form-data; name=""btnUpload.y""" & vbCrLf & vbCrLf & "3" & vbCrLf, boundary)
+        sb.AppendFormat("--{0}" & vbCrLf & "Content-Disposition: form-data; name=""UploadFile""; filename=""{1}""" & vbCrLf & "Content-Type: application/octet-stream" & vbCrLf & vbCrLf, boundary, fileName)
+        Dim body As New List(Of Byte)(Text.Encoding.UTF8.GetBytes(sb.ToString()))
+        body.AddRange(data)
+        body.AddRange(Text.Encoding.UTF8.GetBytes(vbCrLf & "--" & boundary & "--" & vbCrLf))
+        Dim req As HttpWebRequest = CType(WebRequest.Create(Url), HttpWebRequest)
+        req.CookieContainer = Cookies : req.Proxy = Nothing : req.Method = "POST"
+        req.ContentType = "multipart/form-data; boundary=" & boundary
+        Using s As Stream = req.GetRequestStream() : s.Write(body.ToArray(), 0, body.Count) : End Using
+        Using resp As HttpWebResponse = CType(req.GetResponse(), HttpWebResponse), r As New StreamReader(resp.GetResponseStream())
+            Html = r.ReadToEnd()
+        End Using
+    End Sub
 End Class
+
+''' <summary>Helpers the test classes share.</summary>
+Public Module Helpers
+    Public Function Uniq() As String
+        Return Guid.NewGuid().ToString("N").Substring(0, 8)
+    End Function
+
+    Public Function Alerts(b As Browser) As String
+        Return String.Join("|", Regex.Matches(b.Html, "alert\(""([^""]*)""\)").Cast(Of Match).Select(Function(m) m.Groups(1).Value))
+    End Function
+
+    ' The postback target of the link whose markup starts with text (end it with "<" for the whole text).
+    Public Function LinkTarget(html As String, text As String) As String
+        Return Regex.Match(html, "__doPostBack\((?:'|&#39;)([^'&]*)(?:'|&#39;),(?:'|&#39;){2}\)"">" & text).Groups(1).Value
+    End Function
+
+    Public Sub Tab(b As Browser, index As Integer)
+        b.PostBack("mytab", "", "mytab", CStr(index))
+    End Sub
+
+    ' Clears every check box, so that a postback sends only those it names.
+    Public Sub Uncheck(b As Browser)
+        b.Html = Regex.Replace(b.Html, "\schecked=""checked""", "")
+    End Sub
+
+    ' Searches the list the browser shows for key in the given field.
+    Public Sub Find(b As Browser, field As String, key As String)
+        b.PostBack("", "", "dplFileds", field, "tbKeyWord", key, "ibFind.x", "1", "ibFind.y", "1")
+    End Sub
+End Module

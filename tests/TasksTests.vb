@@ -1,5 +1,4 @@
 Imports System.Text.RegularExpressions
-Imports Mono.Data.Sqlite
 
 ' Tasks: taskList.aspx, maketask.aspx with the tree.aspx picker, taskDetail.aspx, talk.ascx,
 ' ListOthersTasks.aspx, othersTaskDetail.aspx and taskAdm.aspx.
@@ -11,16 +10,6 @@ Public Class TasksTests
         Me.site = site
     End Sub
 
-    Private Shared Function Uniq() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
-    Private Function SignedIn(name As String, pass As String) As Browser
-        Dim b As New Browser(site)
-        b.SignIn(name, pass)
-        Return b
-    End Function
-
     ' This area's two users in the company unit (initial password 123456, phone and mail saved in
     ' personal.aspx), added once through the organisation endpoint: the unregistered copy allows few users.
     Private Shared names As String(), phones As String()
@@ -29,35 +18,22 @@ Public Class TasksTests
         If names Is Nothing Then
             Dim n() As String = {"tk" & Uniq(), "tk" & Uniq()}, ph(1) As String
             For i As Integer = 0 To 1
-                SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=" & n(i))
-                Dim u As Browser = SignedIn(n(i), "123456")
-                u.GetPage("personal.aspx")
+                site.SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=" & n(i))
+                Dim u As Browser = site.SignedIn(n(i), "123456")
                 ph(i) = "139" & (New Random).Next(10000000, 99999999)
-                u.PostBack("", "", "btnSave", "x", "tbPhone", ph(i), "tbMail", n(i) & "@example.com")
+                u.Personal(ph(i), n(i) & "@example.com")
             Next
             names = n : phones = ph
         End If
         Return names
     End Function
 
-    Private Function Sql(text As String, ParamArray args() As Object) As Object
-        Using c As New SqliteConnection("Data Source=" & Path.Combine(site.SiteDir, "App_Data/oa.mdb") & ";Default Timeout=10")
-            c.Open()
-            Using cmd As New SqliteCommand(text, c)
-                For i As Integer = 0 To args.Length - 1
-                    cmd.Parameters.AddWithValue("@p" & i, args(i))
-                Next
-                Return cmd.ExecuteScalar()
-            End Using
-        End Using
-    End Function
-
     Private Function TaskId(subject As String) As Long
-        Return CLng(Sql("select max(ID) from wf where subject = @p0", subject))
+        Return CLng(site.Sql("select max(ID) from wf where subject = @p0", subject))
     End Function
 
     Private Function UserId(name As String) As Long
-        Return CLng(Sql("select ID from users where name = @p0", name))
+        Return CLng(site.Sql("select ID from users where name = @p0", name))
     End Function
 
     Private Shared Function Stamp(d As DateTime) As String
@@ -85,14 +61,6 @@ Public Class TasksTests
         Return d
     End Function
 
-    Private Shared Sub Tab(b As Browser, index As Integer)
-        b.PostBack("mytab", "", "mytab", CStr(index))
-    End Sub
-
-    Private Shared Function Alerts(b As Browser) As String
-        Return String.Join("|", Regex.Matches(b.Html, "alert\(""([^""]*)""\)").Cast(Of Match).Select(Function(m) m.Groups(1).Value))
-    End Function
-
     ' The task's line in the new-activity list of taskList.aspx ("" when it has none).
     Private Shared Function Notice(b As Browser, id As Long) As String
         b.GetPage("taskList.aspx")
@@ -101,13 +69,13 @@ Public Class TasksTests
 
     <Fact>
     Public Sub TaskForTypedNamesSavesWithoutEndDateAndReachesEachAssignee()
-        Dim p As String = Users()(0), a As Browser = SignedIn("admin", "admin"), subject As String = "新任务" & Uniq()
+        Dim p As String = Users()(0), a As Browser = site.SignedIn("admin", "admin"), subject As String = "新任务" & Uniq()
         a.GetPage("tree.aspx?from=maketask")
         Assert.Contains("value=""User_" & UserId(p) & """", a.Html)
         Dim id As Long = MakeTask(a, subject, "admin，" & p & ",nobody" & subject)
         Assert.Contains("任务已成功提交！但下列用户并不存在或者你无权安排：<br>nobody" & subject, a.Html)
-        Assert.Equal("|1|" & UserId(p) & "|", Sql("select Users from wf where ID = @p0 and endTime is null", id))
-        Dim b As Browser = SignedIn(p, "123456")
+        Assert.Equal("|1|" & UserId(p) & "|", site.Sql("select Users from wf where ID = @p0 and endTime is null", id))
+        Dim b As Browser = site.SignedIn(p, "123456")
         b.GetPage("taskList.aspx")
         Assert.Equal("taskDetail.aspx?id=" & id, Listed(b)(subject))
         a.GetPage("taskList.aspx")
@@ -118,7 +86,7 @@ Public Class TasksTests
 
     <Fact>
     Public Sub TaskFormRefusesBadTimesAndKeepsPrivateTasksToTheMaker()
-        Dim p As String = Users()(0), a As Browser = SignedIn("admin", "admin"), subject As String = "规则" & Uniq()
+        Dim p As String = Users()(0), a As Browser = site.SignedIn("admin", "admin"), subject As String = "规则" & Uniq()
         Submit(a, "tbSubject", subject, "tbUsers", p, "content", "x", "tbStartTime", "2030-05-02 10:00", "tbEndTime", "2030-05-01")
         Assert.Equal("计划完成时间不应早于开始时间!\n", Alerts(a))
         Submit(a, "tbEndTime", "10:00")
@@ -127,13 +95,13 @@ Public Class TasksTests
         Assert.Equal("必须输入开始时间！\n必须输入主题、任务开始时间，以及任务内容!\n", Alerts(a))
         ' A date alone ends at 23:59; a private task goes to its maker only.
         Dim id As Long = MakeTask(a, subject & "私", p, "dplClass", "私事", "tbStartTime", "2030.05.02 10:00", "tbEndTime", "2030-05-03")
-        Assert.Equal("|1|", Sql("select Users from wf where ID = @p0", id))
-        Assert.Equal(#5/3/2030 11:59:00 PM#, CDate(Sql("select endTime from wf where ID = @p0", id)))
+        Assert.Equal("|1|", site.Sql("select Users from wf where ID = @p0", id))
+        Assert.Equal(#5/3/2030 11:59:00 PM#, CDate(site.Sql("select endTime from wf where ID = @p0", id)))
     End Sub
 
     <Fact>
     Public Sub MakerEditsTaskAndAssigneeForwardsIt()
-        Dim p As String = Users()(0), a As Browser = SignedIn("admin", "admin"), subject As String = "编辑" & Uniq()
+        Dim p As String = Users()(0), a As Browser = site.SignedIn("admin", "admin"), subject As String = "编辑" & Uniq()
         Dim id As Long = MakeTask(a, subject, p, "tbEndTime", Stamp(Now.AddDays(3)))
         a.GetPage("taskAdm.aspx?id=" & id)
         a.PostBack("lbEditLink", "")
@@ -141,7 +109,7 @@ Public Class TasksTests
         Assert.Contains("编辑任务：" & subject, a.Html)
         Submit(a, "tbSubject", subject & "改", "tbUsers", "admin," & p)
         Assert.Contains("任务已成功保存！", a.Html)
-        Dim b As Browser = SignedIn(p, "123456")
+        Dim b As Browser = site.SignedIn(p, "123456")
         b.GetPage("taskDetail.aspx?id=" & id)
         Assert.Contains(subject & "改", b.Html)
         Assert.Contains("被编辑过", b.Html)
@@ -149,23 +117,23 @@ Public Class TasksTests
         Assert.EndsWith("maketask.aspx?id=" & id & "&mode=forward", b.Url)
         Submit(b, "tbUsers", "admin")
         Assert.Contains("任务已成功转发！", b.Html)
-        Assert.Equal("|1|", Sql("select Users from wf where subject = @p0 and MakerID = @p1", "Fw:" & subject & "改", UserId(p)))
-        Assert.Equal("|1|" & UserId(p) & "|", Sql("select Users from wf where ID = @p0", id))
+        Assert.Equal("|1|", site.Sql("select Users from wf where subject = @p0 and MakerID = @p1", "Fw:" & subject & "改", UserId(p)))
+        Assert.Equal("|1|" & UserId(p) & "|", site.Sql("select Users from wf where ID = @p0", id))
     End Sub
 
     <Fact>
     Public Sub MyTasksTabsSearchDateFilterAndPaging()
-        Dim p As String = Users()(0), a As Browser = SignedIn("admin", "admin"), key As String = "列表" & Uniq()
+        Dim p As String = Users()(0), a As Browser = site.SignedIn("admin", "admin"), key As String = "列表" & Uniq()
         For i As Integer = 1 To 12
             MakeTask(a, key & " " & i, p)
         Next
         MakeTask(a, key & " 未开始", p, "tbStartTime", Stamp(Now.AddDays(2)))
         MakeTask(a, key & " 超期", p, "tbStartTime", Stamp(Now.AddDays(-3)), "tbEndTime", Stamp(Now.AddDays(-1)))
-        Dim b As Browser = SignedIn(p, "123456")
+        Dim b As Browser = site.SignedIn(p, "123456")
         b.GetPage("taskDetail.aspx?id=" & TaskId(key & " 1"))
         b.PostBack("", "", "btnChgState", "标记为已完成")
         b.GetPage("taskList.aspx")
-        b.PostBack("", "", "dplFileds", "subject", "tbKeyWord", key, "ibFind.x", "1", "ibFind.y", "1")
+        Find(b, "subject", key)
         Dim seen As List(Of String) = Listed(b).Keys.ToList()
         Assert.Equal(10, seen.Count)
         b.PostBack(Regex.Match(b.Html, "__doPostBack\(&#39;(dgMytasks\$[^&]*)&#39;,&#39;&#39;\)"">2<").Groups(1).Value, "")
@@ -176,11 +144,11 @@ Public Class TasksTests
             Assert.Equal({key & " " & t.Substring(2)}, Mine(b, key))
         Next
         Tab(b, 4)
-        b.PostBack("", "", "dplFileds", "subject", "tbKeyWord", key, "ibFind.x", "1", "ibFind.y", "1")
+        Find(b, "subject", key)
         Assert.Equal(10, Listed(b).Count)
-        b.PostBack("", "", "dplFileds", "subject", "tbKeyWord", key & " 超期", "ibFind.x", "1", "ibFind.y", "1")
+        Find(b, "subject", key & " 超期")
         Assert.Equal({key & " 超期"}, Listed(b).Keys.ToArray())
-        b.PostBack("", "", "dplFileds", "MakerID", "tbKeyWord", "nobody" & key, "ibFind.x", "1", "ibFind.y", "1")
+        Find(b, "MakerID", "nobody" & key)
         Assert.Contains("当前分类中没有符合查找条件的任务！", b.Html)
         b.PostBack("", "", "ibRestore.x", "1", "ibRestore.y", "1")
         Assert.Equal(10, Listed(b).Count)
@@ -199,9 +167,9 @@ Public Class TasksTests
 
     <Fact>
     Public Sub AssigneeMarksStateAndMakerGetsNoticeUntilRead()
-        Dim p As String = Users()(0), a As Browser = SignedIn("admin", "admin"), subject As String = "状态" & Uniq()
+        Dim p As String = Users()(0), a As Browser = site.SignedIn("admin", "admin"), subject As String = "状态" & Uniq()
         Dim id As Long = MakeTask(a, subject, "admin," & p)
-        Dim b As Browser = SignedIn(p, "123456")
+        Dim b As Browser = site.SignedIn(p, "123456")
         b.GetPage("taskDetail.aspx?id=" & id)
         Assert.Contains("未到期，未完成", State(b))
         b.PostBack("", "", "btnChgState", "标记为已完成")
@@ -220,7 +188,7 @@ Public Class TasksTests
         Assert.Equal("", Notice(a, id))
         b.GetPage("taskDetail.aspx?id=99999999")
         Assert.Contains("该任务不存在，可能已被删除！", b.Html)
-        Assert.Contains("你无权查看该任务！", SignedIn(Users()(1), "123456").GetPage("taskDetail.aspx?id=" & id))
+        Assert.Contains("你无权查看该任务！", site.SignedIn(Users()(1), "123456").GetPage("taskDetail.aspx?id=" & id))
     End Sub
 
     Private Shared Function State(b As Browser) As String
@@ -230,13 +198,13 @@ Public Class TasksTests
     <Fact>
     Public Sub NoticesGoBySmsAndMailWhenSettingsEnableThem()
         Dim m As String = Users()(0), e As String = Users()(1), u As String = Uniq(), subject As String = "通知" & u
-        Dim a As Browser = SignedIn("admin", "admin")
+        Dim a As Browser = site.SignedIn("admin", "admin")
         SaveNotify(a, "cbTaskNotify", "on", "cbFinish", "on", "mailTaskNotify", "on", "mailFinishNotify", "on")
         Try
-            Dim id As Long = MakeTask(SignedIn(m, "123456"), subject, e, "tbEndTime", Stamp(Now.AddDays(1)))
+            Dim id As Long = MakeTask(site.SignedIn(m, "123456"), subject, e, "tbEndTime", Stamp(Now.AddDays(1)))
             Assert.True(Arrived(Function() Sms(phones(1), "给您发送了任务""" & subject)))
             Assert.True(Arrived(Function() Mailed(e, u)))
-            Dim b As Browser = SignedIn(e, "123456")
+            Dim b As Browser = site.SignedIn(e, "123456")
             b.GetPage("taskDetail.aspx?id=" & id)
             b.PostBack("", "", "btnChgState", "标记为已完成")
             Assert.True(Arrived(Function() Sms(phones(0), "您安排的任务""" & subject & """，" & e)))
@@ -250,9 +218,9 @@ Public Class TasksTests
     ' Saves SMS (platform B, seeded account) and mail (local SMTP server) settings with the given boxes checked.
     Private Sub SaveNotify(a As Browser, ParamArray boxes() As String)
         a.GetPage("admin.aspx")
-        a.Html = a.Html.Replace(" checked=""checked""", "")
+        Uncheck(a)
         a.PostBack("", "", New String() {"btnSmsSet", "x", "cbEnSms", "on", "dplSmsType", "B", "tbUserID", "testB", "tbPass", "passB"}.Concat(boxes).ToArray())
-        a.Html = a.Html.Replace(" checked=""checked""", "")
+        Uncheck(a)
         a.PostBack("", "", New String() {"btnSaveMailSetting", "x", "tbFromEamil", "oa@example.com", "tbDisplayName", "办公室",
                                          "tbSmtpHost", "127.0.0.1", "tbSmtpPort", CStr(site.Port + 2)}.Concat(boxes).ToArray())
     End Sub
@@ -277,9 +245,9 @@ Public Class TasksTests
 
     <Fact>
     Public Sub DiscussionRepliesHiddenFromOthersAndDeletedByRule()
-        Dim p As String = Users()(0), q As String = Users()(1), a As Browser = SignedIn("admin", "admin"), subject As String = "讨论" & Uniq()
+        Dim p As String = Users()(0), q As String = Users()(1), a As Browser = site.SignedIn("admin", "admin"), subject As String = "讨论" & Uniq()
         Dim id As Long = MakeTask(a, subject, p & "," & q)
-        Dim b As Browser = SignedIn(p, "123456")
+        Dim b As Browser = site.SignedIn(p, "123456")
         b.GetPage("taskDetail.aspx?id=" & id)
         b.PostBack("", "", "Talk1$content", "公开" & subject, "Talk1$btnReply", "回复")
         b.PostBack("", "", "Talk1$content", "私下" & subject, "Talk1$cbOnlyForMaker", "on", "Talk1$btnReply", "回复")
@@ -289,7 +257,7 @@ Public Class TasksTests
         Assert.Equal(2, Regex.Matches(a.Html, "name=""[^""]*ibDelReply""").Count)
         Assert.Equal("", Notice(a, id))
         ' enDelReply "13": own replies and, for system administrators, all.
-        Dim c As Browser = SignedIn(q, "123456")
+        Dim c As Browser = site.SignedIn(q, "123456")
         c.GetPage("taskDetail.aspx?id=" & id)
         Assert.Contains("公开" & subject, c.Html)
         Assert.DoesNotContain("私下" & subject, c.Html)
@@ -297,27 +265,27 @@ Public Class TasksTests
         b.GetPage("taskDetail.aspx?id=" & id)
         b.PostBack("", "", "Talk1$rptReplys$ctl01$ibDelReply.x", "3", "Talk1$rptReplys$ctl01$ibDelReply.y", "3")
         Assert.DoesNotContain("私下" & subject, b.Html)
-        Assert.Equal(1L, CLng(Sql("select count(*) from talkAboutTask where TaskID = @p0", id)))
+        Assert.Equal(1L, CLng(site.Sql("select count(*) from talkAboutTask where TaskID = @p0", id)))
     End Sub
 
     <Fact>
     Public Sub BrowsingUserSeesOthersTasksOthersDoNot()
         Dim p As String = Users()(0), subject As String = "他人" & Uniq()
-        Dim b As Browser = SignedIn(p, "123456")
+        Dim b As Browser = site.SignedIn(p, "123456")
         Dim id As Long = MakeTask(b, subject, p)
         MakeTask(b, subject & "私", p, "dplClass", "私事")
         b.GetPage("taskList.aspx")
         Assert.DoesNotContain("btnVOT", b.Html)
         Assert.Contains("没有其他用户可供查看!", b.GetPage("ListOthersTasks.aspx"))
         Assert.Contains("你无权查看该任务！", b.GetPage("othersTaskDetail.aspx?id=" & id & "&masterID=1"))
-        Dim a As Browser = SignedIn("admin", "admin")
+        Dim a As Browser = site.SignedIn("admin", "admin")
         a.GetPage("taskList.aspx")
         a.PostBack("", "", "btnVOT", "查看他人任务")
         Assert.Contains("我的所有下属的任务", a.Html)
         Dim pick As String = Regex.Match(a.Html, "<select name=""([^""]*dplUsers)""").Groups(1).Value
         a.PostBack(pick, "", pick, CStr(UserId(p)))
         Assert.Contains(p & "的任务", a.Html)
-        a.PostBack("", "", "dplFileds", "subject", "tbKeyWord", subject, "ibFind.x", "1", "ibFind.y", "1")
+        Find(a, "subject", subject)
         Assert.Equal({subject}, Listed(a).Keys.ToArray())
         a.GetPage(Listed(a)(subject))
         Assert.Contains(p & "的任务：" & subject, a.Html)
@@ -326,9 +294,9 @@ Public Class TasksTests
 
     <Fact>
     Public Sub MakerSeesEachStateResetsOneAndDeletesTaskWithItsRows()
-        Dim p As String = Users()(0), q As String = Users()(1), a As Browser = SignedIn("admin", "admin"), subject As String = "管理" & Uniq()
+        Dim p As String = Users()(0), q As String = Users()(1), a As Browser = site.SignedIn("admin", "admin"), subject As String = "管理" & Uniq()
         Dim id As Long = MakeTask(a, subject, p & "," & q)
-        Dim b As Browser = SignedIn(p, "123456")
+        Dim b As Browser = site.SignedIn(p, "123456")
         b.GetPage("taskDetail.aspx?id=" & id)
         b.PostBack("", "", "btnChgState", "标记为已完成")
         b.PostBack("", "", "Talk1$content", "回复" & subject, "Talk1$btnReply", "回复")
@@ -338,12 +306,12 @@ Public Class TasksTests
         Assert.Contains("未到期，未完成", Row(a, q))
         a.PostBack(Regex.Match(Row(a, p), "__doPostBack\(&#39;(\w+)&#39;").Groups(1).Value, "")
         Assert.Contains("未到期，未完成", Row(a, p))
-        Assert.Equal(0L, CLng(Sql("select count(*) from detail where taskID = @p0 and complete", id)))
+        Assert.Equal(0L, CLng(site.Sql("select count(*) from detail where taskID = @p0 and complete", id)))
         Dim tables() As String = {"wf where ID", "detail where taskID", "talkAboutTask where TaskID", "ReadLog where TaskID"}
-        Assert.All(tables, Sub(t) Assert.NotEqual(0L, CLng(Sql("select count(*) from " & t & " = @p0", id))))
+        Assert.All(tables, Sub(t) Assert.NotEqual(0L, CLng(site.Sql("select count(*) from " & t & " = @p0", id))))
         a.PostBack("lbDel", "")
         Assert.Contains("编号为" & id & "的任务已被成功删除！", a.Html)
-        Assert.All(tables, Sub(t) Assert.Equal(0L, CLng(Sql("select count(*) from " & t & " = @p0", id))))
+        Assert.All(tables, Sub(t) Assert.Equal(0L, CLng(site.Sql("select count(*) from " & t & " = @p0", id))))
     End Sub
 
     Private Shared Function Row(b As Browser, name As String) As String

@@ -151,8 +151,8 @@ Namespace System.Data.OleDb
         Private ReadOnly ps As New OleDbParameterCollection()
 
         ' Access SQL pieces SQLite reads otherwise; quoted strings and [names] are matched first so
-        ' that they pass unchanged.
-        Private Shared ReadOnly AccessSql As New Regex("'(?:[^']|'')*'|\[[^\]]*\]|#([^#]*)#|\bnow\b(?:\s*\(\s*\))?|\b(?:len|mid)(?=\s*\()|\?", RegexOptions.IgnoreCase)
+        ' that they pass unchanged, but for like patterns, whose [%] [_] [[] classes become escapes.
+        Private Shared ReadOnly AccessSql As New Regex("\blike\s*'(?:[^']|'')*'|'(?:[^']|'')*'|\[[^\]]*\]|#([^#]*)#|\bnow\b(?:\s*\(\s*\))?|\b(?:len|mid)(?=\s*\()|\?", RegexOptions.IgnoreCase)
         Private Shared ReadOnly Top As New Regex("^\s*select\s+top\s+(\d+)\s", RegexOptions.IgnoreCase)
 
         Public Sub New()
@@ -283,6 +283,9 @@ Namespace System.Data.OleDb
             Dim n As Integer = 0
             sql = AccessSql.Replace(sql, Function(m As Match) As String
                                              Dim s As String = m.Value
+                                             If s.StartsWith("like", StringComparison.OrdinalIgnoreCase) Then
+                                                 Return s.Replace("\", "\\").Replace("[%]", "\%").Replace("[_]", "\_").Replace("[[]", "[") & " escape '\'"
+                                             End If
                                              Select Case Char.ToLowerInvariant(s(0))
                                                  Case "'"c, "["c
                                                      Return s
