@@ -66,6 +66,21 @@ Public Class CalendarTests
     End Sub
 
     <Fact>
+    Public Sub KeywordsMatchWildcardCharactersLiterally()
+        Dim a As Browser = site.SignedIn("admin", "admin"), key As String = "通配" & Uniq()
+        For Each s As String In {"100%", "1000", "a_b", "axb", "[x]"}
+            Save(a, key & s, "2032-01-07 08:00")
+        Next
+        a.GetPage("myCalendar.aspx")
+        Find(a, "subject", key & "100%")
+        Assert.Equal({key & "100%"}, Listed(a, key))
+        Find(a, "subject", key & "a_b")
+        Assert.Equal({key & "a_b"}, Listed(a, key))
+        Find(a, "subject", key & "[x]")
+        Assert.Equal({key & "[x]"}, Listed(a, key))
+    End Sub
+
+    <Fact>
     Public Sub EntryWithoutContentOrWithABadTimeIsRefused()
         Dim a As Browser = site.SignedIn("admin", "admin"), key As String = "拒绝" & Uniq()
         Save(a, key, "2032-01-06 08:00", body:="")
