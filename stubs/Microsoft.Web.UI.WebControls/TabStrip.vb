@@ -82,8 +82,8 @@ Namespace Microsoft.Web.UI.WebControls
             Dim n As Integer = 0
             For Each it As TabItem In _items
                 If TypeOf it Is Tab Then
-                    writer.Write("<a href=""#""" & If(n = SelectedIndex, " class=""selected""", "") &
-                                 " onclick=""" & Attr(String.Format(click, n)) & """>" & CType(it, Tab).Text & "</a>")
+                    writer.Write("<a href=""#""" & If(n = SelectedIndex, " class=""selected"" style=""font-weight:bold""", "") &
+                                 " onclick=""" & Attr(String.Format(click, n)) & """>" & CType(it, Tab).Text & "</a> &nbsp;")
                     n += 1
                 Else
                     writer.Write("<span class=""sep""></span>")

@@ -108,11 +108,11 @@ Namespace Microsoft.Web.UI.WebControls
                 If TypeOf it Is ToolbarButton Then
                     Dim click As String = "if(iewcTb(this,'" & ClientID & "','" & it.ID & "'))" &
                         If(it.AutoPostBack, "{" & Page.ClientScript.GetPostBackEventReference(Me, i.ToString()) & "}", "{}") & "return false;"
-                    writer.Write("<a href=""#"" class=""button"" onclick=""" & Attr(click) & """>" & img & it.Text & "</a>")
+                    writer.Write("<a href=""#"" class=""button"" onclick=""" & Attr(click) & """>" & img & it.Text & "</a> ")
                 ElseIf TypeOf it Is ToolbarLabel Then
-                    writer.Write("<span class=""label"">" & img & it.Text & "</span>")
+                    writer.Write("<span class=""label"">" & img & it.Text & "</span> ")
                 Else
-                    writer.Write("<span class=""sep"">|</span>")
+                    writer.Write("<span class=""sep"">|</span> ")
                 End If
             Next
         End Sub
