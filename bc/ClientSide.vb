@@ -50,25 +50,22 @@ Namespace bc
         ''' Reads the setting table: 'True'/'False' become Boolean, mailSetting a MailSetting, and
         ''' reged tells whether the stored regCode is valid.
         ''' </summary>
-        Friend Shared Sub LoadVars()
+        Private Shared Sub LoadVars()
             SyncLock lockObj
                 Dim dc As New DataCls
                 Dim dt As DataTable = dc.SelectToDT("select keyword,val from setting")
                 If dt Is Nothing Then Return
-                Dim h As Hashtable = Hashtable.Synchronized(New Hashtable(StringComparer.OrdinalIgnoreCase))
+                Dim h As Hashtable = Hashtable.Synchronized(New Hashtable)
                 For Each dr As DataRow In dt.Rows
-                    If IsDBNull(dr("keyword")) Then Continue For
                     Dim k As String = CStr(dr("keyword"))
                     Dim v As String = IIf(IsDBNull(dr("val")), "", dr("val"))
-                    If String.Equals(k, "mailSetting", StringComparison.OrdinalIgnoreCase) Then
-                        h(k) = Nothing
-                        If v <> "" Then
-                            Try
-                                h(k) = New XmlSerializer(GetType(MailSetting)).Deserialize(New StringReader(v))
-                            Catch ex As Exception
-                            End Try
-                        End If
-                    ElseIf String.Equals(v, "True", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(v, "False", StringComparison.OrdinalIgnoreCase) Then
+                    If k = "mailSetting" Then
+                        ' Left out (Nothing) when unset or unreadable.
+                        Try
+                            If v <> "" Then h(k) = New XmlSerializer(GetType(MailSetting)).Deserialize(New StringReader(v))
+                        Catch ex As Exception
+                        End Try
+                    ElseIf v = "True" OrElse v = "False" Then
                         h(k) = Boolean.Parse(v)
                     Else
                         h(k) = v
@@ -170,7 +167,7 @@ Namespace bc
             Dim peers As Boolean = parts.Length > 1 AndAlso parts(1) = "1"
             Dim myId As String = CStr(ui("ID"))
             Dim found() As DataRow = _users.Select("ID=" & myId)
-            Dim mine As DataRow = IIf(found.Length > 0, found(0), ui)
+            Dim mine As DataRow = If(found.Length > 0, found(0), ui)
             Dim myUnit As String = CStr(mine("unitid"))
             Dim rector As Boolean = IsTrue(mine("IsRector"))
 

@@ -30,7 +30,14 @@ Namespace bc
 
         ''' <summary>The rows of sql, or Nothing on error.</summary>
         Public Function SelectToDT(ByVal sql As String) As DataTable
-            Return SelectParams(sql)
+            Try
+                Dim dt As New DataTable
+                Dim da As New OleDbDataAdapter(sql, Conn)
+                da.Fill(dt)
+                Return dt
+            Catch ex As Exception
+                Return Nothing
+            End Try
         End Function
 
         ''' <summary>True when sql ran without error.</summary>
@@ -49,32 +56,24 @@ Namespace bc
         End Function
 
         Public Function getNameById(ByVal id As String) As String
-            Return LookUp("select [name] from users where ID = ?", id, True)
+            Return LookUp("select [name] from users where ID = ?", id)
         End Function
 
         Public Function getIdByName(ByVal name As String) As String
-            Return LookUp("select ID from users where [name] = ?", name, False)
+            Return LookUp("select ID from users where [name] = ?", name)
         End Function
 
         Public Function getTelById(ByVal id As String) As String
-            Return LookUp("select mobilePhone from users where ID = ?", id, True)
+            Return LookUp("select mobilePhone from users where ID = ?", id)
         End Function
 
         Public Function getMailById(ByVal id As String) As String
-            Return LookUp("select Mail from users where ID = ?", id, True)
+            Return LookUp("select Mail from users where ID = ?", id)
         End Function
 
-        ' The value as text; "" when the key is not a number (byId), there is no row, or on error.
-        Private Function LookUp(ByVal sql As String, ByVal key As String, ByVal byId As Boolean) As String
-            Dim o As Object
-            If byId Then
-                Dim id As Integer
-                If Not Integer.TryParse(key, id) Then Return ""
-                o = ScalarParams(sql, id)
-            Else
-                If key Is Nothing Then Return ""
-                o = ScalarParams(sql, key)
-            End If
+        ' The value as text; "" when there is no row or on error.
+        Private Function LookUp(ByVal sql As String, ByVal key As String) As String
+            Dim o As Object = ScalarParams(sql, key)
             If o Is Nothing OrElse IsDBNull(o) Then Return ""
             Return CStr(o)
         End Function
@@ -103,13 +102,7 @@ Namespace bc
 
         ''' <summary>A code for this installation: machine name and application folder, hashed.</summary>
         Public Function makeMachineCode() As String
-            Dim appPath As String = Nothing
-            Try
-                appPath = HttpRuntime.AppDomainAppPath
-            Catch ex As Exception
-            End Try
-            If appPath Is Nothing Then appPath = AppDomain.CurrentDomain.BaseDirectory
-            Dim raw As String = Environment.MachineName.ToUpperInvariant() & "|" & appPath.TrimEnd("\"c, "/"c).ToLowerInvariant()
+            Dim raw As String = Environment.MachineName.ToUpperInvariant() & "|" & HttpRuntime.AppDomainAppPath.TrimEnd("\"c, "/"c).ToLowerInvariant()
             Dim hash() As Byte
             Using md5 As MD5 = MD5.Create()
                 hash = md5.ComputeHash(Encoding.UTF8.GetBytes(raw))
@@ -135,30 +128,10 @@ Namespace bc
         ' Commands with positional (?) parameters.
         Private Function NewCommand(ByVal sql As String, ByVal args() As Object) As OleDbCommand
             Dim cmd As New OleDbCommand(sql, Conn)
-            AddParams(cmd, args)
-            Return cmd
-        End Function
-
-        Private Shared Sub AddParams(ByVal cmd As OleDbCommand, ByVal args() As Object)
             For Each a As Object In args
-                If TypeOf a Is Integer Then
-                    cmd.Parameters.Add("?", OleDbType.Integer).Value = a
-                Else
-                    cmd.Parameters.Add("?", OleDbType.Char).Value = a
-                End If
+                cmd.Parameters.Add("?", If(TypeOf a Is Integer, OleDbType.Integer, OleDbType.Char)).Value = a
             Next
-        End Sub
-
-        Friend Function SelectParams(ByVal sql As String, ByVal ParamArray args() As Object) As DataTable
-            Try
-                Dim dt As New DataTable
-                Dim da As New OleDbDataAdapter(sql, Conn)
-                AddParams(da.SelectCommand, args)
-                da.Fill(dt)
-                Return dt
-            Catch ex As Exception
-                Return Nothing
-            End Try
+            Return cmd
         End Function
 
         Friend Function ExecuteParams(ByVal sql As String, ByVal ParamArray args() As Object) As Integer

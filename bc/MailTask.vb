@@ -12,7 +12,6 @@ Namespace bc
         Private ReadOnly _to As New List(Of String)
         Private ReadOnly _invalid As New List(Of String)
         Private ReadOnly _body, _subject, _senderName, _replyTo As String
-        Private ReadOnly _attachments As String()
 
         Public Shared Function IsMail(ByVal s As String) As Boolean
             Return s IsNot Nothing AndAlso Regex.IsMatch(s.Trim, "^[A-Za-z0-9._%+-]+@[A-Za-z0-9-]+(\.[A-Za-z0-9-]+)+$")
@@ -20,7 +19,7 @@ Namespace bc
 
         ''' <param name="addrs">Recipients, separated by commas, semicolons or spaces.</param>
         ''' <param name="senderName">Shown as the sender; the settings' display name when empty.</param>
-        ''' <param name="attachments">Paths of files to attach, or Nothing.</param>
+        ''' <param name="attachments">Not used: every caller passes Nothing.</param>
         ''' <param name="replyTo">Address that replies go to, or Nothing.</param>
         Public Sub New(ByVal addrs As String, ByVal body As String, ByVal subject As String, ByVal senderName As String,
                        ByVal attachments As String(), ByVal replyTo As String)
@@ -33,8 +32,7 @@ Namespace bc
                 End If
             Next
             If _to.Count = 0 Then Throw New Exception("没有有效的收件人地址！")
-            _body = body : _subject = subject : _senderName = senderName
-            _attachments = attachments : _replyTo = replyTo
+            _body = body : _subject = subject : _senderName = senderName : _replyTo = replyTo
         End Sub
 
         ''' <summary>Sends the mail and returns the result as HTML; throws when it cannot be sent.</summary>
@@ -53,11 +51,6 @@ Namespace bc
                 message.BodyEncoding = charEncoder
                 message.SubjectEncoding = charEncoder
                 message.Body = _body
-                If _attachments IsNot Nothing Then
-                    For Each f As String In _attachments
-                        message.Attachments.Add(New Attachment(f))
-                    Next
-                End If
 
                 Dim mailClient As New SmtpClient(ms.SmtpHost)
                 If ms.SmtpPort > 0 And ms.SmtpPort <> 25 Then mailClient.Port = ms.SmtpPort

@@ -9,20 +9,19 @@ Public Class SiteFixture
 
     Public ReadOnly Port As Integer
     Public ReadOnly SiteDir As String
-    Public ReadOnly Root As String
     Private ReadOnly proc As Process
 
     Public Sub New()
-        Root = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(Root, "start.sh"))
-            Root = Path.GetDirectoryName(Root.TrimEnd("/"c))
+        Dim root As String = AppDomain.CurrentDomain.BaseDirectory
+        Do Until File.Exists(Path.Combine(root, "start.sh"))
+            root = Path.GetDirectoryName(root.TrimEnd("/"c))
         Loop
         Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
         l.Start() : Port = 20000 + (CType(l.LocalEndpoint, IPEndPoint).Port Mod 20000) : l.Stop()
         SiteDir = Path.Combine(Path.GetTempPath(), "oa-test-" & Port)
         If Directory.Exists(SiteDir) Then Directory.Delete(SiteDir, True)
-        CopyDir(Path.Combine(Root, "web"), SiteDir)
-        proc = Process.Start(New ProcessStartInfo("bash", String.Format("""{0}/start.sh"" {1} ""{2}""", Root, Port, SiteDir)) With {.UseShellExecute = False})
+        CopyDir(Path.Combine(root, "web"), SiteDir)
+        proc = Process.Start(New ProcessStartInfo("bash", String.Format("""{0}/start.sh"" {1} ""{2}""", root, Port, SiteDir)) With {.UseShellExecute = False})
         Dim b As New Browser(Me)
         For i As Integer = 1 To 120
             Try
@@ -59,7 +58,8 @@ Public Class SiteFixture
 
     Public Function SignedIn(name As String, pass As String) As Browser
         Dim b As New Browser(Me)
-        b.SignIn(name, pass)
+        b.GetPage("login.aspx")
+        b.Login(name, pass)
         Return b
     End Function
 
@@ -90,7 +90,7 @@ End Class
 ''' <summary>A small browser: GET pages, post WebForms forms back, keep cookies, follow redirects.</summary>
 Public Class Browser
     Private ReadOnly site As SiteFixture
-    Public ReadOnly Cookies As New CookieContainer
+    Private ReadOnly cookies As New CookieContainer
     Public Html As String = ""
     Public Url As String = ""
     Public Status As Integer
@@ -100,16 +100,14 @@ Public Class Browser
     End Sub
 
     Public Function GetPage(path As String) As String
-        Return Send(New Uri(New Uri(site.Url), path).ToString(), Nothing)
+        Return Send(New Uri(New Uri(site.Url), path).ToString(), Nothing, Nothing)
     End Function
 
     ''' <summary>Posts the current page's form back with its own fields, changed by pairs of name and value;
     ''' target and argument fill __EVENTTARGET/__EVENTARGUMENT (link buttons, tabs, grid commands).</summary>
     Public Function PostBack(target As String, argument As String, ParamArray pairs() As String) As String
         Dim fields As List(Of KeyValuePair(Of String, String)) = FormFields()
-        fields.RemoveAll(Function(f) f.Key = "__EVENTTARGET" OrElse f.Key = "__EVENTARGUMENT")
-        fields.Add(New KeyValuePair(Of String, String)("__EVENTTARGET", target))
-        fields.Add(New KeyValuePair(Of String, String)("__EVENTARGUMENT", argument))
+        pairs = New String() {"__EVENTTARGET", target, "__EVENTARGUMENT", argument}.Concat(pairs).ToArray()
         For i As Integer = 0 To pairs.Length - 2 Step 2
             Dim name As String = pairs(i)
             fields.RemoveAll(Function(f) f.Key = name)
@@ -117,7 +115,7 @@ Public Class Browser
         Next
         Dim action As String = Regex.Match(Html, "<form[^>]*action=""([^""]*)""", RegexOptions.IgnoreCase).Groups(1).Value
         Dim body As String = String.Join("&", fields.Select(Function(f) Uri.EscapeDataString(f.Key) & "=" & Uri.EscapeDataString(f.Value)))
-        Return Send(New Uri(New Uri(Url), HttpUtility.HtmlDecode(action)).ToString(), body)
+        Return Send(New Uri(New Uri(Url), HttpUtility.HtmlDecode(action)).ToString(), Text.Encoding.UTF8.GetBytes(body), "application/x-www-form-urlencoded")
     End Function
 
     ''' <summary>The fields a browser would post: inputs (checked boxes only, no buttons), selects, textareas.</summary>
@@ -148,16 +146,16 @@ Public Class Browser
         Return HttpUtility.HtmlDecode(m.Groups(2).Value & m.Groups(3).Value)
     End Function
 
-    Private Function Send(address As String, body As String) As String
+    ''' <summary>GETs address, or POSTs body (of type contentType) when there is one.</summary>
+    Private Function Send(address As String, body As Byte(), contentType As String) As String
         Dim req As HttpWebRequest = CType(WebRequest.Create(address), HttpWebRequest)
-        req.CookieContainer = Cookies
+        req.CookieContainer = cookies
         req.Proxy = Nothing
         req.Timeout = 300000
         If body IsNot Nothing Then
             req.Method = "POST"
-            req.ContentType = "application/x-www-form-urlencoded"
-            Dim bytes As Byte() = Text.Encoding.UTF8.GetBytes(body)
-            Using s As Stream = req.GetRequestStream() : s.Write(bytes, 0, bytes.Length) : End Using
+            req.ContentType = contentType
+            Using s As Stream = req.GetRequestStream() : s.Write(body, 0, body.Length) : End Using
         End If
         Dim resp As HttpWebResponse
         Try
@@ -171,12 +169,6 @@ Public Class Browser
             Html = r.ReadToEnd()
         End Using
         Return Html
-    End Function
-
-    ''' <summary>Signs in through login.aspx as a user types name and password.</summary>
-    Public Function SignIn(name As String, pass As String) As String
-        GetPage("login.aspx")
-        Return Login(name, pass)
     End Function
 
     ''' <summary>Saves the user's own phone and mail (personal.aspx).</summary>
@@ -193,22 +185,17 @@ Public Class Browser
     ''' <summary>Posts the current form as a browser does when btnUpload is clicked with a file chosen.</summary>
     Public Sub Upload(fileName As String, data As Byte())
         Dim boundary As String = "----" & Uniq(), sb As New Text.StringBuilder
-        For Each f As KeyValuePair(Of String, String) In FormFields()
+        Dim fields As List(Of KeyValuePair(Of String, String)) = FormFields()
+        fields.Add(New KeyValuePair(Of String, String)("btnUpload.x", "3"))
+        fields.Add(New KeyValuePair(Of String, String)("btnUpload.y", "3"))
+        For Each f As KeyValuePair(Of String, String) In fields
             sb.AppendFormat("--{0}" & vbCrLf & "Content-Disposition: form-data; name=""{1}""" & vbCrLf & vbCrLf & "{2}" & vbCrLf, boundary, f.Key, f.Value)
         Next
-        sb.AppendFormat("--{0}" & vbCrLf & "Content-Disposition: form-data; name=""btnUpload.x""" & vbCrLf & vbCrLf & "3" & vbCrLf, boundary)
-        sb.AppendFormat("--{0}" & vbCrLf & "Content-Disposition: form-data; name=""btnUpload.y""" & vbCrLf & vbCrLf & "3" & vbCrLf, boundary)
         sb.AppendFormat("--{0}" & vbCrLf & "Content-Disposition: form-data; name=""UploadFile""; filename=""{1}""" & vbCrLf & "Content-Type: application/octet-stream" & vbCrLf & vbCrLf, boundary, fileName)
         Dim body As New List(Of Byte)(Text.Encoding.UTF8.GetBytes(sb.ToString()))
         body.AddRange(data)
         body.AddRange(Text.Encoding.UTF8.GetBytes(vbCrLf & "--" & boundary & "--" & vbCrLf))
-        Dim req As HttpWebRequest = CType(WebRequest.Create(Url), HttpWebRequest)
-        req.CookieContainer = Cookies : req.Proxy = Nothing : req.Method = "POST"
-        req.ContentType = "multipart/form-data; boundary=" & boundary
-        Using s As Stream = req.GetRequestStream() : s.Write(body.ToArray(), 0, body.Count) : End Using
-        Using resp As HttpWebResponse = CType(req.GetResponse(), HttpWebResponse), r As New StreamReader(resp.GetResponseStream())
-            Html = r.ReadToEnd()
-        End Using
+        Send(Url, body.ToArray(), "multipart/form-data; boundary=" & boundary)
     End Sub
 End Class
 

@@ -34,8 +34,7 @@ function chkEnterKey() {
 </div>
 <asp:Label id="lblMsg" runat="server"></asp:Label>
 <asp:DataGrid id="dgDocs" runat="server" AutoGenerateColumns="False" AllowPaging="True" PageSize="15" Width="100%">
-    <HeaderStyle Font-Bold="True"></HeaderStyle>
-    <PagerStyle Mode="NumericPages" HorizontalAlign="Right"></PagerStyle>
+    <PagerStyle Mode="NumericPages" />
     <Columns>
         <asp:BoundColumn DataField="ID" Visible="False"></asp:BoundColumn>
         <asp:TemplateColumn HeaderText="标题">

@@ -14,7 +14,7 @@ protected override void OnLoad(EventArgs e) {
 <title><%= ViewState["title"] %></title>
 <script type="text/javascript">
 // The comment editor is absent while the user may not comment (disOpin shows why).
-function showReply() { var w = document.getElementById('writeOpin'); if (w) { w.style.display = ''; document.getElementById('content').focus(); } }
+function showReply() { var w = document.getElementById('writeOpin'); if (w) w.style.display = ''; }
 </script>
 </head>
 <body>

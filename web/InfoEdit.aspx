@@ -2,8 +2,7 @@
 <%@ Register TagPrefix="FCKeditorV2" Namespace="FredCK.FCKeditorV2" Assembly="FredCK.FCKeditorV2" %>
 <html>
 <head>
-<title><%= ViewState["title"] %></title>
-<style type="text/css">.func { color: #0000cc; }</style>
+<title>信息</title>
 <script type="text/javascript">
 function byId(id) { return document.getElementById(id); }
 // Also called by the tree picker (tree.aspx) with the names checked there.
@@ -37,6 +36,7 @@ function valForm() {
 </head>
 <body>
 <form id="Form1" runat="server">
+<h3><%= ViewState["title"] %></h3>
 <table width="100%">
     <tr><td width="60">标题：</td><td><asp:TextBox id="tbSubject" runat="server" Width="90%" MaxLength="100"></asp:TextBox></td></tr>
     <tr><td>类别：</td><td><asp:DropDownList id="ddlInfoType" runat="server"></asp:DropDownList>

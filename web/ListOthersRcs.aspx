@@ -24,7 +24,6 @@ function preFilter() {
     <iewc:Tab Text="已完成"></iewc:Tab>
 </iewc:TabStrip>
 <div>
-    <input type="button" value="返回我的日程" onclick="location='myCalendar.aspx';" />
     <asp:DropDownList id="dplFileds" runat="server">
         <asp:ListItem Value="subject">主题</asp:ListItem>
         <asp:ListItem Value="content">内容</asp:ListItem>
@@ -41,8 +40,7 @@ function preFilter() {
     </span>
 </div>
 <asp:DataGrid id="dgMyCalendar" runat="server" AutoGenerateColumns="False" AllowPaging="True" PageSize="10" Width="100%">
-    <HeaderStyle Font-Bold="True"></HeaderStyle>
-    <PagerStyle Mode="NumericPages" HorizontalAlign="Right"></PagerStyle>
+    <PagerStyle Mode="NumericPages" />
     <Columns>
         <asp:TemplateColumn HeaderText="创建人">
             <ItemTemplate><%# makeName((System.Data.DataRowView)Container.DataItem) %></ItemTemplate>

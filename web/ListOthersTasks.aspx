@@ -27,7 +27,6 @@ function preFilter() {
     <iewc:Tab Text="全部任务"></iewc:Tab>
 </iewc:TabStrip>
 <div>
-    <input type="button" value="返回我的任务" onclick="location='taskList.aspx';" />
     <asp:DropDownList id="dplFileds" runat="server">
         <asp:ListItem Value="subject">主题</asp:ListItem>
         <asp:ListItem Value="taskCont">内容</asp:ListItem>
@@ -46,8 +45,7 @@ function preFilter() {
     </span>
 </div>
 <asp:DataGrid id="dgMytasks" runat="server" AutoGenerateColumns="False" AllowPaging="True" PageSize="10" Width="100%">
-    <HeaderStyle Font-Bold="True"></HeaderStyle>
-    <PagerStyle Mode="NumericPages" HorizontalAlign="Right"></PagerStyle>
+    <PagerStyle Mode="NumericPages" />
     <Columns>
         <asp:TemplateColumn HeaderText="执行人">
             <ItemTemplate><%# makeName((System.Data.DataRowView)Container.DataItem) %></ItemTemplate>

@@ -34,9 +34,9 @@ window.onload = function () {
 <iewc:MultiPage id="theMP" runat="server">
 <iewc:PageView runat="server">
 <table>
-<tr><td>公司简称：</td><td><asp:TextBox id="tbname" runat="server" MaxLength="50" /></td></tr>
-<tr><td>公司全称：</td><td><asp:TextBox id="tbFullname" runat="server" MaxLength="100" Width="300px" /></td></tr>
-<tr><td>系统名称：</td><td><asp:TextBox id="tbSysName" runat="server" MaxLength="50" /></td></tr>
+<tr><td>公司简称：</td><td><asp:TextBox id="tbname" runat="server" /></td></tr>
+<tr><td>公司全称：</td><td><asp:TextBox id="tbFullname" runat="server" Width="300px" /></td></tr>
+<tr><td>系统名称：</td><td><asp:TextBox id="tbSysName" runat="server" /></td></tr>
 <tr><td>初始密码：</td><td><asp:TextBox id="tbInitpass" runat="server" MaxLength="50" /> 新用户和重置密码后的密码</td></tr>
 <tr><td>分派任务：</td><td><asp:DropDownList id="dplAssignMode" runat="server">
   <asp:ListItem Value="0">不能给他人分派任务</asp:ListItem>
@@ -80,8 +80,8 @@ window.onload = function () {
   <asp:ListItem Value="C">短信平台C</asp:ListItem>
   <asp:ListItem Value="Z">定制开发的短信接口</asp:ListItem>
 </asp:DropDownList></td></tr>
-<tr><td>账户名：</td><td><asp:TextBox id="tbUserID" runat="server" MaxLength="50" /></td></tr>
-<tr><td>密码：</td><td><asp:TextBox id="tbPass" runat="server" TextMode="Password" MaxLength="50" />
+<tr><td>账户名：</td><td><asp:TextBox id="tbUserID" runat="server" /></td></tr>
+<tr><td>密码：</td><td><asp:TextBox id="tbPass" runat="server" TextMode="Password" />
   <input id="dl" type="button" runat="server" value="查询账户状态" onclick="queryAccount();" /></td></tr>
 <tr><td></td><td><div id="detail" runat="server"></div></td></tr>
 <tr><td>短信通知：</td><td><asp:CheckBox id="cbTaskNotify" runat="server" Text="新任务" />

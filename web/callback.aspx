@@ -3,7 +3,7 @@
 <head><title></title></head>
 <body>
 <form id="Form1" runat="server">
-<div class="box" id="box1"><h4>待办任务</h4>
+<div id="box1">
 <asp:Label ID="nonerec" runat="server" />
 <asp:Repeater ID="Repeater1" runat="server">
 <HeaderTemplate><ul></HeaderTemplate>
@@ -12,7 +12,7 @@
 </asp:Repeater>
 <div id="more1" runat="server" align="right"><a href="board.aspx?listUrl=taskList.aspx" target="mainframe">更多…</a></div>
 </div>
-<div class="box" id="box2"><h4>新消息</h4>
+<div id="box2">
 <asp:Label ID="nosms" runat="server" />
 <asp:Repeater ID="Repeater2" runat="server">
 <HeaderTemplate><ul></HeaderTemplate>
@@ -21,7 +21,7 @@
 </asp:Repeater>
 <div id="more2" runat="server" align="right"><a href="board.aspx?listUrl=mymsg.aspx" target="mainframe">更多…</a></div>
 </div>
-<div class="box" id="box3"><h4>近期日程</h4>
+<div id="box3">
 <asp:Label ID="norc" runat="server" />
 <asp:Repeater ID="Repeater3" runat="server">
 <HeaderTemplate><ul></HeaderTemplate>

@@ -43,8 +43,7 @@ function dg_reload() { $f('btnReloadDG').click(); }
 </table>
 <input id="btnReloadDG" type="button" runat="server" style="display:none" />
 <asp:DataGrid id="dgContact" runat="server" AutoGenerateColumns="False" AllowPaging="True" PageSize="10" Width="100%">
-    <HeaderStyle Font-Bold="True"></HeaderStyle>
-    <PagerStyle Mode="NumericPages" HorizontalAlign="Right"></PagerStyle>
+    <PagerStyle Mode="NumericPages" />
     <Columns>
         <asp:BoundColumn DataField="ID" HeaderText="编号"></asp:BoundColumn>
         <asp:TemplateColumn HeaderText="名称"><ItemTemplate><a href="#" onclick="parent.detail('contactdetail.aspx?id=<%# Eval("ID") %>');return false;"><%# HttpUtility.HtmlEncode(Convert.ToString(Eval("name"))) %></a></ItemTemplate></asp:TemplateColumn>

@@ -5,7 +5,6 @@
 </head>
 <body>
 <form id="Form1" runat="server">
-<h3><%= ViewState["title"] %></h3>
 <table border="1" cellspacing="0" cellpadding="3">
 <tr><td>名称</td><td><asp:Label id="lblName" runat="server"></asp:Label></td>
     <td rowspan="5" id="pict" runat="server"><asp:Image id="imgPict" runat="server"></asp:Image></td></tr>

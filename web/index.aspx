@@ -2,12 +2,6 @@
 <%@ Register TagPrefix="iewc" Namespace="Microsoft.Web.UI.WebControls" Assembly="Microsoft.Web.UI.WebControls" %>
 <html>
 <head><title>内部办公</title>
-<style type="text/css">
-#tbar a, #tbar span { margin-right: 8px; }
-.box { border: 1px solid #9cf; margin-bottom: 6px; }
-.box h4 { margin: 0; background: #eef5ff; }
-.box ul { margin: 2px; padding-left: 16px; }
-</style>
 <script type="text/javascript">
 var sections = { btn0: 'home.aspx', btn1: 'InfoCenter.aspx', btn2: 'taskList.aspx', btn3: 'myCalendar.aspx', btn4: 'mymsg.aspx', btn5: 'contactList.aspx' };
 function buttonClick() {
@@ -18,8 +12,8 @@ function buttonClick() {
   else if (id == 'btn8') pop('personal.aspx');
 }
 function showDetail(list, url) { frames['mainframe'].location = 'board.aspx?listUrl=' + list + '&detailUrl=' + encodeURIComponent(url); }
-function sendmail(to, subject) { window.open('mail.aspx?to=' + encodeURIComponent(to || '') + '&subject=' + encodeURIComponent(subject || ''), '_blank', 'width=780,height=580,resizable=yes,scrollbars=yes'); return false; }
-function sendsms(to) { window.open('msms.aspx?to=' + encodeURIComponent(to || ''), '_blank', 'width=640,height=480,resizable=yes,scrollbars=yes'); return false; }
+function sendmail(to, subject) { window.open('mail.aspx?to=' + encodeURIComponent(to || '') + '&subject=' + encodeURIComponent(subject || '')); return false; }
+function sendsms(to) { window.open('msms.aspx?to=' + encodeURIComponent(to || '')); return false; }
 function pop(url) { frames['popframe'].location = url; document.getElementById('pop').style.display = ''; }
 function closePop() { document.getElementById('pop').style.display = 'none'; }
 // personal.aspx closes its pop-up through parent.$.fn.colorbox.close()
@@ -33,7 +27,7 @@ function refreshBoxes(doc) {
     for (var j = 0; j < a.length; j++) if (old.indexOf('|' + a[j].getAttribute('href') + '|') < 0) n[i - 1]++;
     o.innerHTML = c.innerHTML;
   }
-  if (n[0] || n[1]) window.open('notify.aspx?task=' + (n[0] ? 1 : 0) + '&sms=' + (n[1] ? 1 : 0), 'notify', 'width=320,height=160');
+  if (n[0] || n[1]) window.open('notify.aspx?task=' + (n[0] ? 1 : 0) + '&sms=' + (n[1] ? 1 : 0), 'notify');
 }
 setInterval(function () { frames['cbframe'].location.replace('callback.aspx'); }, 60000);
 </script>
@@ -42,8 +36,8 @@ setInterval(function () { frames['cbframe'].location.replace('callback.aspx'); }
 <form id="Form1" runat="server">
 <table id="headTab" runat="server" width="100%">
 <tr>
-<td id="icon" runat="server" width="40"><img src="images/info.gif" alt="" /></td>
-<td id="corptd" runat="server"><b><%= bc.ClientSide.Vars["comAbbName"] %><%= bc.ClientSide.Vars["sysName"] %></b></td>
+<td id="icon" runat="server"></td>
+<td id="corptd" runat="server"><%= bc.ClientSide.Vars["comAbbName"] %><%= bc.ClientSide.Vars["sysName"] %></td>
 <td id="rtd" runat="server" align="right"><div id="links" runat="server"></div><a href="OA_help.aspx?subject=index" target="_blank">帮助</a></td>
 </tr>
 </table>
@@ -63,11 +57,11 @@ setInterval(function () { frames['cbframe'].location.replace('callback.aspx'); }
 <iewc:ToolbarButton ID="btn8" Text="个人信息" AutoPostBack="false" />
 <iewc:ToolbarButton ID="btn9" Text="退出" />
 </iewc:Toolbar>
-<table width="100%" cellpadding="0" cellspacing="0">
+<table width="100%">
 <tr valign="top">
 <td width="220">
 <asp:Panel ID="Panel3" runat="server">
-<div class="box" id="box1"><h4>待办任务</h4>
+<h4>待办任务</h4><div id="box1">
 <asp:Label ID="nonerec" runat="server" />
 <asp:Repeater ID="Repeater1" runat="server">
 <HeaderTemplate><ul></HeaderTemplate>
@@ -76,7 +70,7 @@ setInterval(function () { frames['cbframe'].location.replace('callback.aspx'); }
 </asp:Repeater>
 <div id="more1" runat="server" align="right"><a href="board.aspx?listUrl=taskList.aspx" target="mainframe">更多…</a></div>
 </div>
-<div class="box" id="box2"><h4>新消息</h4>
+<h4>新消息</h4><div id="box2">
 <asp:Label ID="nosms" runat="server" />
 <asp:Repeater ID="Repeater2" runat="server">
 <HeaderTemplate><ul></HeaderTemplate>
@@ -85,7 +79,7 @@ setInterval(function () { frames['cbframe'].location.replace('callback.aspx'); }
 </asp:Repeater>
 <div id="more2" runat="server" align="right"><a href="board.aspx?listUrl=mymsg.aspx" target="mainframe">更多…</a></div>
 </div>
-<div class="box" id="box3"><h4>近期日程</h4>
+<h4>近期日程</h4><div id="box3">
 <asp:Label ID="norc" runat="server" />
 <asp:Repeater ID="Repeater3" runat="server">
 <HeaderTemplate><ul></HeaderTemplate>

@@ -3,7 +3,7 @@
 <html>
 <head>
 <title>发送电子邮件</title>
-<style type="text/css">.hide { display: none; } .msgArea { text-align: center; }</style>
+<style type="text/css">.hide { display: none; }</style>
 <script type="text/javascript">
 function $f(id) { return document.getElementById(id); }
 // The address box grows with its text.

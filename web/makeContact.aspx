@@ -77,7 +77,6 @@ function saveItems() {
     <input id="newItem" type="text" /><input type="button" value="添加" onclick="addItem();" />
     <input type="button" value="删除" onclick="delItem();" />
     <input id="btnSaveCls" type="button" runat="server" value="保存分类" onclick="saveItems();" />
-    <input type="button" value="取消" onclick="byId('ItemSet').style.display='none';" />
     <input id="dplItems" type="hidden" runat="server" />
 </div>
 备注：<FCKeditorV2:FCKeditor id="comment" runat="server"></FCKeditorV2:FCKeditor>

@@ -3,7 +3,6 @@
 <html>
 <head>
 <title>任务</title>
-<style type="text/css">.func { color:#06c; }</style>
 <script type="text/javascript">
 // The date picker is not shipped: times are typed as yyyy-MM-dd HH:mm.
 function WdatePicker(opts) { }
@@ -53,7 +52,7 @@ function formVal() {
 <tr><td>执行人：</td><td><asp:TextBox id="tbUsers" runat="server" Width="320px"></asp:TextBox>
     <asp:DropDownList id="dplUsers" runat="server"></asp:DropDownList></td></tr>
 <tr><td>内容：</td><td><FCKeditorV2:FCKeditor id="content" runat="server"></FCKeditorV2:FCKeditor>
-    <div id="prompt" runat="server">内容可包含 HTML 格式。</div></td></tr>
+    <div id="prompt" runat="server">可在内容中插入图片和附件。</div></td></tr>
 <tr><td></td><td><asp:CheckBox id="enOtherJoin" runat="server" Text="允许其他可查看者参与讨论"></asp:CheckBox></td></tr>
 <tr><td></td><td><asp:Button id="btnSubmit" runat="server" Text="提交"></asp:Button></td></tr>
 </table>

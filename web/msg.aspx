@@ -3,7 +3,6 @@
 <html>
 <head>
 <title>发送消息</title>
-<style type="text/css">.func { color: #0000cc; }</style>
 <script type="text/javascript">
 var uploading = false;
 function byId(id) { return document.getElementById(id); }

@@ -17,7 +17,7 @@
     <asp:Button id="btnSmsReply" runat="server" Text="短信回复"></asp:Button>
     <asp:Button id="btnMail" runat="server" Text="邮件回复"></asp:Button>
     <asp:Button id="btnFw" runat="server" Text="转发"></asp:Button>
-    <asp:Button id="btnDelSms" runat="server" Text="删除" OnClientClick="return confirm('确定要删除该消息吗？');"></asp:Button>
+    <asp:Button id="btnDelSms" runat="server" Text="删除"></asp:Button>
 </div>
 </form>
 </body>

@@ -13,7 +13,7 @@
     <tr><td colspan="2" id="conTd" runat="server"></td></tr>
 </table>
 <div>
-    <asp:Button id="btnDelSms" runat="server" Text="删除" OnClientClick="return confirm('确定要删除该消息吗？');"></asp:Button>
+    <asp:Button id="btnDelSms" runat="server" Text="删除"></asp:Button>
 </div>
 </form>
 </body>

@@ -2,7 +2,7 @@
 <html>
 <head>
 <title>发送手机短信</title>
-<style type="text/css">.hide { display: none; } .msgArea { text-align: center; }</style>
+<style type="text/css">.hide { display: none; }</style>
 <script type="text/javascript">
 function $f(id) { return document.getElementById(id); }
 // The number box grows with its text.
@@ -38,7 +38,7 @@ function sending() {
   <tr><td width="60">手机号码：</td><td><asp:TextBox id="nums" runat="server" TextMode="MultiLine" Rows="1" Width="70%" oninput="setBox(this);" />
     <asp:DropDownList id="dplUsers" runat="server" /> <asp:DropDownList id="dplContact" runat="server" /></td></tr>
   <tr><td>短信内容：</td><td><asp:TextBox id="smsBody" runat="server" TextMode="MultiLine" Rows="6" Width="90%" oninput="setCount();" /><br />
-    已输入 <span id="count">0</span> 字，多个号码之间用逗号分隔。</td></tr>
+    已输入 <span id="count">0</span> 字</td></tr>
 </table>
 </div>
 <asp:Button id="btnSend" runat="server" Text="发送" />

@@ -45,8 +45,7 @@ function dg_reload() { document.getElementById('btnReloadDG').click(); }
 </div>
 <asp:Label id="lblMsg" runat="server"></asp:Label>
 <asp:DataGrid id="dgMyCalendar" runat="server" AutoGenerateColumns="False" AllowPaging="True" PageSize="10" Width="100%">
-    <HeaderStyle Font-Bold="True"></HeaderStyle>
-    <PagerStyle Mode="NumericPages" HorizontalAlign="Right"></PagerStyle>
+    <PagerStyle Mode="NumericPages" />
     <Columns>
         <asp:BoundColumn DataField="ID" Visible="False"></asp:BoundColumn>
         <asp:TemplateColumn HeaderText="序号">

@@ -24,8 +24,8 @@ function dg_reload() { document.getElementById('btnReloadDG').click(); }
 </iewc:TabStrip>
 <div>
     <input type="button" value="写消息" onclick="parent.detail('msg.aspx');" />
-    <input id="btnMsms" type="button" runat="server" value="发手机短信" onclick="top.sendsms('');" />
-    <input id="btnMail" type="button" runat="server" value="发邮件" onclick="top.sendmail('', '');" />
+    <input id="btnMsms" type="button" runat="server" value="发手机短信" onclick="top.sendsms();" />
+    <input id="btnMail" type="button" runat="server" value="发邮件" onclick="top.sendmail();" />
     <asp:DropDownList id="dplFileds" runat="server">
         <asp:ListItem Value="subject">主题</asp:ListItem>
         <asp:ListItem Value="content">内容</asp:ListItem>
@@ -38,8 +38,7 @@ function dg_reload() { document.getElementById('btnReloadDG').click(); }
 </div>
 <asp:Label id="lblMsg" runat="server"></asp:Label>
 <asp:DataGrid id="dgMysms" runat="server" AutoGenerateColumns="False" AllowPaging="True" PageSize="10" Width="100%">
-    <HeaderStyle Font-Bold="True"></HeaderStyle>
-    <PagerStyle Mode="NumericPages" HorizontalAlign="Right"></PagerStyle>
+    <PagerStyle Mode="NumericPages" />
     <Columns>
         <asp:BoundColumn DataField="ID" Visible="False"></asp:BoundColumn>
         <asp:TemplateColumn HeaderText="主题">

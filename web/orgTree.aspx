@@ -3,9 +3,8 @@
 <html>
 <head><title>组织机构</title>
 <style type="text/css">
-#tvOrg ul { list-style:none; padding-left:14px; margin:0; } #tvOrg a.selected { background:#cde; }
-#menu { position:absolute; display:none; background:#fff; border:1px solid #999; padding:4px; }
-#menu input { display:block; width:70px; }
+#tvOrg a.selected { background:#cde; }
+#menu { position:absolute; display:none; background:#fff; }
 </style>
 <script type="text/javascript">
 function sel() { return document.getElementById('tvOrg_sel').value; }

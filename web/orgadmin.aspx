@@ -10,10 +10,10 @@ function ToolClick() {
 }
 </script>
 </head>
-<body style="margin:0">
+<body>
 <form id="Form1" runat="server">
 <table id="headTab" runat="server" width="100%"><tr>
-<td id="icon" runat="server"><b>组织机构和用户</b></td>
+<td id="icon" runat="server"></td>
 <td id="corptd" runat="server"><div id="links" runat="server"></div></td>
 <td align="right">
 <iewc:Toolbar id="tbar" runat="server">

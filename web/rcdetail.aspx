@@ -7,9 +7,9 @@
 <form id="Form1" runat="server">
 <h3><asp:Label id="lblSubj" runat="server"></asp:Label></h3>
 <table>
-<tr><td class="htd" nowrap>时间</td><td class="val"><asp:Label id="lblStart" runat="server"></asp:Label></td>
+<tr><td>时间</td><td><asp:Label id="lblStart" runat="server"></asp:Label></td>
     <asp:PlaceHolder id="phtd" runat="server"></asp:PlaceHolder></tr>
-<tr><td class="htd" nowrap>状态</td><td class="val" colspan="3"><asp:Label id="lblState" runat="server"></asp:Label></td></tr>
+<tr><td>状态</td><td colspan="3"><asp:Label id="lblState" runat="server"></asp:Label></td></tr>
 <tr><td id="taskCont" runat="server" colspan="4"></td></tr>
 </table>
 <div id="divFooter" runat="server">

@@ -3,7 +3,6 @@
 <html>
 <head>
 <title>我的任务</title>
-<style type="text/css">.del { color:red; margin-left:4px; text-decoration:none; }</style>
 <script type="text/javascript">
 function mon(r) { r.style.backgroundColor = '#eef3ff'; }
 function mout(r) { r.style.backgroundColor = ''; }
@@ -52,8 +51,7 @@ function delMsg(id) { __doPostBack('btnDelMsg', id); return false; }
 </div>
 <asp:Label id="lblMsg" runat="server"></asp:Label>
 <asp:DataGrid id="dgMytasks" runat="server" AutoGenerateColumns="False" AllowPaging="True" PageSize="10" Width="100%">
-    <HeaderStyle Font-Bold="True"></HeaderStyle>
-    <PagerStyle Mode="NumericPages" HorizontalAlign="Right"></PagerStyle>
+    <PagerStyle Mode="NumericPages" />
     <Columns>
         <asp:BoundColumn DataField="ID" HeaderText="编号"></asp:BoundColumn>
         <asp:BoundColumn DataField="Maker" HeaderText="发布人"></asp:BoundColumn>

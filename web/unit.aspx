@@ -2,10 +2,8 @@
 <html>
 <head><title>机构和人员维护</title>
 <style type="text/css">
-.box { float:left; width:100px; height:40px; margin:6px; padding-top:20px; text-align:center; border:1px solid #ccc; }
-.unit { background:#eef3ff; } .user { background:#fff; }
-#menu { position:absolute; display:none; background:#fff; border:1px solid #999; padding:4px; }
-#menu a { display:block; padding:2px 12px; }
+#menu { position:absolute; display:none; background:#fff; }
+#menu a { display:block; }
 </style>
 <script type="text/javascript">
 var nodeId = '<%= NodeID %>', cur = '';
@@ -16,7 +14,7 @@ function showMenu(e, items) {
   if (e.stopPropagation) e.stopPropagation();
   return false;
 }
-function pagemenu(e) { cur = ''; return showMenu(e, ['新建机构', "addItem('addunit')", '新建用户', "addItem('adduser')", '上一级', "document.getElementById('btn2').click()", '刷新', 'location.reload()', '帮助', 'showHelp()']); }
+function pagemenu(e) { cur = ''; return showMenu(e, ['新建机构', "addItem('addunit')", '新建用户', "addItem('adduser')"]); }
 function unitmenu(id, txt) { cur = id; return showMenu(event, ['打开', 'openItem()', '重命名', 'renameItem()', '删除', 'delItem()']); }
 function usermenu(id) { cur = id; return showMenu(event, ['打开', 'openItem()', '重命名', 'renameItem()', '克隆用户', 'cloneUser()', '删除', 'delItem()']); }
 function itemId() { return cur.substring(cur.indexOf('_') + 1); }

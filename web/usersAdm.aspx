@@ -14,7 +14,7 @@ function setUnits(tb) {
 </head>
 <body>
 <form id="Form1" runat="server">
-<b><%= ViewState["title"] %></b>
+<h3><%= ViewState["title"] %></h3>
 <asp:DataGrid id="dgUsers" runat="server" AutoGenerateColumns="False" Width="100%">
 <Columns>
 <asp:BoundColumn DataField="ID" HeaderText="编号" ReadOnly="True" />
@@ -54,7 +54,7 @@ function setUnits(tb) {
 </asp:TemplateColumn>
 <asp:EditCommandColumn HeaderText="编辑" EditText="编辑" UpdateText="更新" CancelText="取消" />
 <asp:TemplateColumn HeaderText="密码/状态">
-<ItemTemplate><asp:ImageButton id="ibPwdReset" runat="server" ImageUrl="images/lock.gif" ToolTip="重置为初始密码" OnClick="PwdReset" OnClientClick="return confirm('确定重置该用户的密码吗？');" />
+<ItemTemplate><asp:ImageButton id="ibPwdReset" runat="server" ImageUrl="images/lock.gif" ToolTip="重置为初始密码" OnClick="PwdReset" />
 <asp:ImageButton id="ibSwitch" runat="server" OnClick="SwitchStatus" /></ItemTemplate>
 </asp:TemplateColumn>
 </Columns>

@@ -22,21 +22,13 @@ Namespace FredCK.FCKeditorV2
             End Set
         End Property
 
-        ' Kept and rendered as data-config; a plain textarea has no uploads to switch off.
+        ' Pages set it to switch uploads off; a plain textarea has none, so nothing reads it.
         Public Property CustomConfigurationsPath As String
-            Get
-                Return If(CStr(ViewState("CustomConfigurationsPath")), "")
-            End Get
-            Set(ByVal v As String)
-                ViewState("CustomConfigurationsPath") = v
-            End Set
-        End Property
 
         Protected Overrides Sub AddAttributesToRender(ByVal writer As HtmlTextWriter)
             writer.AddAttribute(HtmlTextWriterAttribute.Name, UniqueID)
             writer.AddAttribute(HtmlTextWriterAttribute.Rows, "12")
             If Width.IsEmpty Then writer.AddStyleAttribute(HtmlTextWriterStyle.Width, "100%")
-            If CustomConfigurationsPath <> "" Then writer.AddAttribute("data-config", CustomConfigurationsPath)
             MyBase.AddAttributesToRender(writer)
         End Sub
 

@@ -1,4 +1,4 @@
-' Stands in for the IE WebControls TabStrip (with Tab, TabSeparator) and MultiPage (with PageView).
+' Stands in for the IE WebControls TabStrip (with Tab) and MultiPage (with PageView).
 ' Tabs are links; a click stores the tab's index in a hidden field, shows the matching PageView of the
 ' MultiPage named by TargetID and, with AutoPostBack, posts back to raise SelectedIndexChange.
 Imports System.Collections.ObjectModel
@@ -7,38 +7,19 @@ Imports System.Web.UI.WebControls
 
 Namespace Microsoft.Web.UI.WebControls
 
-    Public MustInherit Class TabItem
-    End Class
-
     Public Class Tab
-        Inherits TabItem
         Public Property Text As String = ""
     End Class
 
-    Public Class TabSeparator
-        Inherits TabItem
-    End Class
-
-    <ParseChildren(True, "Items"), PersistChildren(False)>
+    <ParseChildren(True, "Items")>
     Public Class TabStrip
-        Inherits WebControl
+        Inherits IewcControl
         Implements IPostBackDataHandler
 
         Public Event SelectedIndexChange As EventHandler
 
-        Private ReadOnly _items As New Collection(Of TabItem)
+        Public ReadOnly Property Items As New Collection(Of Tab)
 
-        Public Sub New()
-            MyBase.New(HtmlTextWriterTag.Div)
-        End Sub
-
-        Public ReadOnly Property Items As Collection(Of TabItem)
-            Get
-                Return _items
-            End Get
-        End Property
-
-        ' Index among the Tab items (separators are not counted).
         Public Property SelectedIndex As Integer
             Get
                 Dim o As Object = ViewState("SelectedIndex")
@@ -49,15 +30,7 @@ Namespace Microsoft.Web.UI.WebControls
             End Set
         End Property
 
-        Public Property AutoPostBack As Boolean
-            Get
-                Dim o As Object = ViewState("AutoPostBack")
-                Return If(o Is Nothing, True, CBool(o))
-            End Get
-            Set(ByVal value As Boolean)
-                ViewState("AutoPostBack") = value
-            End Set
-        End Property
+        Public Property AutoPostBack As Boolean = True
 
         ' ID of the MultiPage whose PageView follows the selected tab.
         Public Property TargetID As String = ""
@@ -69,7 +42,6 @@ Namespace Microsoft.Web.UI.WebControls
 
         Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
             MyBase.OnPreRender(e)
-            IewcScript.Register(Me)
             Dim mp As MultiPage = Target()
             If mp IsNot Nothing Then mp.SelectedIndex = SelectedIndex
         End Sub
@@ -79,15 +51,9 @@ Namespace Microsoft.Web.UI.WebControls
             Dim click As String = "iewcTab(this,'" & ClientID & "',{0},'" & If(mp Is Nothing, "", mp.ClientID) & "');" &
                 If(AutoPostBack, Page.ClientScript.GetPostBackEventReference(Me, "") & ";", "") & "return false;"
             writer.Write("<input type=""hidden"" id=""" & ClientID & "_sel"" name=""" & UniqueID & """ value=""" & SelectedIndex & """ />")
-            Dim n As Integer = 0
-            For Each it As TabItem In _items
-                If TypeOf it Is Tab Then
-                    writer.Write("<a href=""#""" & If(n = SelectedIndex, " class=""selected"" style=""font-weight:bold""", "") &
-                                 " onclick=""" & Attr(String.Format(click, n)) & """>" & CType(it, Tab).Text & "</a> &nbsp;")
-                    n += 1
-                Else
-                    writer.Write("<span class=""sep""></span>")
-                End If
+            For i As Integer = 0 To Items.Count - 1
+                writer.Write("<a href=""#""" & If(i = SelectedIndex, " class=""selected"" style=""font-weight:bold""", "") &
+                             " onclick=""" & Attr(String.Format(click, i)) & """>" & Items(i).Text & "</a> &nbsp;")
             Next
         End Sub
 
@@ -106,23 +72,16 @@ Namespace Microsoft.Web.UI.WebControls
     End Class
 
     ' Renders every PageView; all but the selected one are hidden, so their fields still post back.
-    <ParseChildren(False), PersistChildren(True)>
+    <ParseChildren(False)>
     Public Class MultiPage
         Inherits WebControl
+
+        ' Set by the TabStrip that targets this MultiPage, before each render.
+        Friend SelectedIndex As Integer
 
         Public Sub New()
             MyBase.New(HtmlTextWriterTag.Div)
         End Sub
-
-        Public Property SelectedIndex As Integer
-            Get
-                Dim o As Object = ViewState("SelectedIndex")
-                Return If(o Is Nothing, 0, CInt(o))
-            End Get
-            Set(ByVal value As Integer)
-                ViewState("SelectedIndex") = value
-            End Set
-        End Property
 
         Protected Overrides Sub AddParsedSubObject(ByVal obj As Object)
             If TypeOf obj Is PageView Then Controls.Add(CType(obj, PageView))
@@ -137,7 +96,7 @@ Namespace Microsoft.Web.UI.WebControls
         End Sub
     End Class
 
-    <ParseChildren(False), PersistChildren(True)>
+    <ParseChildren(False)>
     Public Class PageView
         Inherits WebControl
 

@@ -3,23 +3,20 @@
 ' posts back to raise ButtonClick with the clicked item as sender. Removed items and item texts are
 ' kept in ViewState, so they stay as code left them on later postbacks.
 Imports System.Collections.ObjectModel
-Imports System.Web.UI.WebControls
 
 Namespace Microsoft.Web.UI.WebControls
 
     Public MustInherit Class ToolbarItem
         Friend Owner As ToolbarItemCollection
-        Friend Origin As Integer = -1
 
         Public Property ID As String = ""
         Public Property Text As String = ""
-        Public Property ImageUrl As String = ""
         Public Property AutoPostBack As Boolean = True
 
-        ' Current position in the toolbar's Items.
+        ' Current position in the toolbar's Items; -1 once removed.
         Public ReadOnly Property Index As Integer
             Get
-                Return If(Owner Is Nothing, -1, Owner.IndexOf(Me))
+                Return Owner.IndexOf(Me)
             End Get
         End Property
     End Class
@@ -43,43 +40,28 @@ Namespace Microsoft.Web.UI.WebControls
             MyBase.InsertItem(index, item)
             item.Owner = Me
         End Sub
-
-        Protected Overrides Sub RemoveItem(ByVal index As Integer)
-            Me(index).Owner = Nothing
-            MyBase.RemoveItem(index)
-        End Sub
     End Class
 
-    <ParseChildren(True, "Items"), PersistChildren(False)>
+    <ParseChildren(True, "Items")>
     Public Class Toolbar
-        Inherits WebControl
+        Inherits IewcControl
         Implements IPostBackEventHandler
 
         Public Event ButtonClick As EventHandler
 
-        Private ReadOnly _items As New ToolbarItemCollection()
-
-        Public Sub New()
-            MyBase.New(HtmlTextWriterTag.Div)
-        End Sub
-
-        Public ReadOnly Property Items As ToolbarItemCollection
-            Get
-                Return _items
-            End Get
-        End Property
+        Public ReadOnly Property Items As New ToolbarItemCollection()
+        ' The items as the markup declares them; ViewState names items by their place here.
+        Private _declared As List(Of ToolbarItem)
 
         Protected Overrides Sub OnInit(ByVal e As EventArgs)
             MyBase.OnInit(e)
-            For i As Integer = 0 To _items.Count - 1
-                _items(i).Origin = i
-            Next
+            _declared = New List(Of ToolbarItem)(Items)
         End Sub
 
         Protected Overrides Function SaveViewState() As Object
             Dim st As New ArrayList()
-            For Each it As ToolbarItem In _items
-                st.Add(New Pair(it.Origin, it.Text))
+            For Each it As ToolbarItem In Items
+                st.Add(New Pair(_declared.IndexOf(it), it.Text))
             Next
             Return New Pair(MyBase.SaveViewState(), st)
         End Function
@@ -87,30 +69,23 @@ Namespace Microsoft.Web.UI.WebControls
         Protected Overrides Sub LoadViewState(ByVal savedState As Object)
             Dim p As Pair = CType(savedState, Pair)
             MyBase.LoadViewState(p.First)
-            Dim all As New List(Of ToolbarItem)(_items)
-            _items.Clear()
+            Items.Clear()
             For Each s As Pair In CType(p.Second, ArrayList)
-                Dim it As ToolbarItem = all(CInt(s.First))
+                Dim it As ToolbarItem = _declared(CInt(s.First))
                 it.Text = CStr(s.Second)
-                _items.Add(it)
+                Items.Add(it)
             Next
         End Sub
 
-        Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
-            MyBase.OnPreRender(e)
-            IewcScript.Register(Me)
-        End Sub
-
         Protected Overrides Sub RenderContents(ByVal writer As HtmlTextWriter)
-            For i As Integer = 0 To _items.Count - 1
-                Dim it As ToolbarItem = _items(i)
-                Dim img As String = If(it.ImageUrl = "", "", "<img src=""" & Attr(ResolveUrl(it.ImageUrl)) & """ alt="""" />")
+            For i As Integer = 0 To Items.Count - 1
+                Dim it As ToolbarItem = Items(i)
                 If TypeOf it Is ToolbarButton Then
                     Dim click As String = "if(iewcTb(this,'" & ClientID & "','" & it.ID & "'))" &
                         If(it.AutoPostBack, "{" & Page.ClientScript.GetPostBackEventReference(Me, i.ToString()) & "}", "{}") & "return false;"
-                    writer.Write("<a href=""#"" class=""button"" onclick=""" & Attr(click) & """>" & img & it.Text & "</a> ")
+                    writer.Write("<a href=""#"" class=""button"" onclick=""" & Attr(click) & """>" & it.Text & "</a> ")
                 ElseIf TypeOf it Is ToolbarLabel Then
-                    writer.Write("<span class=""label"">" & img & it.Text & "</span> ")
+                    writer.Write("<span class=""label"">" & it.Text & "</span> ")
                 Else
                     writer.Write("<span class=""sep"">|</span> ")
                 End If
@@ -119,8 +94,8 @@ Namespace Microsoft.Web.UI.WebControls
 
         Public Sub RaisePostBackEvent(ByVal eventArgument As String) Implements IPostBackEventHandler.RaisePostBackEvent
             Dim i As Integer
-            If Integer.TryParse(eventArgument, i) AndAlso i >= 0 AndAlso i < _items.Count Then
-                RaiseEvent ButtonClick(_items(i), EventArgs.Empty)
+            If Integer.TryParse(eventArgument, i) AndAlso i >= 0 AndAlso i < Items.Count Then
+                RaiseEvent ButtonClick(Items(i), EventArgs.Empty)
             End If
         End Sub
     End Class

@@ -4,14 +4,12 @@
 ' hidden field as SelectedNodeIndex. The whole node tree is kept in ViewState.
 Imports System.Collections.ObjectModel
 Imports System.Collections.Specialized
-Imports System.Web.UI.WebControls
 
 Namespace Microsoft.Web.UI.WebControls
 
     <ParseChildren(True, "Nodes")>
     Public Class TreeNode
         Friend Owner As TreeNodeCollection
-        Private _nodes As TreeNodeCollection
 
         Public Property ID As String = ""
         Public Property Text As String = ""
@@ -22,11 +20,10 @@ Namespace Microsoft.Web.UI.WebControls
         Public Property DefaultStyle As CssCollection
 
         Public ReadOnly Property Nodes As TreeNodeCollection
-            Get
-                If _nodes Is Nothing Then _nodes = New TreeNodeCollection(Me)
-                Return _nodes
-            End Get
-        End Property
+
+        Public Sub New()
+            Nodes = New TreeNodeCollection(Me)
+        End Sub
 
         ' The TreeNode or TreeView holding this node.
         Public ReadOnly Property Parent As Object
@@ -53,17 +50,12 @@ Namespace Microsoft.Web.UI.WebControls
     Public Class TreeNodeCollection
         Inherits Collection(Of TreeNode)
 
-        Private ReadOnly _parent As Object
-
-        Public Sub New(ByVal parent As Object)
-            _parent = parent
-        End Sub
-
+        ' The TreeNode or TreeView that holds the collection.
         Public ReadOnly Property Parent As Object
-            Get
-                Return _parent
-            End Get
-        End Property
+
+        Public Sub New(ByVal holder As Object)
+            Parent = holder
+        End Sub
 
         Protected Overrides Sub InsertItem(ByVal index As Integer, ByVal item As TreeNode)
             MyBase.InsertItem(index, item)
@@ -71,42 +63,28 @@ Namespace Microsoft.Web.UI.WebControls
         End Sub
     End Class
 
-    <ParseChildren(True, "Nodes"), PersistChildren(False)>
+    <ParseChildren(True, "Nodes")>
     Public Class TreeView
-        Inherits WebControl
+        Inherits IewcControl
         Implements IPostBackDataHandler
 
-        Private ReadOnly _nodes As TreeNodeCollection
+        Public ReadOnly Property Nodes As TreeNodeCollection
 
         Public Sub New()
-            MyBase.New(HtmlTextWriterTag.Div)
-            _nodes = New TreeNodeCollection(Me)
+            Nodes = New TreeNodeCollection(Me)
         End Sub
-
-        Public ReadOnly Property Nodes As TreeNodeCollection
-            Get
-                Return _nodes
-            End Get
-        End Property
 
         Public Property CheckBoxes As Boolean
         ' Frame or window that node links open in.
         Public Property Target As String = ""
 
-        Public Property SelectedNodeIndex As String
-            Get
-                Dim o As Object = ViewState("SelectedNodeIndex")
-                Return If(o Is Nothing, "0", CStr(o))
-            End Get
-            Set(ByVal value As String)
-                ViewState("SelectedNodeIndex") = value
-            End Set
-        End Property
+        ' Comes back with each postback in the hidden field.
+        Public Property SelectedNodeIndex As String = "0"
 
         ' index is dotted: "0.1.2" is the third child of the second child of the first root node.
         ' Nothing when no node has that index.
         Public Function GetNodeFromIndex(ByVal index As String) As TreeNode
-            Dim nds As TreeNodeCollection = _nodes
+            Dim nds As TreeNodeCollection = Nodes
             Dim nd As TreeNode = Nothing
             Dim i As Integer
             For Each part As String In index.Split("."c)
@@ -118,7 +96,7 @@ Namespace Microsoft.Web.UI.WebControls
         End Function
 
         Protected Overrides Function SaveViewState() As Object
-            Return New Pair(MyBase.SaveViewState(), SaveNodes(_nodes))
+            Return New Pair(MyBase.SaveViewState(), SaveNodes(Nodes))
         End Function
 
         Private Shared Function SaveNodes(ByVal nds As TreeNodeCollection) As ArrayList
@@ -133,7 +111,7 @@ Namespace Microsoft.Web.UI.WebControls
         Protected Overrides Sub LoadViewState(ByVal savedState As Object)
             Dim p As Pair = CType(savedState, Pair)
             MyBase.LoadViewState(p.First)
-            LoadNodes(_nodes, CType(p.Second, ArrayList))
+            LoadNodes(Nodes, CType(p.Second, ArrayList))
         End Sub
 
         ' Nodes declared in markup are reused in place, so their page fields stay valid.
@@ -152,14 +130,9 @@ Namespace Microsoft.Web.UI.WebControls
             Next
         End Sub
 
-        Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
-            MyBase.OnPreRender(e)
-            IewcScript.Register(Me)
-        End Sub
-
         Protected Overrides Sub RenderContents(ByVal writer As HtmlTextWriter)
             writer.Write("<input type=""hidden"" id=""" & ClientID & "_sel"" name=""" & UniqueID & """ value=""" & Attr(SelectedNodeIndex) & """ />")
-            RenderNodes(writer, _nodes, "", True)
+            RenderNodes(writer, Nodes, "", True)
         End Sub
 
         Private Sub RenderNodes(ByVal w As HtmlTextWriter, ByVal nds As TreeNodeCollection, ByVal prefix As String, ByVal shown As Boolean)

@@ -1,6 +1,8 @@
 ' Stands in for the IE WebControls library (Microsoft.Web.UI.WebControls), which no registry serves:
 ' TabStrip/MultiPage, Toolbar and TreeView as plain HTML with a little shared script.
-' This file: the shared client script and CssCollection.
+' This file: the shared client script, the base of the controls that use it, and CssCollection.
+Imports System.Web.UI.WebControls
+
 Namespace Microsoft.Web.UI.WebControls
 
     ' Inline CSS text ("font-weight:bold;color:#f60;") given to an item's style attribute.
@@ -16,9 +18,25 @@ Namespace Microsoft.Web.UI.WebControls
         End Function
     End Class
 
+    ' A div whose client side runs on the shared script (TabStrip, Toolbar, TreeView).
+    Public MustInherit Class IewcControl
+        Inherits WebControl
+
+        Protected Sub New()
+            MyBase.New(HtmlTextWriterTag.Div)
+        End Sub
+
+        ' Registers the script and __doPostBack.
+        Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
+            MyBase.OnPreRender(e)
+            Page.ClientScript.RegisterClientScriptBlock(GetType(IewcScript), "iewc", IewcScript.Js, True)
+            Page.ClientScript.GetPostBackEventReference(Me, "")
+        End Sub
+    End Class
+
     Friend Module IewcScript
         ' iewcFire runs a client event written as an attribute (onbuttonclick, onSelectedIndexChange...).
-        Private Const Js As String =
+        Public Const Js As String =
             "function iewcFire(el,name,self){var a=el&&el.getAttribute(name);return a?new Function(a).call(self||el):true;}" & vbLf &
             "function iewcTab(a,id,idx,mp){document.getElementById(id+'_sel').value=idx;" &
             "var t=document.getElementById(id).getElementsByTagName('a');for(var i=0;i<t.length;i++)t[i].className=t[i]==a?'selected':'';" &
@@ -30,12 +48,6 @@ Namespace Microsoft.Web.UI.WebControls
             "iewcFire(tv,'onselectedindexchange');}" & vbLf &
             "function iewcTvX(x,id){var ul=x.parentNode.getElementsByTagName('ul')[0],open=ul.style.display=='none';" &
             "ul.style.display=open?'':'none';x.innerHTML=open?'-':'+';iewcFire(document.getElementById(id),open?'onexpand':'oncollapse');}"
-
-        ' Registers the script and __doPostBack; called from each control's OnPreRender.
-        Sub Register(ByVal c As Control)
-            c.Page.ClientScript.RegisterClientScriptBlock(GetType(IewcScript), "iewc", Js, True)
-            c.Page.ClientScript.GetPostBackEventReference(c, "")
-        End Sub
 
         Function Attr(ByVal s As String) As String
             Return HttpUtility.HtmlAttributeEncode(s)

@@ -21,9 +21,6 @@ Namespace System.Data.OleDb
         Friend ReadOnly Cn As New SqliteConnection()
         Private cs As String
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(ByVal connectionString As String)
             cs = connectionString
         End Sub
@@ -70,12 +67,7 @@ Namespace System.Data.OleDb
         Public Overrides Sub Open()
             Dim b As New DbConnectionStringBuilder()
             b.ConnectionString = cs
-            Dim file As String = b("Data Source")
-            If file.Contains("|DataDirectory|") Then
-                Dim dir As Object = AppDomain.CurrentDomain.GetData("DataDirectory")
-                If dir Is Nothing Then dir = Path.Combine(HttpRuntime.AppDomainAppPath, "App_Data")
-                file = Path.Combine(CStr(dir), file.Replace("|DataDirectory|", ""))
-            End If
+            Dim file As String = Path.Combine(CStr(AppDomain.CurrentDomain.GetData("DataDirectory")), CStr(b("Data Source")).Replace("|DataDirectory|", ""))
             SyncLock GetType(OleDbConnection)
                 If Not IO.File.Exists(file) Then
                     Dim tmp As String = file & ".new.mdb"
@@ -104,11 +96,6 @@ Namespace System.Data.OleDb
         Protected Overrides Function CreateDbCommand() As DbCommand
             Return New OleDbCommand("", Me)
         End Function
-
-        Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-            If disposing Then Cn.Dispose()
-            MyBase.Dispose(disposing)
-        End Sub
     End Class
 
     Public Class OleDbTransaction
@@ -155,9 +142,6 @@ Namespace System.Data.OleDb
         Private Shared ReadOnly AccessSql As New Regex("\blike\s*'(?:[^']|'')*'|'(?:[^']|'')*'|\[[^\]]*\]|#([^#]*)#|\bnow\b(?:\s*\(\s*\))?|\b(?:len|mid)(?=\s*\()|\?", RegexOptions.IgnoreCase)
         Private Shared ReadOnly Top As New Regex("^\s*select\s+top\s+(\d+)\s", RegexOptions.IgnoreCase)
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(ByVal cmdText As String)
             CommandText = cmdText
         End Sub
@@ -173,30 +157,12 @@ Namespace System.Data.OleDb
         Public Overrides Property DesignTimeVisible() As Boolean
         Public Overrides Property UpdatedRowSource() As UpdateRowSource
 
-        Public Shadows Property Connection() As OleDbConnection
-            Get
-                Return cn
-            End Get
-            Set(ByVal value As OleDbConnection)
-                cn = value
-            End Set
-        End Property
-
         Protected Overrides Property DbConnection() As DbConnection
             Get
                 Return cn
             End Get
             Set(ByVal value As DbConnection)
                 cn = value
-            End Set
-        End Property
-
-        Public Shadows Property Transaction() As OleDbTransaction
-            Get
-                Return tx
-            End Get
-            Set(ByVal value As OleDbTransaction)
-                tx = value
             End Set
         End Property
 
@@ -238,14 +204,10 @@ Namespace System.Data.OleDb
         End Function
 
         Public Overrides Function ExecuteScalar() As Object
-            Using r As OleDbDataReader = ExecuteReader()
+            Using r As OleDbDataReader = ExecuteReader(CommandBehavior.Default)
                 If r.Read() Then Return r.GetValue(0)
             End Using
             Return Nothing
-        End Function
-
-        Public Shadows Function ExecuteReader() As OleDbDataReader
-            Return ExecuteReader(CommandBehavior.Default)
         End Function
 
         Public Shadows Function ExecuteReader(ByVal behavior As CommandBehavior) As OleDbDataReader
@@ -272,9 +234,7 @@ Namespace System.Data.OleDb
             Dim c As New SqliteCommand(sql, cn.Cn)
             If tx IsNot Nothing Then c.Transaction = tx.Tx
             For i As Integer = 0 To ps.Count - 1
-                Dim v As Object = ps(i).Value
-                If TypeOf v Is Date Then v = CDate(v).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
-                c.Parameters.Add(New SqliteParameter((i + 1).ToString(), If(v, DBNull.Value)))
+                c.Parameters.Add(New SqliteParameter((i + 1).ToString(), If(ps(i).Value, DBNull.Value)))
             Next
             Return c
         End Function
@@ -315,13 +275,6 @@ Namespace System.Data.OleDb
     Public Class OleDbDataAdapter
         Inherits DbDataAdapter
 
-        Public Sub New()
-        End Sub
-
-        Public Sub New(ByVal selectCommand As OleDbCommand)
-            Me.SelectCommand = selectCommand
-        End Sub
-
         Public Sub New(ByVal selectCommandText As String, ByVal selectConnection As OleDbConnection)
             SelectCommand = New OleDbCommand(selectCommandText, selectConnection)
         End Sub
@@ -339,15 +292,6 @@ Namespace System.Data.OleDb
     Public Class OleDbParameter
         Inherits DbParameter
 
-        Public Sub New()
-        End Sub
-
-        Public Sub New(ByVal name As String, ByVal dataType As OleDbType)
-            ParameterName = name
-            OleDbType = dataType
-        End Sub
-
-        Public Property OleDbType() As OleDbType
         Public Overrides Property DbType() As DbType
         Public Overrides Property Direction() As ParameterDirection
         Public Overrides Property IsNullable() As Boolean
@@ -367,8 +311,9 @@ Namespace System.Data.OleDb
 
         Private ReadOnly list As New List(Of OleDbParameter)
 
+        ' SQLite takes the value as it is; the type is not needed.
         Public Overloads Function Add(ByVal name As String, ByVal dataType As OleDbType) As OleDbParameter
-            Dim p As New OleDbParameter(name, dataType)
+            Dim p As New OleDbParameter With {.ParameterName = name}
             list.Add(p)
             Return p
         End Function

@@ -20,7 +20,7 @@ Module SmsPlatforms
     Private ReadOnly stateLock As New Object
 
     Private Class Account
-        Public Plat, User, Pwd, Opened As String
+        Public Plat, User, Opened As String
         Public Balance As Long
         Public Sent As Integer          ' messages sent, from the message lines
         Public LastSent As String = ""
@@ -28,15 +28,13 @@ Module SmsPlatforms
 
     Sub Main(ByVal args As String())
         stateFile = args(1)
-        SyncLock stateLock
-            If Not File.Exists(stateFile) Then
-                Dim opened As String = Date.Now.ToString("yyyy-MM-dd HH:mm:ss")
-                File.WriteAllLines(stateFile, {
-                    Join({"account", "A", "testA", "passA", CStr(100 * 10000), opened}, vbTab),
-                    Join({"account", "B", "testB", "passB", "1000", opened}, vbTab),
-                    Join({"account", "C", "testC", "passC", "1000", opened}, vbTab)})
-            End If
-        End SyncLock
+        If Not File.Exists(stateFile) Then
+            Dim opened As String = Date.Now.ToString("yyyy-MM-dd HH:mm:ss")
+            File.WriteAllLines(stateFile, {
+                Join({"account", "A", "testA", "passA", CStr(100 * 10000), opened}, vbTab),
+                Join({"account", "B", "testB", "passB", "1000", opened}, vbTab),
+                Join({"account", "C", "testC", "passC", "1000", opened}, vbTab)})
+        End If
         Dim listener As New TcpListener(IPAddress.Loopback, Integer.Parse(args(0)))
         listener.Start()
         Do
@@ -94,7 +92,7 @@ Module SmsPlatforms
                         If(acc.LastSent = "", "", vbCrLf & "LastDeliverTime=" & acc.LastSent)
                 ElseIf path = "/UserInterface/SendSms.asp" Then
                     Select Case Send(acc, q("Mobile"), q("Content"), PriceA)
-                        Case 0 : reply = "ResultCode=0" & vbCrLf & "ResultStr=发送成功"
+                        Case 0 : reply = "ResultCode=0"
                         Case 1 : reply = "ResultCode=2" & vbCrLf & "ResultStr=账户余额不足"
                         Case Else : reply = "ResultCode=3" & vbCrLf & "ResultStr=手机号码或短信内容为空"
                     End Select
@@ -110,12 +108,12 @@ Module SmsPlatforms
                 If acc Is Nothing Then
                     reply = "<root return=""-1"" info=""用户名或密码错误"" />"
                 ElseIf path = "/CASServer/SmsAPI/QueryUserInfo.jsp" Then
-                    reply = "<root return=""0"" info=""查询成功"">" & El("USERID", acc.User) & El("NAME", acc.User) & El("SIGN", "") &
+                    reply = "<root return=""0"">" & El("NAME", acc.User) & El("SIGN", "") &
                         El("RICHES", acc.Balance) & El("TOTALIN", acc.Balance + acc.Sent) & El("TOTALSEND", acc.Sent) &
                         El("maxchars_yd", 70) & El("maxchars_lt", 70) & El("maxchars_xlt", 60) & "</root>"
                 ElseIf path = "/CASServer/SmsAPI/SendMessage.jsp" Then
                     Select Case Send(acc, q("destnumbers"), q("msg"), 1)
-                        Case 0 : reply = "<root return=""0"" info=""下发成功"" taskid=""" & File.ReadAllLines(stateFile).Length & """ />"
+                        Case 0 : reply = "<root return=""0"" />"
                         Case 1 : reply = "<root return=""-2"" info=""短信余额不足"" />"
                         Case Else : reply = "<root return=""-3"" info=""号码或内容为空"" />"
                     End Select
@@ -125,18 +123,17 @@ Module SmsPlatforms
                 type = "text/xml"
                 Return Encoding.UTF8.GetBytes("<?xml version=""1.0"" encoding=""utf-8""?>" & vbCrLf & reply)
             Case "api.52ao.com"
-                ' Comma-separated fields after a code: 200 done, 101 wrong user or password.
-                Dim enc As Encoding = Encoding.GetEncoding(If(Web.HttpUtility.ParseQueryString(url.Query)("encode"), "GBK"))
-                Dim q = Web.HttpUtility.ParseQueryString(url.Query, enc)
+                ' A code, 200 done or 101 wrong user or password, and for the account query the balance.
+                Dim q = Web.HttpUtility.ParseQueryString(url.Query, Encoding.GetEncoding("GBK"))     ' the callers send encode=GBK
                 Dim acc As Account = Find("C", q("user"), q("pass"), True)
                 Dim reply As String
                 If acc Is Nothing Then
                     reply = "101"
                 ElseIf path = "/m/" Then
-                    reply = "200," & acc.Balance & "," & acc.Sent & ",条"
+                    reply = "200," & acc.Balance
                 ElseIf path = "/m/send/" Then
                     Select Case Send(acc, q("mobile"), q("content"), 1)
-                        Case 0 : reply = "200," & acc.Balance
+                        Case 0 : reply = "200"
                         Case 1 : reply = "102"
                         Case Else : reply = "103"
                     End Select
@@ -165,7 +162,7 @@ Module SmsPlatforms
                     End Using
                 End If
                 If pwd <> expected Then Return Nothing
-                found = New Account With {.Plat = plat, .User = user, .Pwd = f(3), .Balance = Long.Parse(f(4)), .Opened = f(5)}
+                found = New Account With {.Plat = plat, .User = user, .Balance = Long.Parse(f(4)), .Opened = f(5)}
             ElseIf found IsNot Nothing AndAlso f(0) = "message" AndAlso f(1) = plat AndAlso f(2) = user Then
                 found.Sent += f(4).Split(","c).Length
                 found.LastSent = f(3)

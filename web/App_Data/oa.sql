@@ -150,16 +150,16 @@ create table savedQueries (
 -- index.aspx and callback.aspx: the user's open tasks, new messages and coming calendar entries, seven
 -- at most; the markup binds ID, subject and endTime / fromName / startTime.
 insert into savedQueries values ('Incomplete',
-  'select ID,subject,startTime,endTime,importLev,(select [name] from users where ID = maintab.MakerID) as Maker from wf as maintab
+  'select ID,subject,endTime from wf as maintab
    where Users like ''%|'' || ?1 || ''|%'' and startTime <= datetime(''now'',''localtime'')
    and not exists (select ID from detail where taskID = maintab.ID and UserID = ?1 and complete = true)
    order by endTime is null, endTime, startTime limit 7');
 insert into savedQueries values ('getNewSMS',
-  'select ID,subject,sendTime,FromID,(select [name] from users where ID = maintab.FromID) as fromName from sms as maintab
+  'select ID,subject,(select [name] from users where ID = maintab.FromID) as fromName from sms as maintab
    where Users like ''%|'' || ?1 || ''|%'' and (readYet is null or not readYet like ''%|'' || ?1 || ''|%'')
    order by sendTime desc limit 7');
 insert into savedQueries values ('getNewRc',
-  'select ID,subject,class,startTime from calendar where UserID = ?1 and complete = false order by startTime limit 7');
+  'select ID,subject,startTime from calendar where UserID = ?1 and complete = false order by startTime limit 7');
 -- orgTree.aspx and editorg.aspx: the highest sortNum among the units under a parent.
 insert into savedQueries values ('getMaxSortNum_Unit',
   'select max(sortNum) from units where parentID = ?1');
