@@ -14,7 +14,7 @@ Public Class CalendarTests
     Private Function CalUser() As Browser
         If Not userMade Then
             Dim b As Browser = site.SignedIn("cal_user", "123456")
-            If Not b.Url.Contains("index.aspx") Then site.SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=cal_user")
+            If Not b.Url.Contains("index.aspx") Then site.AddUser("cal_user")
             userMade = True
         End If
         Return site.SignedIn("cal_user", "123456")

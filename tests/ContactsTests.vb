@@ -16,14 +16,14 @@ Public Class ContactsTests
     Private Function User() As Browser
         If userName Is Nothing Then
             userName = "ct" & Uniq()
-            userId = site.SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=" & userName).Split("_"c)(1)
+            userId = site.AddUser(userName)
         End If
         Return site.SignedIn(userName, "123456")
     End Function
 
     ' The unregistered copy allows few users, so the test's user goes again.
     Public Sub Dispose() Implements IDisposable.Dispose
-        If userId IsNot Nothing Then site.SignedIn("admin", "admin").GetPage("editorg.aspx?action=delitem&IsUnit=false&itemid=" & userId)
+        If userId IsNot Nothing Then site.DropUser(userId)
     End Sub
 
     ' A contact row as makeContact writes it; returns its ID.

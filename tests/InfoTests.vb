@@ -13,9 +13,9 @@ Public Class InfoTests
     ' Two users of this area (security level 低, not administrators, initial password 123456), added once.
     Private Function Reader() As Browser
         If readerName Is Nothing Then
-            Dim a As Browser = site.SignedIn("admin", "admin"), u As String = Uniq()
-            a.GetPage("editorg.aspx?action=adduser&pid=0&name=ir" & u)
-            a.GetPage("editorg.aspx?action=adduser&pid=0&name=io" & u)
+            Dim u As String = Uniq()
+            site.AddUser("ir" & u)
+            site.AddUser("io" & u)
             otherName = "io" & u
             readerName = "ir" & u
         End If

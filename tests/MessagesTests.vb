@@ -15,14 +15,14 @@ Public Class MessagesTests
     Private Function Peer() As Browser
         If peerName Is Nothing Then
             peerName = "msg" & Uniq()
-            peerId = site.SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=" & peerName).Split("_"c)(1)
+            peerId = site.AddUser(peerName)
         End If
         Return site.SignedIn(peerName, "123456")
     End Function
 
     ' The unregistered copy allows few users, so the test's user goes again.
     Public Sub Dispose() Implements IDisposable.Dispose
-        If peerId IsNot Nothing Then site.SignedIn("admin", "admin").GetPage("editorg.aspx?action=delitem&IsUnit=false&itemid=" & peerId)
+        If peerId IsNot Nothing Then site.DropUser(peerId)
     End Sub
 
     ' Fills and submits the compose form: a new one, or (onPage) the one the browser shows.

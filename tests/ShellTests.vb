@@ -16,8 +16,7 @@ Public Class ShellTests
     Private Function User() As Browser
         If userName Is Nothing Then
             Dim name As String = "sh" & Uniq()
-            Dim r As String = site.SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=" & name)
-            userId = r.Split("_"c)(1)
+            userId = site.AddUser(name)
             userName = name
         End If
         Return site.SignedIn(userName, "123456")

@@ -56,6 +56,15 @@ Public Class SiteFixture
         Return Directory.GetFiles(d).OrderBy(Function(f) File.GetLastWriteTime(f)).Select(Function(f) File.ReadAllText(f)).ToArray()
     End Function
 
+    ''' <summary>Adds a user to the top unit through the organisation endpoint, as admin; returns the ID.</summary>
+    Public Function AddUser(name As String) As String
+        Return SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=" & name).Split("_"c)(1)
+    End Function
+
+    Public Sub DropUser(id As String)
+        SignedIn("admin", "admin").GetPage("editorg.aspx?action=delitem&IsUnit=false&itemid=" & id)
+    End Sub
+
     Public Function SignedIn(name As String, pass As String) As Browser
         Dim b As New Browser(Me)
         b.GetPage("login.aspx")

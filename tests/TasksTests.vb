@@ -18,7 +18,7 @@ Public Class TasksTests
         If names Is Nothing Then
             Dim n() As String = {"tk" & Uniq(), "tk" & Uniq()}, ph(1) As String
             For i As Integer = 0 To 1
-                site.SignedIn("admin", "admin").GetPage("editorg.aspx?action=adduser&pid=0&name=" & n(i))
+                site.AddUser(n(i))
                 Dim u As Browser = site.SignedIn(n(i), "123456")
                 ph(i) = "139" & (New Random).Next(10000000, 99999999)
                 u.Personal(ph(i), n(i) & "@example.com")
