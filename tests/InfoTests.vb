@@ -160,7 +160,7 @@ Public Class InfoTests
         Comment(o, id, "意见" & title)
         Assert.Contains("意见" & title, o.Html)
         Assert.DoesNotContain("rptOpition$", o.Html)
-        Find(a, title)
+        a.GetPage("InfoCenter.aspx")
         Assert.Equal({"2", "1"}, Cells(a, title).Skip(3).Take(2))
         a.GetPage("InfoDetail.aspx?id=" & id)
         Dim button As String = Regex.Match(a.Html, "name=""(rptOpition\$[^""]*)""").Groups(1).Value

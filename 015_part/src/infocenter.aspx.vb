@@ -56,9 +56,9 @@ Public Class InfoCenter
                 ddlInfoType.SelectedValue = Request("type")
             End If
 
-            BindDG(0)
-
             Session("opins") = Nothing
+
+            BindDG(0)
         End If
     End Sub
 
