@@ -110,6 +110,18 @@ Public Class OrgTests
         Assert.Equal("", Index(b, "Unit_" & d))
         b.PostBack("", "", "btnReloadTV", "刷新")
         Assert.StartsWith(Index(b, "Unit_" & c) & ".", Index(b, "Unit_" & d))
+
+        ' A unit whose index starts with the cut unit's digits ("0.1.10" after "0.1.1") is not inside it.
+        Dim o As Browser = site.SignedIn("admin", "admin"), units As New List(Of String)
+        Dim e As String = NewId(Org(o, "addunit", "pid", r, "name", "E" & u))
+        For i As Integer = 0 To 10
+            units.Add(NewId(Org(o, "addunit", "pid", e, "name", "E" & i & u)))
+        Next
+        b.PostBack("", "", "btnReloadTV", "刷新")
+        Dim cut As String = Index(b, "Unit_" & units(1)), into As String = Index(b, "Unit_" & units(10))
+        Assert.StartsWith(cut, into)
+        b.PostBack("btnPaste", "", "idxToMove", cut, "srcIndex", into)
+        Assert.StartsWith(Index(b, "Unit_" & units(10)) & ".", Index(b, "Unit_" & units(1)))
         Drop(b, x, y)
     End Sub
 
@@ -126,6 +138,11 @@ Public Class OrgTests
         Assert.Contains("return unitmenu(&#39;Unit_" & s & "&#39;,&#39;S" & u & "&#39;);", b.Html)
         b.PostBack("btn2", "")
         Assert.Contains("unit.aspx?id=0", b.Url)
+        ' The unit menu's 用户管理 lists the unit's users for editing.
+        Assert.Contains("parent.detail('usersAdm.aspx?IsUnit=true&id=' + itemId())", b.Html)
+        b.GetPage("usersAdm.aspx?IsUnit=true&id=" & a)
+        Assert.Contains("用户管理：U" & u, b.Html)
+        Assert.Contains("P" & u, b.Html)
         Drop(b, p)
     End Sub
 

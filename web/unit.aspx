@@ -15,11 +15,12 @@ function showMenu(e, items) {
   return false;
 }
 function pagemenu(e) { cur = ''; return showMenu(e, ['新建机构', "addItem('addunit')", '新建用户', "addItem('adduser')"]); }
-function unitmenu(id, txt) { cur = id; return showMenu(event, ['打开', 'openItem()', '重命名', 'renameItem()', '删除', 'delItem()']); }
+function unitmenu(id, txt) { cur = id; return showMenu(event, ['打开', 'openItem()', '用户管理', 'unitUsers()', '重命名', 'renameItem()', '删除', 'delItem()']); }
 function usermenu(id) { cur = id; return showMenu(event, ['打开', 'openItem()', '重命名', 'renameItem()', '克隆用户', 'cloneUser()', '删除', 'delItem()']); }
 function itemId() { return cur.substring(cur.indexOf('_') + 1); }
 function isUnit() { return cur.indexOf('Unit') == 0; }
 function openItem() { document.getElementById(cur).click(); }
+function unitUsers() { parent.detail('usersAdm.aspx?IsUnit=true&id=' + itemId()); }
 function showHelp() { window.open('OA_help.aspx?subject=unit'); }
 // editorg.aspx decodes its text parameters once more, so they go encoded twice.
 function enc(s) { return encodeURIComponent(encodeURIComponent(s)); }

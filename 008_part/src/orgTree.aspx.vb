@@ -206,7 +206,7 @@ Public Class orgTree
         Dim desId As String
         idxToMove = Me.idxToMove.Value
         srcIndex = Me.srcIndex.Value
-        If idxToMove = "" Or idxToMove = "0" Or srcIndex = "" Or idxToMove = srcIndex Or srcIndex.IndexOf(idxToMove) = 0 Then
+        If idxToMove = "" Or idxToMove = "0" Or srcIndex = "" Or idxToMove = srcIndex Or srcIndex.IndexOf(idxToMove & ".") = 0 Then
 
         Else
             srcNode = Me.tvOrg.GetNodeFromIndex(idxToMove)
