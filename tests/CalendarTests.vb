@@ -92,6 +92,10 @@ Public Class CalendarTests
         a.GetPage("myCalendar.aspx")
         Find(a, "subject", key)
         Assert.Empty(Listed(a, key))
+        ' An entry with no time is saved at the time of saving.
+        Save(a, key & "无时间", "")
+        Assert.Contains("日程记录已成功保存", a.Html)
+        Assert.Equal(Now.Date, CDate(site.Sql("select startTime from calendar where subject = @p0", key & "无时间")).Date)
     End Sub
 
     <Fact>

@@ -151,6 +151,8 @@ Public Class ContactsTests
         Assert.Equal({"公" & u}, Listed(b))
         Assert.Contains("images/lock.gif", b.Html)
         Assert.Contains("<a class=""aspNetDisabled""><img src='images/del_gray.gif' /></a>", b.Html)
+        b.PostBack("dgContact$ctl02$ctl00", "")   ' the locked delete link of the one row
+        Assert.Equal({"公" & u}, Listed(b))
         Assert.Contains("公" & u, b.GetPage("contactdetail.aspx?id=" & pubId))
         Assert.Contains("你无权查看该联系人！", b.GetPage("contactdetail.aspx?id=" & privId))
 

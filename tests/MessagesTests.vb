@@ -64,6 +64,11 @@ Public Class MessagesTests
         Assert.Single(Listed(p, subject))
         a.GetPage("mymsg.aspx")
         Assert.Single(Listed(a, subject))
+        ' A subject is shown as the text it is.
+        Send(a, peerName, "<" & subject & ">")
+        p.GetPage("mymsg.aspx")
+        p.GetPage(Listed(p, "&lt;" & subject & "&gt;")(0))
+        Assert.Contains("&lt;" & subject & "&gt;", p.Html)
     End Sub
 
     <Fact>
@@ -95,6 +100,8 @@ Public Class MessagesTests
     Public Sub ReadMessageIsMarkedReadAndCanBeRepliedForwardedDeleted()
         Dim p As Browser = Peer(), a As Browser = site.SignedIn("admin", "admin"), subject As String = "阅读" & Uniq()
         Send(a, peerName, subject, "<b>内容" & subject & "</b>")
+        Send(a, "admin", subject & "自", "私" & subject)
+        Assert.DoesNotContain("私" & subject, p.GetPage("msg.aspx?fwid=" & CStr(site.Sql("select max(ID) from sms where subject = @p0", subject & "自"))))
         p.GetPage("mymsg.aspx")
         Dim url As String = Listed(p, subject)(0)
         p.GetPage(url)

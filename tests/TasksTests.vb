@@ -110,6 +110,7 @@ Public Class TasksTests
         Submit(a, "tbSubject", subject & "改", "tbUsers", "admin," & p)
         Assert.Contains("任务已成功保存！", a.Html)
         Dim b As Browser = site.SignedIn(p, "123456")
+        Assert.Contains("你无权编辑该任务！", b.GetPage("maketask.aspx?id=" & id))
         b.GetPage("taskDetail.aspx?id=" & id)
         Assert.Contains(subject & "改", b.Html)
         Assert.Contains("被编辑过", b.Html)
@@ -189,6 +190,13 @@ Public Class TasksTests
         b.GetPage("taskDetail.aspx?id=99999999")
         Assert.Contains("该任务不存在，可能已被删除！", b.Html)
         Assert.Contains("你无权查看该任务！", site.SignedIn(Users()(1), "123456").GetPage("taskDetail.aspx?id=" & id))
+        ' Posting one's own task page back to a task one is not in changes and shows nothing.
+        Dim q As Browser = site.SignedIn(Users()(1), "123456"), own As Long = MakeTask(q, subject & "他", Users()(1))
+        q.GetPage("taskDetail.aspx?id=" & own)
+        q.Html = q.Html.Replace("taskDetail.aspx?id=" & own, "taskDetail.aspx?id=" & id)
+        q.PostBack("", "", "btnChgState", "标记为已完成")
+        Assert.Contains("你无权查看该任务！", q.Html)
+        Assert.Equal(0L, CLng(site.Sql("select count(*) from detail where taskID = @p0 and UserID = @p1", id, UserId(Users()(1)))))
     End Sub
 
     Private Shared Function State(b As Browser) As String
@@ -290,6 +298,9 @@ Public Class TasksTests
         a.GetPage(Listed(a)(subject))
         Assert.Contains(p & "的任务：" & subject, a.Html)
         Assert.Contains("未到期，未完成", a.Html)
+        a.GetPage("ListOthersTasks.aspx")
+        a.PostBack("", "", "cbFilter", "on", "tbStart", "2030-13-45", "dplFileds", "subject", "tbKeyWord", subject, "ibFind.x", "3", "ibFind.y", "3")
+        Assert.Equal("无效的时间字符!", Alerts(a))
     End Sub
 
     <Fact>

@@ -42,7 +42,7 @@ function dg_reload() { document.getElementById('btnReloadDG').click(); }
     <Columns>
         <asp:BoundColumn DataField="ID" Visible="False"></asp:BoundColumn>
         <asp:TemplateColumn HeaderText="主题">
-            <ItemTemplate><a href="<%# getUrl(Eval("ID")) %>" onclick="parent.detail(this.href);return false;"><%# Eval("subject") %></a></ItemTemplate>
+            <ItemTemplate><a href="<%# getUrl(Eval("ID")) %>" onclick="parent.detail(this.href);return false;"><%# HttpUtility.HtmlEncode(Convert.ToString(Eval("subject"))) %></a></ItemTemplate>
         </asp:TemplateColumn>
         <asp:TemplateColumn HeaderText="发送人">
             <ItemTemplate><%# makeName((System.Data.DataRowView)Container.DataItem) %></ItemTemplate>

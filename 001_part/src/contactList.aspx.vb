@@ -257,7 +257,7 @@ Public Class contactList
         If Convert.IsDBNull(obj) Then
             Return ""
         Else
-            addr = CStr(obj)
+            addr = Server.HtmlEncode(CStr(obj))
             If String.IsNullOrEmpty(addr) Then
                 Return ""
             End If
@@ -314,7 +314,7 @@ Public Class contactList
         Dim dt As DataTable
         Select Case e.CommandName
             Case "Delete"
-                DB.ExecuteNonQuery("delete from contact where ID = " & CLng(e.Item.Cells(0).Text))
+                DB.ExecuteNonQuery("delete from contact where ID = " & CLng(e.Item.Cells(0).Text) & IIf(Session("userInfo")("sysAdm"), "", " and UserID = " & Session("userInfo")("ID")))
                 dt = DB.SelectToDT(ViewState("sql"))
                 If dt Is Nothing Then
                     ToShowMsg("读取数据库出错!", "err")

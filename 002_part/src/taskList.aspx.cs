@@ -521,7 +521,7 @@ public class taskList : bc.ClientSide
             }
             else
             {
-                st = DateTime.MinValue;
+                st = new DateTime(100, 1, 1); // Jet's earliest date
             }
             if (tbEnd.Text != "")
             {
@@ -602,7 +602,7 @@ public class taskList : bc.ClientSide
             if ((markCount > 0) | (replyCount > 0))
             {
                 sbd.Append("<li>");
-                sbd.Append("<a href='taskAdm.aspx?id=" + dr["ID"] + "'>任务【" + dr["subject"] + "】");
+                sbd.Append("<a href='taskAdm.aspx?id=" + dr["ID"] + "'>任务【" + HttpUtility.HtmlEncode(Convert.ToString(dr["subject"])) + "】");
                 if (markCount > 0)
                 {
                     sbd.Append("有" + markCount + "个执行人修改了任务完成状态");
@@ -636,7 +636,7 @@ public class taskList : bc.ClientSide
                 replyCount = Conversions.ToInteger(dr["replyCount"]);
                 if (replyCount > 0)
                 {
-                    sbd.Append("<li><a href='taskDetail.aspx?id=" + dr["ID"] + "'>任务【" + dr["subject"] + "】新增了" + replyCount + "条回复!</a>");
+                    sbd.Append("<li><a href='taskDetail.aspx?id=" + dr["ID"] + "'>任务【" + HttpUtility.HtmlEncode(Convert.ToString(dr["subject"])) + "】新增了" + replyCount + "条回复!</a>");
                     sbd.Append("<a onclick='delMsg(" + dr["ID"] + ");' href='#' class='del' title='删除该消息'>×</a></li>");
                     newMsg++;
                     if (newMsg >= limit)

@@ -113,6 +113,7 @@ Public Class maketask
         If dt.Rows.Count = 0 Then
             ToShowMsg("ID为" & taskid & "的任务已不存在，可能已被删除！", "info")
         End If
+        If dt.Rows(0)("MakerID") <> Session("userInfo")("ID") And Not (isForward And objToStr(dt.Rows(0)("Users"), "").IndexOf("|" & Session("userInfo")("ID") & "|") > -1) Then ToShowMsg("你无权编辑该任务！", "err")
 
         '内容区显示
         tbStartTime.Text = MySub.DateToStr(dt.Rows(0)("startTime"), "", "yyyy-MM-dd HH:mm")

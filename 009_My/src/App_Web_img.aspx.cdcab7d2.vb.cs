@@ -98,9 +98,11 @@ public class img : System.Web.UI.Page, System.Web.SessionState.IRequiresSessionS
                 image.Save(Response.OutputStream, jgpEncoder, encParams);
             }
             else {
-                System.Drawing.Bitmap thumbnail = new System.Drawing.Bitmap(image.GetThumbnailImage(width, height, null, System.IntPtr.Zero));
+                System.Drawing.Image small = image.GetThumbnailImage(width, height, null, System.IntPtr.Zero);
+                System.Drawing.Bitmap thumbnail = new System.Drawing.Bitmap(small);
                 thumbnail.Save(Response.OutputStream, jgpEncoder, encParams);
                 thumbnail.Dispose();
+                small.Dispose();
             }
             image.Dispose();
         }

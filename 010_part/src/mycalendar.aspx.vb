@@ -71,7 +71,7 @@ Public Class myCalendar
                 Try : startT = Date.Parse(Me.tbStart.Text)
                 Catch : DisplayAlert("无效的时间字符!") : Exit Sub
                 End Try
-            Else : startT = Date.MinValue
+            Else : startT = New Date(100, 1, 1) ' Jet's earliest date
             End If
 
             If Me.tbEnd.Text <> "" Then

@@ -48,7 +48,7 @@ Partial Public Class Admin
             If sip.Length > 15 Or sip.Length < 7 Then Continue For
             urlPrefix = Request.Url.AbsoluteUri.Replace(Request.Url.Host, ip.ToString)
             urlPrefix = urlPrefix.Substring(0, urlPrefix.LastIndexOf("/")) & "/login.aspx"
-            urlul.Controls.Add(New LiteralControl("<li><a href='" & urlPrefix & "' target='_blank'>" & urlPrefix & "</a></li>"))
+            urlul.Controls.Add(New LiteralControl("<li><a href='" & Server.HtmlEncode(urlPrefix) & "' target='_blank'>" & Server.HtmlEncode(urlPrefix) & "</a></li>"))
             r += 1
             ' The loop stops after the third listed address.
             If r > 2 Then Exit For

@@ -53,7 +53,7 @@ Public Class InfoCenter
             ViewState("filter") = ""
 
             If Request("type") IsNot Nothing Then
-                ddlInfoType.SelectedValue = Request("type")
+                bc.MySub.setSelected(ddlInfoType, Request("type"))
             End If
 
             Session("opins") = Nothing

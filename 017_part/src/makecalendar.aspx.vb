@@ -79,6 +79,7 @@ Partial Public Class makecalendar
             DisplayAlert("日程时间必须包含日期部份！")
             Exit Sub
         End If
+        If sTi = "" Then sTi = Now.ToString("yyyy-MM-dd HH:mm")
         If IsNumeric(ViewState("rcid")) Then
             strSQL = "update calendar set UserID = " & Session("userInfo")("ID") & ",subject = '" & subj & "',content = '" & cont & "',startTime = #" & sTi _
             & "#,class = '" & dplClass.SelectedValue.Replace("'", "''") & "' where ID = " & ViewState("rcid")

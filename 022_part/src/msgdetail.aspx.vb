@@ -45,7 +45,7 @@ Partial Class msgdetail
                 lblNum.Text = theId
                 _fromId = objToStr(dt.Rows(0)("FromID"), "")
                 _subj = objToStr(dt.Rows(0)("subject"), "")
-                lblSubj.Text = _subj
+                lblSubj.Text = Server.HtmlEncode(_subj)
                 conTd.Controls.Add(New LiteralControl((objToStr(dt.Rows(0)("content"), ""))))
                 lblFrom.Text = DB.getNameById(_fromId)
                 lblFrom.CssClass = _fromId
@@ -108,12 +108,12 @@ Partial Class msgdetail
 
     Private Sub btnReply_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnReply.Click
         Response.Redirect("msg.aspx?replyid=" & lblFrom.CssClass & "&subject=" & _
-                         Server.UrlEncode("Re：" & trimStr(lblSubj.Text, 45)))
+                         Server.UrlEncode("Re：" & trimStr(Server.HtmlDecode(lblSubj.Text), 45)))
     End Sub
 
     Protected Sub btnFw_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnFw.Click
         Response.Redirect("msg.aspx?fwid=" & Request("smsid") & "&subject=" & _
-                        Server.UrlEncode("Fw：" & trimStr(lblSubj.Text, 45)))
+                        Server.UrlEncode("Fw：" & trimStr(Server.HtmlDecode(lblSubj.Text), 45)))
     End Sub
 
     Private Sub btnDelSms_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnDelSms.Click

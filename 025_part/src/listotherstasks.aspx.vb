@@ -53,15 +53,18 @@ Partial Class ListOthersTasks
         uid = Me.dplUsers.SelectedValue
         If uid <> "" Then
             sql = Me.makeSql(idx, uid)
+            If sql = "" Then Exit Sub
             dt = DB.SelectToDT(sql)
         Else
             Dim i As Integer
             For i = 0 To CInt(Me.Session("browseUsers").Rows.Count - 1)
                 sql = Me.makeSql(idx, Me.Session("browseUsers").Rows(i)("ID"))
+                If sql = "" Then Exit Sub
                 If i = 0 Then
                     dt = DB.SelectToDT(sql)
                 Else
                     dt2 = DB.SelectToDT(sql)
+                    If dt Is Nothing Or dt2 Is Nothing Then Me.ToShowMsg("读取数据库出错!", "err")
                     Dim dr As DataRow
                     For Each dr In dt2.Rows
                         dt.ImportRow(dr)
@@ -143,7 +146,7 @@ Partial Class ListOthersTasks
                     Return ""
                 End Try
             Else
-                startD = DateTime.MinValue
+                startD = New DateTime(100, 1, 1) ' Jet's earliest date
             End If
 
             If Me.tbEnd.Text <> "" Then
@@ -227,7 +230,7 @@ Partial Class ListOthersTasks
 
     Public Function makeName(ByVal dr As DataRowView) As String
         Dim mid As String = dr("masterID")
-        Dim myName As String = dr("username")
+        Dim myName As String = Server.HtmlEncode(dr("username"))
         Dim tel As String
 
         If bc.ClientSide.Vars.Item("enSms") And Me.Session.Item("userInfo")("allowSendSms") Then

@@ -42,7 +42,7 @@ Public Class msgdetail_outbox
                     ToShowMsg("你无权查看该消息！", "err")
                 End If
                 lblNum.Text = theId
-                lblSubj.Text = MySub.objToStr(dt.Rows(0)("subject"), "")
+                lblSubj.Text = Server.HtmlEncode(MySub.objToStr(dt.Rows(0)("subject"), ""))
                 conTd.Controls.Add(New LiteralControl(MySub.objToStr(dt.Rows(0)("content"), "")))
 
                 Dim oriUsers As String = MySub.objToStr(dt.Rows(0)("oriUsers"), "")

@@ -24,7 +24,7 @@ Partial Class unit
 
         '显示指定ID节点下的下级节点（第一级节点=0）
         NodeID = Request.QueryString("id")
-        NodeTxt = Server.UrlDecode(Request.QueryString("NodeTxt"))
+        NodeTxt = Request.QueryString("NodeTxt")
 
         '第一级节点特殊处理
         If NodeID = "" Then

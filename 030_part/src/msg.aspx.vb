@@ -79,7 +79,7 @@ Public Class SendMessagePage
                 If Long.TryParse(Request.Item("fwid"), fwid) Then
                     dt = DB.SelectToDT("select * from sms where ID = " & fwid)
                 End If
-                If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
+                If dt IsNot Nothing AndAlso dt.Rows.Count > 0 AndAlso (bc.MySub.objToStr(dt.Rows(0)("Users"), "").IndexOf("|" & Session("userInfo")("ID") & "|") > -1 Or dt.Rows(0)("FromID") = Session("userInfo")("ID")) Then
                     Me.content.Value = bc.MySub.objToStr(dt.Rows(0)("content"), "")
                     ViewState("strFiles") = bc.MySub.objToStr(dt.Rows(0)("Files"), "")
                     showFile()

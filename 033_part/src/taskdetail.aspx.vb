@@ -47,7 +47,7 @@ Public Class taskDetail
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         taskid = Request.QueryString("id")
         If Not IsNumeric(taskid) Then ToShowMsg("参数错误！", "err")
-        If Not IsPostBack Then
+        If Not IsPostBack Or taskid <> lblNum.Text Then
             fillDetail(taskid)
             Talk1.TaskID = Integer.Parse(taskid)
         End If
@@ -61,10 +61,10 @@ Public Class taskDetail
         If t_dt Is Nothing Then ToShowMsg("数据库读取错误！", "err")
         If t_dt.Rows.Count = 0 Then ToShowMsg("该任务不存在，可能已被删除！", "err")
 
-        If Not IsPostBack And objToStr(t_dt.Rows(0)("Users"), "").IndexOf("|" & me__ & "|") < 0 Then ToShowMsg("你无权查看该任务！", "err")
+        If objToStr(t_dt.Rows(0)("Users"), "").IndexOf("|" & me__ & "|") < 0 Then ToShowMsg("你无权查看该任务！", "err")
 
         lblNum.Text = theId
-        Dim subj As String = t_dt.Rows(0)("subject") : lblSubj.Text = subj
+        Dim subj As String = t_dt.Rows(0)("subject") : lblSubj.Text = Server.HtmlEncode(subj)
         tdCont.InnerHtml = t_dt.Rows(0)("taskCont")
         lblStart.Text = DateToStr(t_dt.Rows(0)("startTime"), "&nbsp;", "yyyy-MM-dd HH:mm")
         lblEnd.Text = DateToStr(t_dt.Rows(0)("endTime"), "&nbsp;", "yyyy-MM-dd HH:mm")
@@ -217,7 +217,7 @@ Public Class taskDetail
                 If CBool(Vars("enSms") And Vars("smsFinishNotify")) Then
                     Dim tel As String = DB.getTelById(maker)
                     If tel.Length >= 11 Then
-                        AsynSendSms(tel, "您安排的任务""" & trimStr(lblSubj.Text, 24) & """，" & Session("userInfo")("name") & "已于" & DateTime.Now.ToString("g") & "执行完毕！", "任务完成通知")
+                        AsynSendSms(tel, "您安排的任务""" & trimStr(Server.HtmlDecode(lblSubj.Text), 24) & """，" & Session("userInfo")("name") & "已于" & DateTime.Now.ToString("g") & "执行完毕！", "任务完成通知")
                     End If
                 End If
 
@@ -228,8 +228,8 @@ Public Class taskDetail
                 If able Then
                     Dim mail As String = DB.getMailById(maker)
                     If Not String.IsNullOrEmpty(mail) Then
-                        Dim subj As String = Session("userInfo")("name") & "已完成任务""" & lblSubj.Text & """"
-                        Dim body As String = "您安排的任务""" & trimStr(lblSubj.Text, 37) & """，" & Session("userInfo")("name") & "已于" & DateTime.Now.ToString("g") & "执行完毕！"
+                        Dim subj As String = Session("userInfo")("name") & "已完成任务""" & Server.HtmlDecode(lblSubj.Text) & """"
+                        Dim body As String = "您安排的任务""" & trimStr(Server.HtmlDecode(lblSubj.Text), 37) & """，" & Session("userInfo")("name") & "已于" & DateTime.Now.ToString("g") & "执行完毕！"
                         AsynSendMail(mail, body.ToString, subj, "任务完成通知")
                     End If
                 End If

@@ -94,7 +94,7 @@ Public Class ListOthersRcs
                     Return
                 End Try
             Else
-                stime = Date.MinValue
+                stime = New Date(100, 1, 1) ' Jet's earliest date
             End If
             If Me.tbEnd.Text <> "" Then
                 Try

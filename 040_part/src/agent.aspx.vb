@@ -37,7 +37,7 @@ Public Class agent
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Context.Response.Cache.SetCacheability(HttpCacheability.NoCache)
-        Response.ContentType = "html"
+        Response.ContentType = "text/html"
 
         Dim plat As String = Request.QueryString("plat")
         Dim pwd As String
@@ -122,8 +122,11 @@ Public Class agent
             Dim xmls As XmlDocument = New XmlDocument 'XmlDataDocument
             xmls.XmlResolver = Nothing
 
-            xmls.Load(wr.GetResponseStream())
-            wr.Close()
+            Try
+                xmls.Load(wr.GetResponseStream())
+            Finally
+                wr.Close()
+            End Try
 
             Try
                 Dim root As XmlElement = CType(xmls.GetElementsByTagName("root")(0), XmlElement)

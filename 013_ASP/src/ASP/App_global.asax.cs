@@ -34,6 +34,7 @@ using System;
                 HttpWebRequest request = (HttpWebRequest)WebRequest.Create(verifUrl);
                 HttpWebResponse response = (HttpWebResponse)request.GetResponse();
                 Stream receiveStream = response.GetResponseStream();
+                response.Close();
             }
         }
         
