@@ -457,12 +457,12 @@ public class taskList : bc.ClientSide
     //idx为顶层选项卡的下标
     public void BindDG(int idx)
     {
-        object userInfo = Session["userInfo"];
+        DataRow userInfo = (DataRow)Session["userInfo"];
         DataTable dt;
         // 连接查询数据库
         string mySQL, fields, userID;
 
-        userID = Conversions.ToString(NewLateBinding.LateIndexGet(userInfo, new object[] { "ID" }, null));
+        userID = userInfo["ID"].ToString();
         fields = "ID,(select [name] from users where ID=maintab.MakerID) as Maker,subject,class,startTime,endTime,importLev";
         
         switch (idx)
@@ -552,7 +552,7 @@ public class taskList : bc.ClientSide
         }
         if (dt.Rows.Count > 0)
         {
-            int pc = (int)Math.Round(Math.Ceiling((double)(dt.Rows.Count) / this.dgMytasks.PageSize));
+            int pc = (int)Math.Ceiling((double)dt.Rows.Count / this.dgMytasks.PageSize);
             if (this.dgMytasks.CurrentPageIndex > (pc - 1))
             {
                 this.dgMytasks.CurrentPageIndex = Math.Max(0, pc - 1);
@@ -579,8 +579,7 @@ public class taskList : bc.ClientSide
     public void BindMsgs()
     {
         int markCount, replyCount, limit = 30, newMsg = 0;
-        object userInfo = Session["userInfo"];
-        int uID = Conversions.ToInteger(NewLateBinding.LateIndexGet(userInfo, new object[] { "ID" }, null));
+        int uID = Convert.ToInt32(((DataRow)Session["userInfo"])["ID"]);
 
         string readAboutMark = "select count(*) from detail as b where taskID = a.ID and UserID <> " + uID + " and (" +
             "not exists (select TaskID from ReadLog where taskID = a.ID and UserID = " + uID + ")" +
@@ -664,7 +663,7 @@ public class taskList : bc.ClientSide
         }
         if (e.Item.ItemType == System.Web.UI.WebControls.ListItemType.Item || e.Item.ItemType == System.Web.UI.WebControls.ListItemType.AlternatingItem)
         {
-            string url, starts;
+            string url, subject;
             HtmlAnchor anc;
             object endTime, startTime, completeTime;
             HtmlImage img = new HtmlImage();
@@ -765,7 +764,6 @@ public class taskList : bc.ClientSide
             {
                 object usersValue = row["Users"];
                 string users = MySub.objToStr(ref usersValue, "");
-                row["Users"] = usersValue;
                 char[] seps = { '|' };
                 string[] tmp = users.Trim(seps).Split(seps);
                 foreach (string s in tmp)
@@ -806,10 +804,9 @@ public class taskList : bc.ClientSide
             anc.HRef = "javascript:parent.detail('" + url + "');";
 
             object subjectValue = row["subject"];
-            starts = MySub.trimStr(ref subjectValue, 23);
-            row["subject"] = subjectValue;
+            subject = MySub.trimStr(ref subjectValue, 23);
 
-            anc.InnerText = starts;
+            anc.InnerText = subject;
             if (mytab.SelectedIndex == 5)
             {
                 anc.Title = "执行人：" + getNames(row["Users"]);
