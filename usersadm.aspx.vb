@@ -224,8 +224,8 @@ Partial Class usersAdm
             Dim strIDs As String = objToStr(drv("manageUnit"), "")
             Dim retStr As String = ""
             Dim unitname As String
-            Dim flag() As Char = {"|"}
-            Dim strID() As String = strIDs.Split(flag)
+            Dim separators() As Char = {"|"}
+            Dim strID() As String = strIDs.Split(separators)
             Dim i As String
             For Each i In strID
                 If IsNumeric(i) Then
@@ -235,8 +235,8 @@ Partial Class usersAdm
                     End If
                 End If
             Next
-            flag = {","}
-            Return retStr.TrimEnd(flag)
+            separators = {","}
+            Return retStr.TrimEnd(separators)
 
         End If
     End Function
