@@ -10,7 +10,7 @@ Public Class callback
     Implements System.Web.SessionState.IRequiresSessionState
 
 
-#Region " Web ??????????????? "
+#Region " Web 窗体设计器生成的代码 "
 
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
 
