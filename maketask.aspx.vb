@@ -161,7 +161,7 @@ Public Class maketask
             DisplayAlert(alertMsg) : Exit Sub
         End If
         Users = tbUsers.Text.Replace("，", ",").Split(",")
-        Dim userString As String = Nothing, manStr As String, tomail As String, telNo As String, invalid As String
+        Dim userString As String = Nothing, userID As String, tomail As String, telNo As String, invalid As String
 
         enforward = dplClass.SelectedValue <> "私事"
         Dim enableSMS As Boolean = enforward And bc.ClientSide.Vars("enSms") And
@@ -177,19 +177,19 @@ Public Class maketask
             For Each user As String In Users
                 If user = "" Then Continue For
                 If user = Session("userInfo")("name") Then
-                    manStr = Session("userInfo")("ID")
+                    userID = Session("userInfo")("ID")
                 Else
-                    manStr = DB.getIdByName(user)
+                    userID = DB.getIdByName(user)
                 End If
 
-                If manStr <> "" Then
-                    userString &= "|" & manStr
+                If userID <> "" Then
+                    userString &= "|" & userID
                     If enableSMS And user <> Session("userInfo")("name") Then
-                        telNo = DB.getTelById(manStr)
+                        telNo = DB.getTelById(userID)
                         If telNo <> "" Then msgSms &= telNo & " "
                     End If
                     If mailNotify And user <> Session("userInfo")("name") Then
-                        tomail = DB.getMailById(manStr)
+                        tomail = DB.getMailById(userID)
                         If tomail <> "" Then ls.Add(tomail)
                     End If
                 Else
@@ -269,8 +269,8 @@ Public Class maketask
         End If
         Dim sName As String, tname As String = "", uname As String
         sName = obj
-        Dim arrWs As String() = sName.Split(New String() {"|"}, StringSplitOptions.RemoveEmptyEntries)
-        For Each user As String In arrWs
+        Dim userIDs As String() = sName.Split(New String() {"|"}, StringSplitOptions.RemoveEmptyEntries)
+        For Each user As String In userIDs
             uname = DB.getNameById(user)
             If uname <> "" Then tname &= uname & ","
         Next
