@@ -36,7 +36,7 @@ Public Class orgTree
         Response.Cache.SetCacheability(HttpCacheability.NoCache)
         If Not IsPostBack Then
 
-            Me.intiTree(Me.tvOrg.Nodes(0).Nodes, "0")
+            Me.initTree(Me.tvOrg.Nodes(0).Nodes, "0")
             Me.tvOrg.Attributes("oncontextmenu") = "showmenu();"
             Me.tvOrg.Attributes("oncollapse") = "hidemenu();"
             Me.tvOrg.Attributes("onexpand") = "hidemenu();"
@@ -51,7 +51,7 @@ Public Class orgTree
     End Sub
 
 
-    Public Sub intiTree(ByRef Nds As Microsoft.Web.UI.WebControls.TreeNodeCollection, ByVal parentID As String)
+    Public Sub initTree(ByRef Nds As Microsoft.Web.UI.WebControls.TreeNodeCollection, ByVal parentID As String)
         Dim Nd As Microsoft.Web.UI.WebControls.TreeNode
         Dim strStyle As String
         Nds.Clear()
@@ -69,7 +69,7 @@ Public Class orgTree
             Nd.Checked = True
             Nd.NavigateUrl = "board.aspx?listUrl=" + Me.Server.UrlEncode("unit.aspx?id=" & drv1("ID") & "&NodeTxt=" & Me.Server.UrlEncode(drv1("unitname")))
             Nds.Add(Nd)
-            Me.intiTree(Nds(Nds.Count - 1).Nodes, drv1("ID"))
+            Me.initTree(Nds(Nds.Count - 1).Nodes, drv1("ID"))
         Next
         dv = New DataView(users)
         dv.Sort = "sortNum"
@@ -93,9 +93,7 @@ Public Class orgTree
         Next
     End Sub
     Public Sub tvreload(ByVal sender As Object, ByVal e As EventArgs)
-        Dim nd As Microsoft.Web.UI.WebControls.TreeNode
-        nd = Me.tvOrg.GetNodeFromIndex(Me.tvOrg.SelectedNodeIndex)
-        Me.intiTree(Me.tvOrg.Nodes(0).Nodes, "0")
+        Me.initTree(Me.tvOrg.Nodes(0).Nodes, "0")
         setSltedNode(srcIndex.Value)
     End Sub
 
@@ -231,7 +229,7 @@ Public Class orgTree
             If done Then
 
                 DB.RefreshUsers()
-                Me.intiTree(Me.tvOrg.Nodes(0).Nodes, "0")
+                Me.initTree(Me.tvOrg.Nodes(0).Nodes, "0")
                 setSltedNode(srcIndex, True)
                 Me.idxToMove.Value = ""
                 RefreshCache()
@@ -274,7 +272,7 @@ Public Class orgTree
 
                         par = nd.Parent
                         DB.RefreshUsers()
-                        Me.intiTree(par.Nodes, par.ID.Substring(par.ID.IndexOf("_") + 1))
+                        Me.initTree(par.Nodes, par.ID.Substring(par.ID.IndexOf("_") + 1))
                         setSltedNode(nd.GetSiblingNodeCollection()(idxN - 1).GetNodeIndex())
 
                     Else
@@ -312,7 +310,7 @@ Public Class orgTree
                         par = nd.Parent
 
                         DB.RefreshUsers()
-                        Me.intiTree(par.Nodes, par.ID.Substring(par.ID.IndexOf("_") + 1))
+                        Me.initTree(par.Nodes, par.ID.Substring(par.ID.IndexOf("_") + 1))
                         setSltedNode(nd.GetSiblingNodeCollection()(idxN + 1).GetNodeIndex())
 
                     Else
@@ -326,12 +324,12 @@ Public Class orgTree
             End If
         End If
     End Sub
-    Public Sub setSltedNode(ByVal idx As String, Optional ByVal expit As Boolean = False)
+    Public Sub setSltedNode(ByVal idx As String, Optional ByVal expand As Boolean = False)
         Try
             Dim nd As Microsoft.Web.UI.WebControls.TreeNode
             nd = Me.tvOrg.GetNodeFromIndex(idx)
 
-            If expit Then
+            If expand Then
 
                 nd.Expanded = True
             End If
