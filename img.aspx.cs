@@ -32,10 +32,10 @@ public class img : System.Web.UI.Page, System.Web.SessionState.IRequiresSessionS
     
     private void Page_Load(object sender, System.EventArgs e) {
         if (Microsoft.VisualBasic.CompilerServices.Versioned.IsNumeric(Request["rule"])) {
-            this.rule = ((int)(Microsoft.VisualBasic.CompilerServices.Conversions.ToInteger(Request["rule"])));
+            this.rule = Microsoft.VisualBasic.CompilerServices.Conversions.ToInteger(Request["rule"]);
         }
         Response.Clear();
-        if ((Microsoft.VisualBasic.CompilerServices.Operators.CompareString(Request["src"], "", false) == 0)) {
+        if (string.IsNullOrEmpty(Request["src"])) {
             this.sendError();
         }
         else {
@@ -59,7 +59,7 @@ public class img : System.Web.UI.Page, System.Web.SessionState.IRequiresSessionS
         int width;
         int height;
         System.Drawing.Imaging.EncoderParameters encParams;
-        System.Drawing.Imaging.ImageCodecInfo jgpEncoder;
+        System.Drawing.Imaging.ImageCodecInfo jpegEncoder;
         if ((fileinfo.Exists == false)) {
             this.sendError();
         }
@@ -78,29 +78,22 @@ public class img : System.Web.UI.Page, System.Web.SessionState.IRequiresSessionS
             Response.ContentType = "image/jpeg";
             System.Drawing.Imaging.ImageCodecInfo[] codecs;
             codecs = System.Drawing.Imaging.ImageCodecInfo.GetImageEncoders();
-            jgpEncoder = codecs[0];
-            System.Drawing.Imaging.ImageCodecInfo[] codecList;
-            codecList = codecs;
-            int index;
-            index = 0;
-            for (; (index < codecList.Length); index = (index + 1)) {
-                System.Drawing.Imaging.ImageCodecInfo codec;
-                codec = codecList[index];
-                if ((Microsoft.VisualBasic.CompilerServices.Operators.CompareString(codec.MimeType, "image/jpeg", false) 
-                            == 0)) {
-                    jgpEncoder = codec;
+            jpegEncoder = codecs[0];
+            foreach (System.Drawing.Imaging.ImageCodecInfo codec in codecs) {
+                if (codec.MimeType == "image/jpeg") {
+                    jpegEncoder = codec;
                 }
             }
             encParams = new System.Drawing.Imaging.EncoderParameters();
-            encParams.Param[0] = new System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Quality, ((long)(98)));
+            encParams.Param[0] = new System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Quality, 98L);
             if (((image.Width <= this.rule) 
                         && (image.Height <= this.rule))) {
-                image.Save(Response.OutputStream, jgpEncoder, encParams);
+                image.Save(Response.OutputStream, jpegEncoder, encParams);
             }
             else {
                 System.Drawing.Image small = image.GetThumbnailImage(width, height, null, System.IntPtr.Zero);
                 System.Drawing.Bitmap thumbnail = new System.Drawing.Bitmap(small);
-                thumbnail.Save(Response.OutputStream, jgpEncoder, encParams);
+                thumbnail.Save(Response.OutputStream, jpegEncoder, encParams);
                 thumbnail.Dispose();
                 small.Dispose();
             }
