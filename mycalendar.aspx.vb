@@ -46,8 +46,8 @@ Public Class myCalendar
 
     Public Sub BindDG(ByVal idx As Integer)
         Dim uid, sql, notice As String
-        Dim bk As DataTable
-        Dim bol As Boolean
+        Dim dt As DataTable
+        Dim hasRows As Boolean
 
         uid = CStr(Me.Session("userInfo")("ID")) '从Session中取得用户代码
         Select Case idx
@@ -90,23 +90,23 @@ Public Class myCalendar
 
         sql &= " order by startTime" & IIf(idx = 1, " desc", "")
 
-        bk = DB.SelectToDT(sql)
-        If bk Is Nothing Then ToShowMsg("读取数据库出错!", "err") : Exit Sub
+        dt = DB.SelectToDT(sql)
+        If dt Is Nothing Then ToShowMsg("读取数据库出错!", "err") : Exit Sub
 
-        bol = (bk.Rows.Count > 0)
-        If bol Then
+        hasRows = (dt.Rows.Count > 0)
+        If hasRows Then
             Dim pageCount As Integer
 
-            pageCount = Math.Ceiling(bk.Rows.Count / Me.dgMyCalendar.PageSize)
+            pageCount = Math.Ceiling(dt.Rows.Count / Me.dgMyCalendar.PageSize)
             If Me.dgMyCalendar.CurrentPageIndex > pageCount - 1 Then Me.dgMyCalendar.CurrentPageIndex = Math.Max(0, pageCount - 1)
 
-            Me.dgMyCalendar.DataSource = bk
+            Me.dgMyCalendar.DataSource = dt
             Me.dgMyCalendar.DataBind()
         End If
 
         Me.lblMsg.Text = "<img src='images/info.gif' align='absMiddle' />" & IIf(Me.ViewState("filter") = "", notice, "没有符合条件的日程记录！")
-        Me.lblMsg.Visible = Not bol
-        Me.dgMyCalendar.Visible = bol
+        Me.lblMsg.Visible = Not hasRows
+        Me.dgMyCalendar.Visible = hasRows
 
         Me.ibRestore.Visible = (Me.ViewState("filter") <> "")
     End Sub
@@ -151,8 +151,8 @@ Public Class myCalendar
                 '添加一条客户端的确认信息
                 For Each contl As Control In e.Item.Cells(e.Item.Cells.Count - 1).Controls
                     If contl.GetType().ToString = "System.Web.UI.WebControls.DataGridLinkButton" Then
-                        Dim aa As LinkButton = contl
-                        aa.Attributes.Add("onclick", "return confirm('确定要删除吗？');")
+                        Dim btnDel As LinkButton = contl
+                        btnDel.Attributes.Add("onclick", "return confirm('确定要删除吗？');")
                     End If
 
                     Exit For
