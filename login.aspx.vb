@@ -127,7 +127,7 @@ Public Class Login
         dplName.DataBind()
     End Sub
 
-    Private Sub btnSubmit_Click1(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btnSubmit.Click
+    Private Sub btnSubmit_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btnSubmit.Click
         Dim user As String = IIf(Vars!loginMode = "selectName", dplName.SelectedItem.Text, bc.MySub.commFilter(tbName.Text))
 
         Dim dt As DataTable = DB.SelectToDT("select * from users where [name]='" & Replace(user, "'", "''") & "'")
