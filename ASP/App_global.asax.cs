@@ -33,7 +33,6 @@ using System;
                 string verifUrl = (string)this.Application["AppUrl"];
                 HttpWebRequest request = (HttpWebRequest)WebRequest.Create(verifUrl);
                 HttpWebResponse response = (HttpWebResponse)request.GetResponse();
-                Stream receiveStream = response.GetResponseStream();
                 response.Close();
             }
         }
