@@ -290,7 +290,7 @@ Namespace bc
             Return s IsNot Nothing AndAlso Regex.IsMatch(s, "^(https?|ftp)://[\w\-]+(\.[\w\-]+)*(:\d+)?(/[^\s'""<>|;]*)?$", RegexOptions.IgnoreCase)
         End Function
 
-        Public Shared Function XmlSerialiaze(ByVal obj As Object) As String
+        Public Shared Function XmlSerialize(ByVal obj As Object) As String
             Using sw As New StringWriter
                 Dim xs As New XmlSerializer(obj.GetType)
                 xs.Serialize(sw, obj)

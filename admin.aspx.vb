@@ -6,11 +6,11 @@ Partial Public Class Admin
     Public ReadOnly SecLevel() As String = New String() {"低", "中", "高"}
 
     Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim r As Integer
+        Dim listed As Integer
         Dim ip As System.Net.IPAddress
         If Not Session("userInfo")("sysAdm") Then ToShowMsg("该页面要求具有数据维护权限!", "err")
 
-        r = 0
+        listed = 0
 
         Dim urlPrefix As String
         Dim sip As String
@@ -20,7 +20,7 @@ Partial Public Class Admin
             ' The client blocks submission when the initial password is shorter than 3 characters.
             ' The server only rejects an empty one.
             btnSet.Attributes.Add("onclick", "if(" & tbInitpass.ClientID & ".value.length < 3) {alert('初始密码长度必须介于3到50位之间!');return false;}")
-            Me.setSeting()
+            Me.setSetting()
             ' Once registered, the registration panel is hidden. Otherwise the machine code is
             ' shown so that a code can be requested.
             If ClientSide.Vars("reged") Then
@@ -49,13 +49,13 @@ Partial Public Class Admin
             urlPrefix = Request.Url.AbsoluteUri.Replace(Request.Url.Host, ip.ToString)
             urlPrefix = urlPrefix.Substring(0, urlPrefix.LastIndexOf("/")) & "/login.aspx"
             urlul.Controls.Add(New LiteralControl("<li><a href='" & Server.HtmlEncode(urlPrefix) & "' target='_blank'>" & Server.HtmlEncode(urlPrefix) & "</a></li>"))
-            r += 1
+            listed += 1
             ' The loop stops after the third listed address.
-            If r > 2 Then Exit For
+            If listed > 2 Then Exit For
         Next
         ' When no address qualifies, the whole container is replaced by a notice instead of
         ' showing an empty list.
-        If r = 0 Then
+        If listed = 0 Then
             With urlul.Parent
                 .Controls.Clear()
                 .Controls.Add(New LiteralControl("<img src='images/info.gif' align='absmiddle' />程序无法读取到服务器有效的IP地址！"))
@@ -73,16 +73,16 @@ Partial Public Class Admin
         Dim cmd As OleDbCommand
         Dim comAbbName As String = tbname.Text.Trim
         Dim comFullName As String = tbFullname.Text.Trim
-        Dim initpass, links, sql As String
+        Dim initpass, links, enDelReply As String
         Dim sysname As String = tbSysName.Text.Trim
         initpass = tbInitpass.Text
-        sql = ""
+        enDelReply = ""
         Dim item As System.Web.UI.WebControls.ListItem
-        ' Selected values are joined with no separator. setSeting restores each item by searching
+        ' Selected values are joined with no separator. setSetting restores each item by searching
         ' for its value anywhere in this string.
         For Each item In cbEnDelReply.Items
             If item.Selected Then
-                sql &= item.Value
+                enDelReply &= item.Value
             End If
         Next
 
@@ -130,13 +130,13 @@ Partial Public Class Admin
             cmd.ExecuteNonQuery()
             cmd.CommandText = "update setting set val='" & cbEnReMark.Checked & "' where keyword='enReMark'"
             cmd.ExecuteNonQuery()
-            cmd.CommandText = "update setting set val='" & sql & "' where keyword='enDelReply'"
+            cmd.CommandText = "update setting set val='" & enDelReply & "' where keyword='enDelReply'"
             cmd.ExecuteNonQuery()
 
             ' The stored form is "mode|flag", for example "2|1" for mode 2 with the same-grade box
-            ' checked. setSeting splits on "|" and treats a missing flag as unchecked.
-            Dim asssignMode As String = dplAssignMode.SelectedValue & "|" & IIf(cbSameGrade1.Checked, "1", "0")
-            cmd.CommandText = "update setting set val='" & asssignMode & "' where keyword='assignMode'"
+            ' checked. setSetting splits on "|" and treats a missing flag as unchecked.
+            Dim assignMode As String = dplAssignMode.SelectedValue & "|" & IIf(cbSameGrade1.Checked, "1", "0")
+            cmd.CommandText = "update setting set val='" & assignMode & "' where keyword='assignMode'"
             cmd.ExecuteNonQuery()
 
             Dim browseMode As String = dplBrowseMode.SelectedValue & "|" & IIf(cbSameGrade2.Checked, "1", "0")
@@ -166,7 +166,7 @@ Partial Public Class Admin
             ' This comparison must run before the cached assignMode and browseMode are overwritten
             ' below. Otherwise the old and new values would always match and RefreshCache would
             ' never run.
-            If ClientSide.Vars("assignMode") <> asssignMode Or ClientSide.Vars("browseMode") <> browseMode Then
+            If ClientSide.Vars("assignMode") <> assignMode Or ClientSide.Vars("browseMode") <> browseMode Then
                 Me.RefreshCache()
             End If
 
@@ -174,11 +174,11 @@ Partial Public Class Admin
             ClientSide.Vars("comFullName") = comFullName
             ClientSide.Vars("comAbbName") = comAbbName
             ClientSide.Vars("sysName") = sysname
-            ClientSide.Vars("assignMode") = asssignMode
+            ClientSide.Vars("assignMode") = assignMode
             ClientSide.Vars("browseMode") = browseMode
             ClientSide.Vars("loginMode") = dplLoginMode.SelectedValue
             ClientSide.Vars("enReMark") = cbEnReMark.Checked
-            ClientSide.Vars("enDelReply") = sql
+            ClientSide.Vars("enDelReply") = enDelReply
             ClientSide.Vars("taskType") = sTaskType
             ClientSide.Vars("infoType") = sInfoType
             ClientSide.Vars("links") = links
@@ -196,7 +196,7 @@ Partial Public Class Admin
     ''' Fills every field from the ClientSide.Vars cache, not from the database. It runs only on the
     ''' first, non-postback load.
     ''' </summary>
-    Public Sub setSeting()
+    Public Sub setSetting()
         Me.tbInitpass.Text = ClientSide.Vars("initPass")
         Me.tbFullname.Text = ClientSide.Vars("comFullName")
         Me.tbSysName.Text = ClientSide.Vars("sysName")
@@ -221,12 +221,12 @@ Partial Public Class Admin
 
         Me.dplLoginMode.SelectedValue = ClientSide.Vars("loginMode")
         Me.cbEnReMark.Checked = ClientSide.Vars("enReMark")
-        Dim sEndDelReply As String = ClientSide.Vars("enDelReply")
+        Dim sEnDelReply As String = ClientSide.Vars("enDelReply")
         Dim item As System.Web.UI.WebControls.ListItem
         For Each item In cbEnDelReply.Items
             ' An item is selected when its value appears anywhere in the stored string. This holds
             ' only while no item value contains another.
-            item.Selected = (sEndDelReply.IndexOf(item.Value) > -1)
+            item.Selected = (sEnDelReply.IndexOf(item.Value) > -1)
         Next
         Me.tbTaskType.Text = ClientSide.Vars("taskType")
         Me.tbInfoType.Text = ClientSide.Vars("infoType")
@@ -385,7 +385,7 @@ Partial Public Class Admin
     Protected Sub smtpTest_Click(ByVal sender As Object, ByVal e As EventArgs) Handles smtpTest.Click
         Dim ms As MailSetting
         Try
-            ms = Me.BuildeMailSetting()
+            ms = Me.BuildMailSetting()
         Catch ex As Exception
             DisplayAlert(ex.Message)
             Exit Sub
@@ -424,13 +424,13 @@ Partial Public Class Admin
     Protected Sub btnSaveMailSetting_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSaveMailSetting.Click
         Dim ms As MailSetting
         Try
-            ms = Me.BuildeMailSetting()
+            ms = Me.BuildMailSetting()
         Catch ex As Exception
             DisplayAlert(ex.Message)
             Exit Sub
         End Try
 
-        Dim sXml As String = XmlSerialiaze(ms)
+        Dim sXml As String = XmlSerialize(ms)
         ' The XML goes inside a quoted SQL literal, so any single quote is rejected instead of
         ' escaped.
         If sXml.IndexOf("'") > -1 Then
@@ -450,7 +450,7 @@ Partial Public Class Admin
     ''' Builds a MailSetting from the form. It throws an Exception whose message is shown directly
     ''' to the user when the address, port or IsValid check fails.
     ''' </summary>
-    Private Function BuildeMailSetting() As MailSetting
+    Private Function BuildMailSetting() As MailSetting
         Dim ms As New MailSetting
         ' Any exception from the Email assignment is turned into one message about the sender
         ' address.
