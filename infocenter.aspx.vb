@@ -63,16 +63,16 @@ Public Class InfoCenter
     End Sub
 
     Sub BindDG(ByVal idx As Integer)
-        Dim sql As String = "", fields As String = "", secLev As String = "", authorID As String = Session("userInfo")("ID")
+        Dim sql As String = "", fields As String = "", notice As String = "", authorID As String = Session("userInfo")("ID")
 
         fields = "ID,title,buildTime,clickTimes,authorID,(select [name] from users where ID = maintab.authorID) as realName,authorName"
         Select Case idx
             Case 0 '所有信息
-                secLev = IIf(ddlInfoType.SelectedValue = "", "暂无信息！", "暂无此类信息！")
+                notice = IIf(ddlInfoType.SelectedValue = "", "暂无信息！", "暂无此类信息！")
                 '先判断是否阅读权限
                 sql = "select top 500 " & fields & " from docs as maintab where ((readers is null or readers = '') and secLev in (" & Session("powerStr") & ") or authorID = " & authorID & " or readers like '%|" & authorID & "|%')"
             Case 1 '我发布的信息
-                secLev = "暂无此类信息！"
+                notice = "暂无此类信息！"
                 sql = "select top 500 " & fields & " from docs as maintab where authorID = " & authorID
         End Select
         If ViewState("filter") IsNot Nothing And ViewState("filter") <> "" Then
@@ -106,7 +106,7 @@ Public Class InfoCenter
 
             dplPager.SelectedIndex = dgDocs.CurrentPageIndex
         Else '没有符合条件的数据时
-            lblMsg.Text = "<img src='images/info.gif' align='absMiddle' />" & IIf(ViewState("filter") = "", secLev, "没有符合条件的信息！")
+            lblMsg.Text = "<img src='images/info.gif' align='absMiddle' />" & IIf(ViewState("filter") = "", notice, "没有符合条件的信息！")
         End If
         lblMsg.Visible = Not isExists
         dgDocs.Visible = isExists
