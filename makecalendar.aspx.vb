@@ -42,18 +42,18 @@ Partial Public Class makecalendar
 
 
     Public Function RemoveHTMLTag(ByVal obj As Object) As String
-        Dim str2 As String = ""
+        Dim text As String = ""
         Try
-            If Not IsDBNull(obj) Then str2 = obj
+            If Not IsDBNull(obj) Then text = obj
         Catch
         End Try
-        If str2 = "" Then Return str2
+        If text = "" Then Return text
 
-        Dim str As String = "<[^>]+>|</[^>]+>"
-        Dim breg As New Text.RegularExpressions.Regex(str)
-        str2 = str2.Replace("<br>", " ").Replace("<BR>", " ").Replace("<br />", " ")
-        str2 = breg.Replace(str2, "")
-        Return str2.Trim
+        Dim pattern As String = "<[^>]+>|</[^>]+>"
+        Dim tagRegex As New Text.RegularExpressions.Regex(pattern)
+        text = text.Replace("<br>", " ").Replace("<BR>", " ").Replace("<br />", " ")
+        text = tagRegex.Replace(text, "")
+        Return text.Trim
     End Function
 
     Private Sub btnSubmit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSubmit.Click
@@ -71,21 +71,21 @@ Partial Public Class makecalendar
             DisplayAlert("无法从内容中提取出有效的主题字符，请输入主题或修改内容！")
             Exit Sub
         End If
-        Dim sTi As String = tbStartTime.Text.Replace(".", "-")
-        If sTi <> "" And Not (IsDate(sTi)) Then
+        Dim startTime As String = tbStartTime.Text.Replace(".", "-")
+        If startTime <> "" And Not (IsDate(startTime)) Then
             DisplayAlert("日程时间输入错误！")
             Exit Sub
-        ElseIf IsDate(sTi) And sTi.Replace("　", " ").IndexOf(" ") = -1 AndAlso sTi.IndexOf(":") > -1 Then
+        ElseIf IsDate(startTime) And startTime.Replace("　", " ").IndexOf(" ") = -1 AndAlso startTime.IndexOf(":") > -1 Then
             DisplayAlert("日程时间必须包含日期部份！")
             Exit Sub
         End If
-        If sTi = "" Then sTi = Now.ToString("yyyy-MM-dd HH:mm")
+        If startTime = "" Then startTime = Now.ToString("yyyy-MM-dd HH:mm")
         If IsNumeric(ViewState("rcid")) Then
-            strSQL = "update calendar set UserID = " & Session("userInfo")("ID") & ",subject = '" & subj & "',content = '" & cont & "',startTime = #" & sTi _
+            strSQL = "update calendar set UserID = " & Session("userInfo")("ID") & ",subject = '" & subj & "',content = '" & cont & "',startTime = #" & startTime _
             & "#,class = '" & dplClass.SelectedValue.Replace("'", "''") & "' where ID = " & ViewState("rcid")
         Else
             strSQL = "insert into calendar (UserID,subject,class,content,startTime) values (" & Session("userInfo")("ID") & ",'" & subj _
-              & "','" & dplClass.SelectedValue.Replace("'", "''") & "','" & cont & "',#" & sTi & "#)"
+              & "','" & dplClass.SelectedValue.Replace("'", "''") & "','" & cont & "',#" & startTime & "#)"
         End If
         If Not DB.ExecuteNonQuery(strSQL) Then
             DisplayAlert("保存日程时出错!")
