@@ -140,10 +140,10 @@ Public Class makeContact : Inherits bc.ClientSide : Implements System.Web.Sessio
 
     '设置有关照片的控件
     Sub setPictureCtls(ByVal obj As Object)
-        Dim b As Boolean
-        If Not IsDBNull(obj) Then b = obj <> ""
+        Dim hasPicture As Boolean
+        If Not IsDBNull(obj) Then hasPicture = obj <> ""
 
-        If b Then
+        If hasPicture Then
             ViewState("pictName") = obj
             imgPict.ImageUrl = "img.aspx?rule=120&src=images\photo\" & obj
 
@@ -152,9 +152,9 @@ Public Class makeContact : Inherits bc.ClientSide : Implements System.Web.Sessio
 
         End If
 
-        ibDelPict.Visible = b
-        btnUpload.Visible = Not b
-        UploadFile.Disabled = b
+        ibDelPict.Visible = hasPicture
+        btnUpload.Visible = Not hasPicture
+        UploadFile.Disabled = hasPicture
 
     End Sub
 
@@ -171,16 +171,16 @@ Public Class makeContact : Inherits bc.ClientSide : Implements System.Web.Sessio
             Exit Sub
         End If
 
-        Dim exArr As String() = Split(UploadFile.PostedFile.FileName, ".")
-        Dim ex As String = exArr(exArr.Length - 1).ToLower
+        Dim nameParts As String() = Split(UploadFile.PostedFile.FileName, ".")
+        Dim ext As String = nameParts(nameParts.Length - 1).ToLower
 
         '文件格式限制
-        If ex <> "jpg" And ex <> "gif" And ex <> "png" And ex <> "jpeg" Then
+        If ext <> "jpg" And ext <> "gif" And ext <> "png" And ext <> "jpeg" Then
             DisplayAlert("文件格式不符合要求，请重新选择文件！")
             Exit Sub
         End If
 
-        Dim newname As String = getRanNum() & "." & ex
+        Dim newname As String = getRanNum() & "." & ext
 
         UploadFile.PostedFile.SaveAs(Me.Server.MapPath(".") & "\images\photo\" & newname)
         Call setPictureCtls(newname)                 '对图片相关控件进行填充
@@ -208,10 +208,10 @@ Public Class makeContact : Inherits bc.ClientSide : Implements System.Web.Sessio
 
     Private Sub ibDelPict_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles ibDelPict.Click
         If ViewState("pictName") <> "" Then
-            Dim FI As New FileInfo(Me.Server.MapPath(".") & "\images\photo\" & ViewState("pictName"))
-            If FI.Exists Then
+            Dim photoFile As New FileInfo(Me.Server.MapPath(".") & "\images\photo\" & ViewState("pictName"))
+            If photoFile.Exists Then
                 Try
-                    FI.Delete()
+                    photoFile.Delete()
                 Catch ex As Exception
                 End Try
 
@@ -244,9 +244,9 @@ Public Class makeContact : Inherits bc.ClientSide : Implements System.Web.Sessio
         If name = "" Then
             errMsg = "必须输入名称！"
         Else
-            Dim _countName As Object = DB.ScalarToObj("select count(*) from contact where UserID=" & Session("userInfo")("ID") & " and [name]='" & name & "' and pub=" & pub & IIf(IsNumeric(ViewState("id")), " and ID<>" & ViewState("id"), ""))
-            If IsDBNull(_countName) = False Then
-                If CType(_countName, Integer) > 0 Then errMsg = "该联系人已存在！"
+            Dim sameNameCount As Object = DB.ScalarToObj("select count(*) from contact where UserID=" & Session("userInfo")("ID") & " and [name]='" & name & "' and pub=" & pub & IIf(IsNumeric(ViewState("id")), " and ID<>" & ViewState("id"), ""))
+            If IsDBNull(sameNameCount) = False Then
+                If CType(sameNameCount, Integer) > 0 Then errMsg = "该联系人已存在！"
             End If
         End If
 
