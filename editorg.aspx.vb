@@ -100,8 +100,8 @@ Public Class EditOrg
                         GoTo bottom
                     Else
                         Try
-                            Dim UnitID As String = DB.ScalarToObj("select ID from users where unitid=" & strPID & " and [name]='" & Replace(UserName, "'", "''") & "'")
-                            Me.Response.Write("1_" & UnitID & "_" & UserName)
+                            Dim UserID As String = DB.ScalarToObj("select ID from users where unitid=" & strPID & " and [name]='" & Replace(UserName, "'", "''") & "'")
+                            Me.Response.Write("1_" & UserID & "_" & UserName)
                         Catch ex As Exception
                             Me.Response.Write("2_" & UserName)
                         End Try
@@ -115,7 +115,6 @@ Public Class EditOrg
                 Dim IsUnit As String = Me.Request.QueryString("IsUnit")
 
                 If IsNumeric(itemID) And IsUnit <> "" Then
-                    Dim sqlstr As String = ""
                     ' Any IsUnit value other than "true" is treated as a user here and in rename.
                     If IsUnit.ToLower = "true" Then
                         'item is unit ,so delete from units
@@ -271,22 +270,22 @@ bottom:
     ''' </summary>
     Public Function hasChild(ByVal unitid As String) As Boolean
         Dim i As Object = DB.ScalarToObj("select count(*) from units where parentID = " & unitid)
-        Dim flag As Boolean
+        Dim childFound As Boolean
         If IsDBNull(i) Then
-            flag = False
+            childFound = False
         Else
-            flag = (i > 0)
+            childFound = (i > 0)
         End If
-        If Not flag Then
+        If Not childFound Then
             '该机构无下级机构，则检查是否有下级用户
             i = DB.ScalarToObj("select count(*) from users where unitid = " & unitid)
             If IsDBNull(i) Then
-                flag = False
+                childFound = False
             Else
-                flag = (i > 0)
+                childFound = (i > 0)
             End If
         End If
-        Return flag
+        Return childFound
     End Function
 
     ''' <summary>
@@ -294,40 +293,40 @@ bottom:
     ''' children and -1 on error.
     ''' </summary>
     Function getMaxSortNum_Unit(ByVal parentID As String) As Integer
-        Dim _sqlID As Integer = 0
-        Dim cmdNewID As OleDb.OleDbCommand = New OleDb.OleDbCommand("getMaxSortNum_Unit", DB.Conn)
-        cmdNewID.CommandType = CommandType.StoredProcedure
+        Dim maxSortNum As Integer = 0
+        Dim cmdMaxSortNum As OleDb.OleDbCommand = New OleDb.OleDbCommand("getMaxSortNum_Unit", DB.Conn)
+        cmdMaxSortNum.CommandType = CommandType.StoredProcedure
 
         ' The parent ID is passed as Char even though callers pass a numeric string.
-        Dim parameterPID As OleDb.OleDbParameter = cmdNewID.Parameters.Add("@PID", OleDb.OleDbType.Char)
+        Dim parameterPID As OleDb.OleDbParameter = cmdMaxSortNum.Parameters.Add("@PID", OleDb.OleDbType.Char)
         parameterPID.Direction = ParameterDirection.Input
         parameterPID.Value = parentID
 
         DB.Conn.Open()
         Try
-            Dim i As Object = cmdNewID.ExecuteScalar()
+            Dim i As Object = cmdMaxSortNum.ExecuteScalar()
             If Not IsDBNull(i) Then
-                _sqlID = CType(i, Integer)
+                maxSortNum = CType(i, Integer)
             Else
-                _sqlID = 0
+                maxSortNum = 0
             End If
         Catch ex As Exception
-            _sqlID = -1
+            maxSortNum = -1
         Finally
             DB.Conn.Close()
         End Try
-        Return _sqlID
+        Return maxSortNum
     End Function
 
     Function getMaxSortNum_User(ByVal unitid As String) As Integer
-        Dim _sqlID As Integer = 0
+        Dim maxSortNum As Integer = 0
 
         ' max returns DBNull for a unit with no users, and the assignment then throws. The Catch
         ' turns that into 0, so the first user gets sortNum 1.
         Dim i As Object = DB.ScalarToObj("SELECT max(sortNum) FROM users where unitid = " & unitid)
         Try
-            _sqlID = i
-            Return _sqlID
+            maxSortNum = i
+            Return maxSortNum
         Catch
             Return 0
         End Try
