@@ -45,7 +45,7 @@ public partial class download : System.Web.UI.Page {
         sb.AppendLine("Prop3=19,2");
 
         string content = sb.ToString();
-        Response.AddHeader("Content-Length", new System.Text.UTF8Encoding().GetBytes(content.ToCharArray()).Length.ToString());
+        Response.AddHeader("Content-Length", new System.Text.UTF8Encoding().GetBytes(content).Length.ToString());
         Response.Write(content);
         Response.End();
         Response.Close();
