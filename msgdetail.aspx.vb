@@ -74,13 +74,13 @@ Partial Class msgdetail
                         If msgFile.Split("#").Length > 1 Then
                             Dim serverFileName As String
                             serverFileName = msgFile.Split("#")(0)
-                            Dim dA As New HtmlControls.HtmlAnchor
-                            dA.HRef = "UploadFiles/" & serverFileName
-                            dA.InnerText = msgFile.Split("#")(1)
-                            dA.Style.Add("margin-right", "5px")
-                            dA.Target = "_blank"
+                            Dim fileLink As New HtmlControls.HtmlAnchor
+                            fileLink.HRef = "UploadFiles/" & serverFileName
+                            fileLink.InnerText = msgFile.Split("#")(1)
+                            fileLink.Style.Add("margin-right", "5px")
+                            fileLink.Target = "_blank"
                             FilesTd.Controls.Add(New LiteralControl(IIf(i > 0, "<br>", "") & "<img align=absMiddle src='images/fileico/" & serverFileName.Substring(serverFileName.LastIndexOf(".") + 1) & ".gif' onerror=this.src='images/fileico/unknown.gif' style='margin-right:3px;margin-bottom:2px;'>"))
-                            FilesTd.Controls.Add(dA)
+                            FilesTd.Controls.Add(fileLink)
                             i += 1
                         End If
                     Next
@@ -123,20 +123,20 @@ Partial Class msgdetail
         If dt.Rows.Count < 1 Then
             ToShowMsg("当前消息可能已被删除！", "err")
         End If
-        Dim sArr() As String
-        Dim s_toids, _files As String
+        Dim userIDs() As String
+        Dim remainingIDs, _files As String
         Dim i As Integer
-        sArr = objToStr(dt.Rows(0)("Users"), "").Split("|")
-        s_toids = ""
-        For i = 0 To sArr.GetUpperBound(0)
-            If (sArr(i) <> "") And sArr(i) <> CStr(Session("userInfo")("ID")) Then
-                s_toids = s_toids & "|" & sArr(i) & ""
+        userIDs = objToStr(dt.Rows(0)("Users"), "").Split("|")
+        remainingIDs = ""
+        For i = 0 To userIDs.GetUpperBound(0)
+            If (userIDs(i) <> "") And userIDs(i) <> CStr(Session("userInfo")("ID")) Then
+                remainingIDs = remainingIDs & "|" & userIDs(i) & ""
             End If
         Next
-        If s_toids <> "" Then
-            s_toids = s_toids & "|"
+        If remainingIDs <> "" Then
+            remainingIDs = remainingIDs & "|"
         End If
-        DB.ExecuteNonQuery("update sms set Users = '" & s_toids.Replace("'", "''") & "' where  ID= " & smsid)
+        DB.ExecuteNonQuery("update sms set Users = '" & remainingIDs.Replace("'", "''") & "' where  ID= " & smsid)
         _files = objToStr(dt.Rows(0)("Files"), "")
         If DB.Execute("delete from sms where ID = " & smsid & " and deletedFromOutBox = true and (Users = '' or Users is null)") > 0 Then
             If _files <> "" Then
