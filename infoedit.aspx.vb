@@ -55,17 +55,17 @@ Public Class InfoEdit
             li.Attributes("class") = "func"
             Me.ddlUsers.Items.Insert(0, li)
             li = New System.Web.UI.WebControls.ListItem()
-            li.Value = CStr(-2)
+            li.Value = "-2"
             li.Text = "　○  清除"
             li.Attributes("class") = "func"
             Me.ddlUsers.Items.Insert(0, li)
             li = New System.Web.UI.WebControls.ListItem()
-            li.Value = CStr(-1)
+            li.Value = "-1"
             li.Text = "　●  全选"
             li.Attributes("class") = "func"
             Me.ddlUsers.Items.Insert(0, li)
             li = New System.Web.UI.WebControls.ListItem()
-            li.Value = CStr(0)
+            li.Value = "0"
             li.Text = "-选择-"
             Me.ddlUsers.Items.Insert(0, li)
             Me.ddlUsers.Attributes.Add("onchange", "setUsers()")
@@ -99,15 +99,12 @@ Public Class InfoEdit
             tbUsers.Text = getNames(dt.Rows(0)("readers"))
             cbEnOpin.Checked = CBool(dt.Rows(0)("enOpin"))
             setSelected(dplSecLev, dt.Rows(0)("secLev"))
-            dr = dt.Rows(0)
             content.Value = objToStr(dr("content"))
-            dr = dt.Rows(0)
             Select Case objToStr(dr("infoType"))
                 Case "" '不处理
                 Case Else
                     ddlInfoType.SelectedValue = CStr(dt.Rows(0)("infoType"))
             End Select
-            dr = dt.Rows(0)
             ViewState("title") = "编辑信息：" & objToStr(dr("title"))
 
         Else
@@ -126,16 +123,16 @@ Public Class InfoEdit
         End If
         Dim readers As String
         Dim users() As String = tbUsers.Text.Replace("，", ",").Split(New String() {","}, StringSplitOptions.RemoveEmptyEntries)
-        Dim un, tmpID As String
+        Dim userName, userID As String
         readers = ""
-        For Each un In users
-            If un = Session("userInfo")("name") Then
-                tmpID = CStr(Session("userInfo")("ID"))
+        For Each userName In users
+            If userName = Session("userInfo")("name") Then
+                userID = CStr(Session("userInfo")("ID"))
             Else
-                tmpID = DB.getIdByName(un)
+                userID = DB.getIdByName(userName)
             End If
-            If tmpID <> "" Then
-                readers = readers & "|" & tmpID
+            If userID <> "" Then
+                readers = readers & "|" & userID
             End If
         Next
         If readers <> "" Then
