@@ -45,7 +45,6 @@ Partial Class ListOthersTasks
 
     Sub BindDG(ByVal idx As Integer)
         Dim sql As String = ""
-        Dim TabGroup As String = ""
         Dim uid As String
         Dim dt As DataTable = Nothing
         Dim dt2 As DataTable
@@ -84,14 +83,14 @@ Partial Class ListOthersTasks
         Me.dgMytasks.DataBind()
 
         Dim strs() As String = CStr(bc.ClientSide.Vars.Item("browseMode")).Split("|")
-        Dim withp As String = IIf(strs.Length > 1 AndAlso strs(1) = "1", "及平级人员", "")
+        Dim withPeers As String = IIf(strs.Length > 1 AndAlso strs(1) = "1", "及平级人员", "")
         Select Case strs(0)
             Case "0"
-                Me.ViewState("title") = "我的下属" & withp & "的任务"
+                Me.ViewState("title") = "我的下属" & withPeers & "的任务"
             Case "1"
-                Me.ViewState("title") = IIf(Me.dplUsers.SelectedValue = "", "我的直接下属" & withp & "的任务", Me.dplUsers.SelectedItem.Text & "的任务")
+                Me.ViewState("title") = IIf(Me.dplUsers.SelectedValue = "", "我的直接下属" & withPeers & "的任务", Me.dplUsers.SelectedItem.Text & "的任务")
             Case "2"
-                Me.ViewState("title") = IIf(Me.dplUsers.SelectedValue = "", "我的所有下属" & withp & "的任务", Me.dplUsers.SelectedItem.Text & "的任务")
+                Me.ViewState("title") = IIf(Me.dplUsers.SelectedValue = "", "我的所有下属" & withPeers & "的任务", Me.dplUsers.SelectedItem.Text & "的任务")
             Case "3"
                 Me.ViewState("title") = IIf(Me.dplUsers.SelectedValue = "", "其他所有人的任务", Me.dplUsers.SelectedItem.Text & "的任务")
         End Select
@@ -101,34 +100,34 @@ Partial Class ListOthersTasks
 
     Function makeSql(ByVal idx As String, ByVal uid As String) As String
         Dim sql As String
-        Dim ess As String
+        Dim fields As String
         Dim startD As DateTime
         Dim endD As DateTime
         Dim uidNum As Long
 
         If Not Long.TryParse(uid, uidNum) Then Return ""
 
-        ess = "ID,(select [name] from users where ID=maintab.MakerID) as Maker,MakerID,subject,class,taskCont,startTime,endTime,importLev," & _
+        fields = "ID,(select [name] from users where ID=maintab.MakerID) as Maker,MakerID,subject,class,taskCont,startTime,endTime,importLev," & _
             "'" & uid & "' as masterID,'" & Replace(DB.getNameById(uid), "'", "''") & "' as username,enOtherJoin"
         Select Case idx
             Case 0
-                sql = "select " & ess & " from wf as maintab where Users like '%|" & uid & "|%' and startTime <= Now and (endTime is null or endTime >= Now) and not exists (select * from detail where taskID = maintab.ID and UserID = " & uid & " and complete = true)"
+                sql = "select " & fields & " from wf as maintab where Users like '%|" & uid & "|%' and startTime <= Now and (endTime is null or endTime >= Now) and not exists (select * from detail where taskID = maintab.ID and UserID = " & uid & " and complete = true)"
                 '地球人没有完成的任务
 
             Case 1
-                sql = "select " & ess & " from wf as maintab where Users like '%|" & uid & "|%' and (not endTime is null and endTime < Now) and not exists (select * from detail where taskID = maintab.ID and UserID = " & uid & " and complete = true)"
+                sql = "select " & fields & " from wf as maintab where Users like '%|" & uid & "|%' and (not endTime is null and endTime < Now) and not exists (select * from detail where taskID = maintab.ID and UserID = " & uid & " and complete = true)"
                 '超期任务
 
             Case 2
-                sql = "select " & ess & " from wf as maintab where Users like '%|" & uid & "|%' and startTime > Now and not exists (select * from detail where taskID = maintab.ID and UserID = " & uid & " and complete = true)"
+                sql = "select " & fields & " from wf as maintab where Users like '%|" & uid & "|%' and startTime > Now and not exists (select * from detail where taskID = maintab.ID and UserID = " & uid & " and complete = true)"
                 '没有开始的任务
 
             Case 3
-                sql = "select " & ess & " from wf as maintab where Users like '%|" & uid & "|%' and exists (select * from detail where taskID = maintab.ID and UserID = " & uid & " and complete = true)"
+                sql = "select " & fields & " from wf as maintab where Users like '%|" & uid & "|%' and exists (select * from detail where taskID = maintab.ID and UserID = " & uid & " and complete = true)"
                 '已经完成的任务
 
             Case 4
-                sql = "select " & ess & ",(select count(*) from detail where taskID = maintab.ID and UserID = " & uid & " and complete = true) as finish from wf as maintab where Users like '%|" & uid & "|%'"
+                sql = "select " & fields & ",(select count(*) from detail where taskID = maintab.ID and UserID = " & uid & " and complete = true) as finish from wf as maintab where Users like '%|" & uid & "|%'"
                 '所有任务
 
             Case Else
@@ -197,14 +196,14 @@ Partial Class ListOthersTasks
                             img.Src = "images/over.gif"
                             img.Alt = "已经完成"
                         Else
-                            Dim d1 As Object = e.Item.DataItem("startTime")
-                            Dim d2 As Object = e.Item.DataItem("endTime")
-                            If IsDBNull(d1) Then Exit Select
-                            If CDate(d1) > Now Then
+                            Dim startTime As Object = e.Item.DataItem("startTime")
+                            Dim endTime As Object = e.Item.DataItem("endTime")
+                            If IsDBNull(startTime) Then Exit Select
+                            If CDate(startTime) > Now Then
                                 img.Src = "images/notstart.gif"
                                 img.Alt = "尚未开始"
-                            ElseIf Not IsDBNull(d2) Then
-                                If CDate(d2) <= Now Then
+                            ElseIf Not IsDBNull(endTime) Then
+                                If CDate(endTime) <= Now Then
                                     img.Src = "images/note.gif"
                                     img.Alt = "已超期，未完成"
                                 Else
@@ -220,21 +219,21 @@ Partial Class ListOthersTasks
 
                 e.Item.Cells(e.Item.Cells.Count - 1).Controls.Add(img)
 
-                Dim oParam As String = "othersTaskDetail.aspx?id=" & e.Item.DataItem("ID") & "&masterID=" & e.Item.DataItem("masterID")
-                Dim myAhref As New HtmlControls.HtmlAnchor
-                myAhref.HRef = "javascript:parent.detail('" & oParam & "');"
-                myAhref.InnerText = bc.MySub.trimStr(e.Item.DataItem("subject"), 19)
-                e.Item.Cells(2).Controls.Add(myAhref)
+                Dim detailUrl As String = "othersTaskDetail.aspx?id=" & e.Item.DataItem("ID") & "&masterID=" & e.Item.DataItem("masterID")
+                Dim subjectLink As New HtmlControls.HtmlAnchor
+                subjectLink.HRef = "javascript:parent.detail('" & detailUrl & "');"
+                subjectLink.InnerText = bc.MySub.trimStr(e.Item.DataItem("subject"), 19)
+                e.Item.Cells(2).Controls.Add(subjectLink)
         End Select
     End Sub
 
     Public Function makeName(ByVal dr As DataRowView) As String
-        Dim mid As String = dr("masterID")
+        Dim masterID As String = dr("masterID")
         Dim myName As String = Server.HtmlEncode(dr("username"))
         Dim tel As String
 
         If bc.ClientSide.Vars.Item("enSms") And Me.Session.Item("userInfo")("allowSendSms") Then
-            tel = DB.getTelById(mid)
+            tel = DB.getTelById(masterID)
             If tel.Length >= 11 Then
                 Return "<a href='javascript:void(0);' title='给他/她发送手机短信' onclick='return top.sendsms(""" & tel & """);'>" & myName & "</a>"
             Else
