@@ -53,14 +53,14 @@ Public Class index
             tbar.Attributes("onbuttonclick") = "JScript:buttonClick()"
 
             '显示快速入口
-            Dim lk As String = bc.ClientSide.Vars("links")
-            If Not String.IsNullOrEmpty(lk) Then
+            Dim linksStr As String = bc.ClientSide.Vars("links")
+            If Not String.IsNullOrEmpty(linksStr) Then
                 Dim href As StringBuilder = New StringBuilder()
                 ' Entries are "url|text" pairs separated by ';', and empty entries are dropped.
                 ' For "a.aspx|Mail;;b.aspx" this gives two entries: a link "Mail" to a.aspx and a
                 ' link to b.aspx that shows the url as its text.
-                Dim linki() As String = lk.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
-                Dim lksingle() As String = linki(0).Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
+                Dim linksArr() As String = linksStr.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
+                Dim lksingle() As String = linksArr(0).Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
 
                 href.Append("·<a href='" & lksingle(0) & "' target='_blank'>")
                 ' An entry without a text part uses its url as the link text.
@@ -69,8 +69,8 @@ Public Class index
                 Else : href.Append(lksingle(0) & "</a><br />")
                 End If
 
-                If linki.Length > 1 Then
-                    lksingle = linki(1).Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
+                If linksArr.Length > 1 Then
+                    lksingle = linksArr(1).Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                     href.Append("·<a href='" & lksingle(0) & "' target='_blank'>")
                     If lksingle.Length > 1 Then
                         href.Append(lksingle(1) & "</a><br />")
@@ -80,8 +80,8 @@ Public Class index
 
                 ' At most three links are shown, and any further entries are ignored. The third
                 ' gets no trailing line break.
-                If linki.Length > 2 Then
-                    lksingle = linki(2).Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
+                If linksArr.Length > 2 Then
+                    lksingle = linksArr(2).Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                     href.Append("·<a href='" & lksingle(0) & "' target='_blank'>")
                     If lksingle.Length > 1 Then
                         href.Append(lksingle(1) & "</a>")
@@ -153,9 +153,9 @@ Public Class index
         Dim hasRows As Boolean
         Dim da As New System.Data.OleDb.OleDbDataAdapter("Incomplete", DB.Conn)
         da.SelectCommand.CommandType = CommandType.StoredProcedure
-        Dim paraMo As OleDb.OleDbParameter = da.SelectCommand.Parameters.Add("@uid", OleDb.OleDbType.Integer)
-        paraMo.Direction = ParameterDirection.Input
-        paraMo.Value = Session("userInfo")("ID")
+        Dim uidParam As OleDb.OleDbParameter = da.SelectCommand.Parameters.Add("@uid", OleDb.OleDbType.Integer)
+        uidParam.Direction = ParameterDirection.Input
+        uidParam.Value = Session("userInfo")("ID")
 
         ' Open sits outside the Try, so a failed open is not caught here. Only a failed Fill shows
         ' the message.
@@ -191,9 +191,9 @@ Public Class index
         Dim hasRows As Boolean
         Dim da As New System.Data.OleDb.OleDbDataAdapter("getNewSMS", DB.Conn)
         da.SelectCommand.CommandType = CommandType.StoredProcedure
-        Dim paraMo As OleDb.OleDbParameter = da.SelectCommand.Parameters.Add("@uid", OleDb.OleDbType.Integer)
-        paraMo.Direction = ParameterDirection.Input
-        paraMo.Value = Session("userInfo")("ID")
+        Dim uidParam As OleDb.OleDbParameter = da.SelectCommand.Parameters.Add("@uid", OleDb.OleDbType.Integer)
+        uidParam.Direction = ParameterDirection.Input
+        uidParam.Value = Session("userInfo")("ID")
 
         DB.Conn.Open()
         Try
@@ -223,9 +223,9 @@ Public Class index
         Dim hasRows As Boolean
         Dim da As New System.Data.OleDb.OleDbDataAdapter("getNewRc", DB.Conn)
         da.SelectCommand.CommandType = CommandType.StoredProcedure
-        Dim paraMo As OleDb.OleDbParameter = da.SelectCommand.Parameters.Add("@uid", OleDb.OleDbType.Integer)
-        paraMo.Direction = ParameterDirection.Input
-        paraMo.Value = Session("userInfo")("ID")
+        Dim uidParam As OleDb.OleDbParameter = da.SelectCommand.Parameters.Add("@uid", OleDb.OleDbType.Integer)
+        uidParam.Direction = ParameterDirection.Input
+        uidParam.Value = Session("userInfo")("ID")
 
         DB.Conn.Open()
         Try
