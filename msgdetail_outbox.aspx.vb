@@ -47,9 +47,9 @@ Public Class msgdetail_outbox
 
                 Dim oriUsers As String = MySub.objToStr(dt.Rows(0)("oriUsers"), "")
                 Dim names As String = ""
-                Dim sArray As String() = oriUsers.Trim("|").Split("|")
+                Dim userIDs As String() = oriUsers.Trim("|").Split("|")
                 Dim userid As String
-                For Each userid In sArray
+                For Each userid In userIDs
                     If userid <> "" Then names += DB.getNameById(userid) & ","
                 Next
                 lblTo.Text = names.TrimEnd(",")
@@ -60,7 +60,7 @@ Public Class msgdetail_outbox
                     Dim fileArray As String() = strFiles.TrimEnd("|").Split("|")
                     Dim file, name As String
                     Dim fileAnchor As HtmlControls.HtmlAnchor
-                    Dim ii As Integer
+                    Dim i As Integer
                     For Each file In fileArray
                         If file.Split("#").Length > 1 Then
                             name = file.Split("#")(0)
@@ -69,9 +69,9 @@ Public Class msgdetail_outbox
                             fileAnchor.InnerText = file.Split("#")(1)
                             fileAnchor.Style.Add("margin-right", "5px")
                             fileAnchor.Target = "_blank"
-                            FilesTd.Controls.Add(New LiteralControl(IIf(ii > 0, "<br>", "") & "<img align=absMiddle src='images/fileico/" & name.Substring(name.LastIndexOf(".") + 1) & ".gif' onerror=this.src='images/fileico/unknown.gif' style='margin-right:3px;margin-bottom:2px;'>"))
+                            FilesTd.Controls.Add(New LiteralControl(IIf(i > 0, "<br>", "") & "<img align=absMiddle src='images/fileico/" & name.Substring(name.LastIndexOf(".") + 1) & ".gif' onerror=this.src='images/fileico/unknown.gif' style='margin-right:3px;margin-bottom:2px;'>"))
                             FilesTd.Controls.Add(fileAnchor)
-                            ii += 1
+                            i += 1
                         End If
                     Next
                 Else
