@@ -96,14 +96,14 @@ Public Class InfoDetail
                 rptOpition.Visible = True
                 Dim dv As New DataView(dt)
                 dv.Sort = "ID desc"
-                Dim showOpin As Boolean
+                Dim opinBlocked As Boolean
                 If dv.Count >= 5 Then
                     If dv(0)("authorID") = Session("userInfo")("ID") Then
-                        showOpin = (dv(0)("authorID") = dv(1)("authorID") And dv(0)("authorID") = dv(2)("authorID"))
+                        opinBlocked = (dv(0)("authorID") = dv(1)("authorID") And dv(0)("authorID") = dv(2)("authorID"))
                     End If
                 End If
-                writeOpin.Visible = Not showOpin
-                disOpin.Visible = showOpin
+                writeOpin.Visible = Not opinBlocked
+                disOpin.Visible = opinBlocked
             Else
                 rptOpition.Visible = False
             End If
