@@ -135,15 +135,15 @@ Public Class SendMessagePage
                 Exit Sub
             End If
 
-            Dim filpth As Integer
+            Dim randomNum As Integer
             Dim saveName As String = ""
 
             Dim upOK As Boolean
             Try
-                filpth = CInt(Int((100000 - 10000) * Rnd()) + 10000)
-                saveName = Year(Now) & Month(Now) & Day(Now) & Hour(Now) & Minute(Now) & Second(Now) & filpth
-                Dim sArr() As String = Split(FName, ".")
-                saveName = saveName & "." & sArr(sArr.Length - 1)
+                randomNum = CInt(Int((100000 - 10000) * Rnd()) + 10000)
+                saveName = Year(Now) & Month(Now) & Day(Now) & Hour(Now) & Minute(Now) & Second(Now) & randomNum
+                Dim nameParts() As String = Split(FName, ".")
+                saveName = saveName & "." & nameParts(nameParts.Length - 1)
                 UploadFile.PostedFile.SaveAs(Server.MapPath(".") & "\TempFiles\" & saveName)
 
                 upOK = True
@@ -152,11 +152,11 @@ Public Class SendMessagePage
             End Try
 
             If upOK Then
-                Dim S() As String
+                Dim pathParts() As String
                 Dim FileName As String
                 Dim fn As String
-                S = FName.Split("\"c)
-                FileName = S(S.Length - 1)
+                pathParts = FName.Split("\"c)
+                FileName = pathParts(pathParts.Length - 1)
                 fn = FileName.Substring(0, FileName.LastIndexOf("."))
                 Me.ViewState("strFiles") &= saveName + "#" + fn + "|"
                 Page.ClientScript.RegisterClientScriptBlock(Me.GetType(), System.Guid.NewGuid.ToString, "uploading=false;", True)
@@ -171,14 +171,14 @@ Public Class SendMessagePage
     Private Sub btnDelFiles_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btnDelFiles.Click
         Dim item As ListItem
         Dim HaveChecked As Boolean
-        Dim s As Integer
-        Dim e1 As Integer
+        Dim start As Integer
+        Dim length As Integer
         For Each item In Me.cblFiles.Items
             If item.Selected Then
-                s = CType(Me.ViewState("strFiles").IndexOf(item.Value), Integer)
-                If s > -1 Then
-                    e1 = CType(Me.ViewState("strFiles").Substring(s).IndexOf("|") + 1, Integer)
-                    Me.ViewState("strFiles") = Me.ViewState("strFiles").Remove(s, e1)
+                start = CType(Me.ViewState("strFiles").IndexOf(item.Value), Integer)
+                If start > -1 Then
+                    length = CType(Me.ViewState("strFiles").Substring(start).IndexOf("|") + 1, Integer)
+                    Me.ViewState("strFiles") = Me.ViewState("strFiles").Remove(start, length)
                 End If
                 HaveChecked = True
             End If
@@ -193,7 +193,7 @@ Public Class SendMessagePage
         Dim receivers As String
         Dim i As Integer
         Dim str As String
-        Dim str_Users As String
+        Dim invalidUsers As String
         Dim sql As String
         Dim sbj As String
         Dim cont As String
@@ -203,7 +203,7 @@ Public Class SendMessagePage
             DisplayAlert("必须输入主题和内容！")
         Else
             receivers = ""
-            str_Users = ""
+            invalidUsers = ""
 
             If Me.tbUsers.Text <> "" Then
 
@@ -213,7 +213,7 @@ Public Class SendMessagePage
                     If users(i) <> "" Then
                         str = DB.getIdByName(users(i))
                         If str = "" Then
-                            str_Users += users(i) + "、"
+                            invalidUsers += users(i) + "、"
                         Else
                             receivers += "|" + str
                         End If
@@ -239,18 +239,18 @@ Public Class SendMessagePage
                     Exit Sub
                 Else
                     If Me.ViewState("strFiles") <> "" Then
-                        Dim threads() As String
-                        Dim thread As String
-                        Dim canSendName As String
-                        threads = CType(Me.ViewState("strFiles"), String).TrimEnd("|"c).Split("|"c)
-                        For Each thread In threads
-                            canSendName = thread.Split("#"c)(0)
-                            If canSendName <> "" Then
+                        Dim files() As String
+                        Dim file As String
+                        Dim serverFileName As String
+                        files = CType(Me.ViewState("strFiles"), String).TrimEnd("|"c).Split("|"c)
+                        For Each file In files
+                            serverFileName = file.Split("#"c)(0)
+                            If serverFileName <> "" Then
                                 Dim f As FileInfo
-                                f = New FileInfo(Server.MapPath(".") & "\TempFiles\" & canSendName)
+                                f = New FileInfo(Server.MapPath(".") & "\TempFiles\" & serverFileName)
                                 Try
                                     If f.Exists Then
-                                        f.MoveTo(Server.MapPath(".") & "\UploadFiles\" & canSendName)
+                                        f.MoveTo(Server.MapPath(".") & "\UploadFiles\" & serverFileName)
                                     End If
                                 Catch
 
@@ -262,7 +262,7 @@ Public Class SendMessagePage
 
                 End If
 
-                str = "消息已成功发送！" & IIf(str_Users <> "", "下列不存在的接收人已忽略：<br>" + str_Users.TrimEnd("、"c), "")
+                str = "消息已成功发送！" & IIf(invalidUsers <> "", "下列不存在的接收人已忽略：<br>" + invalidUsers.TrimEnd("、"c), "")
                 ToShowMsg(str + "<br><br><a href='board.aspx?listUrl=mymsg.aspx' target='_parent'>返回""我的消息""</a>", "succ")
             End If
         End If
