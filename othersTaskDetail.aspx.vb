@@ -52,36 +52,36 @@ Public Class othersTaskDetail
     End Sub
 
     Sub fillDetail(ByVal theId As String)
-        Dim myrow, mydetail As DataTable, tempstr As String, _
+        Dim dt, detailDt As DataTable, tempstr As String, _
             enComplete As Boolean
-        myrow = DB.SelectToDT("select *, (select [name] from users where ID = maintab.MakerID) as MakerName from wf as maintab where ID = " & theId)
-        If myrow Is Nothing Then ToShowMsg("数据库读取错误！", "err")
-        If myrow.Rows.Count = 0 Then ToShowMsg("该任务不存在，可能已被删除！", "err")
+        dt = DB.SelectToDT("select *, (select [name] from users where ID = maintab.MakerID) as MakerName from wf as maintab where ID = " & theId)
+        If dt Is Nothing Then ToShowMsg("数据库读取错误！", "err")
+        If dt.Rows.Count = 0 Then ToShowMsg("该任务不存在，可能已被删除！", "err")
         lblNum.Text = theId
-        Dim subj As String = myrow.Rows(0)("subject")
+        Dim subj As String = dt.Rows(0)("subject")
         lblSubj.Text = subj
-        Me.ViewState("Title") = DB.getNameById(masterID) & "的任务：" & myrow.Rows(0)("subject")
-        tdCont.InnerHtml = myrow.Rows(0)("taskCont")
-        lblStart.Text = MySub.DateToStr(myrow.Rows(0)("startTime"), "&nbsp;", "yyyy-MM-dd HH:mm")
-        lblEnd.Text = MySub.DateToStr(myrow.Rows(0)("endTime"), "&nbsp;", "yyyy-MM-dd HH:mm")
-        lblMakeTime.Text = MySub.DateToStr(myrow.Rows(0)("buildTime"), "&nbsp;", "yyyy-MM-dd HH:mm")
-        lblMaker.Text = myrow.Rows(0)("MakerName") & MakeImIcons(myrow.Rows(0)("MakerID"), "关于任务：" & subj)
+        Me.ViewState("Title") = DB.getNameById(masterID) & "的任务：" & dt.Rows(0)("subject")
+        tdCont.InnerHtml = dt.Rows(0)("taskCont")
+        lblStart.Text = MySub.DateToStr(dt.Rows(0)("startTime"), "&nbsp;", "yyyy-MM-dd HH:mm")
+        lblEnd.Text = MySub.DateToStr(dt.Rows(0)("endTime"), "&nbsp;", "yyyy-MM-dd HH:mm")
+        lblMakeTime.Text = MySub.DateToStr(dt.Rows(0)("buildTime"), "&nbsp;", "yyyy-MM-dd HH:mm")
+        lblMaker.Text = dt.Rows(0)("MakerName") & MakeImIcons(dt.Rows(0)("MakerID"), "关于任务：" & subj)
         Dim enLev As String
-        enLev = MySub.objToStr(myrow.Rows(0)("importLev"), "")
+        enLev = MySub.objToStr(dt.Rows(0)("importLev"), "")
         lblLev.Text = IIf(enLev = "", "&nbsp;", enLev)
 
-        mydetail = DB.SelectToDT("select timeMark,complete from detail where taskID = " & theId & " and UserID = " & masterID)
-        If mydetail Is Nothing Then ToShowMsg("数据库读取错误！", "err")
-        If mydetail.Rows.Count > 0 Then
-            enComplete = mydetail.Rows(0)("complete")
+        detailDt = DB.SelectToDT("select timeMark,complete from detail where taskID = " & theId & " and UserID = " & masterID)
+        If detailDt Is Nothing Then ToShowMsg("数据库读取错误！", "err")
+        If detailDt.Rows.Count > 0 Then
+            enComplete = detailDt.Rows(0)("complete")
         End If
 
         If enComplete Then
-            lblState.Text = "<img src='images/over.gif' align='absMiddle' />已完成<font color='gray'>(" & MySub.DateToStr(mydetail.Rows(0)("timeMark"), "", "yyyy-MM-dd HH:mm") & ")</font>"
+            lblState.Text = "<img src='images/over.gif' align='absMiddle' />已完成<font color='gray'>(" & MySub.DateToStr(detailDt.Rows(0)("timeMark"), "", "yyyy-MM-dd HH:mm") & ")</font>"
         Else  '未完成状态
             Dim enEndDate
-            enEndDate = myrow.Rows(0)("endTime")
-            If myrow.Rows(0)("startTime") < Now Then   '已开始
+            enEndDate = dt.Rows(0)("endTime")
+            If dt.Rows(0)("startTime") < Now Then   '已开始
                 If IsDBNull(enEndDate) Then
                     tempstr = "<img src='images/ing.gif' align='absMiddle' /> 未到期，未完成"
                 Else
@@ -97,11 +97,11 @@ Public Class othersTaskDetail
 
         ''---------------状态指示----------------------
 
-        If myrow.Rows(0)("edited") Then
-            tdCont.InnerHtml &= "<div class='edited'><img src='images/info.gif' align=absMiddle />该任务于" & MySub.DateToStr(myrow.Rows(0)("lastModify"), "&nbsp;", "yyyy-MM-dd HH:mm") & "被编辑过。</div>"
+        If dt.Rows(0)("edited") Then
+            tdCont.InnerHtml &= "<div class='edited'><img src='images/info.gif' align=absMiddle />该任务于" & MySub.DateToStr(dt.Rows(0)("lastModify"), "&nbsp;", "yyyy-MM-dd HH:mm") & "被编辑过。</div>"
         End If
-        Talk1.Visible = myrow.Rows(0)("enOtherJoin") Or myrow.Rows(0)("MakerID") = Session("UserInfo")("ID")
-        Talk1.IsMaker = (myrow.Rows(0)("MakerID") = Session("UserInfo")("ID"))
+        Talk1.Visible = dt.Rows(0)("enOtherJoin") Or dt.Rows(0)("MakerID") = Session("UserInfo")("ID")
+        Talk1.IsMaker = (dt.Rows(0)("MakerID") = Session("UserInfo")("ID"))
 
     End Sub
 
