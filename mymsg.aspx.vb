@@ -58,31 +58,31 @@ Public Class mymsg
 
     Public Sub BindDG(ByVal idx As Integer)
         '改变绑定数据!
-        Dim strWhere As String
+        Dim sql As String
         Dim strEmptyMsg As String
         Select Case idx
             Case 0 '收件箱
                 strEmptyMsg = "暂无新消息！"
-                strWhere = "select * from sms as maintab where Users like '%|" & Session("userInfo")("ID") & "|%' and (not readYet like '%|" & Session("userInfo")("ID") & "|%' or readYet is null)"
+                sql = "select * from sms as maintab where Users like '%|" & Session("userInfo")("ID") & "|%' and (not readYet like '%|" & Session("userInfo")("ID") & "|%' or readYet is null)"
             Case 1 '已读消息
                 strEmptyMsg = "没有已读消息！"
-                strWhere = "select * from sms as maintab where Users like '%|" & Session("userInfo")("ID") & "|%' and readYet like '%|" & Session("userInfo")("ID") & "|%'"
+                sql = "select * from sms as maintab where Users like '%|" & Session("userInfo")("ID") & "|%' and readYet like '%|" & Session("userInfo")("ID") & "|%'"
             Case 2
                 strEmptyMsg = "发件箱中没有内容！"
 
-                strWhere = "select * from sms as maintab where FromID = " & Session("userInfo")("ID") & " and deletedFromOutBox = false"
+                sql = "select * from sms as maintab where FromID = " & Session("userInfo")("ID") & " and deletedFromOutBox = false"
 
             Case Else
                 DisplayAlert("程序出现意外错误!")
                 Exit Sub
         End Select
-        strWhere = IIf(ViewState("filter") = "", strWhere, strWhere & " and " & ViewState("filter")) & " order by sendTime desc"
+        sql = IIf(ViewState("filter") = "", sql, sql & " and " & ViewState("filter")) & " order by sendTime desc"
 
-        Dim dt As DataTable = DB.SelectToDT(strWhere)
+        Dim dt As DataTable = DB.SelectToDT(sql)
         If dt Is Nothing Then ToShowMsg("读取数据库出错!", "err")
         If dt.Rows.Count > 0 Then
-            Dim Tmp As Integer = Math.Ceiling(dt.Rows.Count / dgMysms.PageSize)
-            If dgMysms.CurrentPageIndex > Tmp - 1 Then dgMysms.CurrentPageIndex = Math.Max(0, Tmp - 1)
+            Dim pageCount As Integer = Math.Ceiling(dt.Rows.Count / dgMysms.PageSize)
+            If dgMysms.CurrentPageIndex > pageCount - 1 Then dgMysms.CurrentPageIndex = Math.Max(0, pageCount - 1)
             dgMysms.DataSource = dt
             dgMysms.DataBind()
             lblMsg.Visible = False
@@ -117,10 +117,10 @@ Public Class mymsg
         End If
         Select Case e.Item.ItemType
             Case ListItemType.Item, ListItemType.AlternatingItem
-                Dim Tmp As Control
-                For Each Tmp In e.Item.Cells(e.Item.Cells.Count - 1).Controls
-                    If Tmp.GetType.ToString = "System.Web.UI.WebControls.DataGridLinkButton" Then
-                        CType(Tmp, LinkButton).Attributes.Add("onclick", "return confirm('确定要删除该消息吗？');")
+                Dim ctl As Control
+                For Each ctl In e.Item.Cells(e.Item.Cells.Count - 1).Controls
+                    If ctl.GetType.ToString = "System.Web.UI.WebControls.DataGridLinkButton" Then
+                        CType(ctl, LinkButton).Attributes.Add("onclick", "return confirm('确定要删除该消息吗？');")
                     End If
                     Exit For
                 Next
@@ -144,23 +144,23 @@ Public Class mymsg
         If dt Is Nothing Then ToShowMsg("数据读取错误！", "err")
         If dt.Rows.Count < 1 Then ToShowMsg("当前消息可能已被删除！", "err")
         Dim dr As DataRow = dt.Rows(0)
-        Dim strVerify As String = MySub.objToStr(dr("Users"), "")
-        Dim NewVerify As String
+        Dim strUsers As String = MySub.objToStr(dr("Users"), "")
+        Dim updateSql As String
         If mytab.SelectedIndex = 2 Then
-            NewVerify = "update sms set deletedFromOutBox = true where ID = " + SmsID
+            updateSql = "update sms set deletedFromOutBox = true where ID = " + SmsID
         Else
-            Dim tmStr() As String = strVerify.Split("|")
-            NewVerify = ""
+            Dim userIDs() As String = strUsers.Split("|")
+            updateSql = ""
             Dim i As Integer
-            For i = 0 To tmStr.GetUpperBound(0)
-                If tmStr(i) <> "" And tmStr(i) <> CStr(Session("userInfo")("ID")) Then
-                    NewVerify &= "|" & tmStr(i)
+            For i = 0 To userIDs.GetUpperBound(0)
+                If userIDs(i) <> "" And userIDs(i) <> CStr(Session("userInfo")("ID")) Then
+                    updateSql &= "|" & userIDs(i)
                 End If
             Next
-            If NewVerify <> "" Then NewVerify &= "|"
-            NewVerify = "update sms set Users = '" & NewVerify & "' where ID = " + SmsID
+            If updateSql <> "" Then updateSql &= "|"
+            updateSql = "update sms set Users = '" & updateSql & "' where ID = " + SmsID
         End If
-        DB.ExecuteNonQuery(NewVerify)
+        DB.ExecuteNonQuery(updateSql)
 
         Dim strFiles As String = MySub.objToStr(dr("Files"), "")
         If DB.Execute("delete from sms where ID = " + SmsID + " and deletedFromOutBox = true and (Users = '' or Users is null)") > 0 Then
