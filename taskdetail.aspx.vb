@@ -55,13 +55,13 @@ Public Class taskDetail
     End Sub
 
     Sub fillDetail(ByVal theId As String)
-        Dim me__ As Integer = Session("userInfo")("ID")
+        Dim myID As Integer = Session("userInfo")("ID")
 
         Dim t_dt As DataTable = DB.SelectToDT("select *, (select [name] from users where ID = maintab.MakerID) as MakerName from wf as maintab where ID = " & theId)
         If t_dt Is Nothing Then ToShowMsg("数据库读取错误！", "err")
         If t_dt.Rows.Count = 0 Then ToShowMsg("该任务不存在，可能已被删除！", "err")
 
-        If objToStr(t_dt.Rows(0)("Users"), "").IndexOf("|" & me__ & "|") < 0 Then ToShowMsg("你无权查看该任务！", "err")
+        If objToStr(t_dt.Rows(0)("Users"), "").IndexOf("|" & myID & "|") < 0 Then ToShowMsg("你无权查看该任务！", "err")
 
         lblNum.Text = theId
         Dim subj As String = t_dt.Rows(0)("subject") : lblSubj.Text = Server.HtmlEncode(subj)
@@ -72,27 +72,26 @@ Public Class taskDetail
         lblMaker.Text = t_dt.Rows(0)("MakerName") & MakeImIcons(t_dt.Rows(0)("MakerID"), "关于任务：" & subj)
         lblMaker.CssClass = t_dt.Rows(0)("MakerID")
 
-        Dim tmp As String
-        tmp = objToStr(t_dt.Rows(0)("importLev"), "") : Dim lev As String = tmp
+        Dim lev As String = objToStr(t_dt.Rows(0)("importLev"), "")
         lblLev.Text = IIf(lev = "", "&nbsp;", lev)
 
-        Dim ut_dt As DataTable = DB.SelectToDT("select timeMark,complete from detail where taskID = " & theId & " and UserID = " & me__)
+        Dim ut_dt As DataTable = DB.SelectToDT("select timeMark,complete from detail where taskID = " & theId & " and UserID = " & myID)
         If ut_dt Is Nothing Then ToShowMsg("数据库读取错误！", "err")
 
-        Dim IBE As Boolean
+        Dim completed As Boolean
         If ut_dt.Rows.Count = 0 Then
-            IBE = False
+            completed = False
         Else
-            IBE = ut_dt.Rows(0)("complete")
+            completed = ut_dt.Rows(0)("complete")
         End If
 
-        Dim HasEnd
-        HasEnd = t_dt.Rows(0)("endTime")
-        If IsDBNull(HasEnd) Then HasEnd = Date.MaxValue
+        Dim planEnd
+        planEnd = t_dt.Rows(0)("endTime")
+        If IsDBNull(planEnd) Then planEnd = Date.MaxValue
 
-        If IBE Then
+        If completed Then
             Dim tim As DateTime = ut_dt.Rows(0)("timeMark")
-            If tim > CDate(HasEnd) Then
+            If tim > CDate(planEnd) Then
                 'over red 
                 lblState.Text = "<img src='images/over_red.gif' align='absMiddle' />超期完成<font color='gray'>(" & DateToStr(tim, "", "yyyy-MM-dd HH:mm") & ")</font>"
             Else
@@ -105,10 +104,10 @@ Public Class taskDetail
             If Not Vars("enReMark") Then divFooter.Visible = False
         Else
             If t_dt.Rows(0)("startTime") < Now Then
-                If IsDBNull(HasEnd) Then
+                If IsDBNull(planEnd) Then
                     lblState.Text = "<img src='images/ing.gif' align='absMiddle' />未到期，未完成"
                 Else
-                    lblState.Text = IIf(HasEnd >= Now, "<img src='images/ing.gif' align='absMiddle' />未到期，未完成", _
+                    lblState.Text = IIf(planEnd >= Now, "<img src='images/ing.gif' align='absMiddle' />未到期，未完成", _
                     "<img src='images/note.gif' align='absMiddle' />已超期，未完成")
                 End If
             Else
@@ -126,7 +125,7 @@ Public Class taskDetail
 
         Talk1.Visible = (t_dt.Rows(0)("class") <> "私事")
 
-        Dim isMe As Boolean = (t_dt.Rows(0)("MakerID") = me__)
+        Dim isMe As Boolean = (t_dt.Rows(0)("MakerID") = myID)
         Talk1.IsMaker = isMe
         btnAdm.Visible = isMe
         If isMe Then btnAdm.Attributes("onclick") = "location='taskAdm.aspx?id=" & taskid & "';"
@@ -134,14 +133,14 @@ Public Class taskDetail
         Dim joinuser As String
         joinuser = objToStr(t_dt.Rows(0)("Users"), "")
 
-        Dim judges() As String = joinuser.Trim("|").Split("|")
+        Dim joinerIds() As String = joinuser.Trim("|").Split("|")
 
         Dim others As New StringBuilder 'not including self
         If joinuser.Length > 2 Then
             Dim ot_dt As DataTable = DB.SelectToDT("select * from detail where taskID = " & taskid & " and UserID in (" & joinuser.Trim("|").Replace("|", ",") & ") order by timeMark")
             If ot_dt Is Nothing Then ToShowMsg("数据读取错误！", "err")
             Dim view As New DataView(ot_dt)
-            For Each joinerId As String In judges
+            For Each joinerId As String In joinerIds
                 If joinerId <> "" And joinerId <> Session("userInfo")("ID") Then
                     others.Append("<li>")
                     view.RowFilter = "UserID=" & joinerId & " and complete = true"
@@ -153,7 +152,7 @@ Public Class taskDetail
 
                     If view.Count > 0 Then
                         Dim tim As DateTime = view(0)("timeMark")
-                        If tim > CDate(HasEnd) Then
+                        If tim > CDate(planEnd) Then
                             'over red 
                             others.Append("<img src='images/over_red.gif' alt='超期完成' /><font color='gray'>(" & DateToStr(tim, "", "yyyy-MM-dd HH:mm") & ")</font>")
                         Else
@@ -193,17 +192,17 @@ Public Class taskDetail
     End Sub
 
     Private Sub btnChgState_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnChgState.Click
-        Dim massDone As Boolean = False
+        Dim markedDone As Boolean = False
 
         Dim sql As String
         If sender.text = "标记为已完成" Then
-            Dim exeo As Object = DB.ScalarToObj("select ID from detail where taskID = " & taskid & " and UserID = " & Session("userInfo")("ID"))
-            If IsDBNull(exeo) Or objToStr(exeo, "") = "" Then
+            Dim detailID As Object = DB.ScalarToObj("select ID from detail where taskID = " & taskid & " and UserID = " & Session("userInfo")("ID"))
+            If IsDBNull(detailID) Or objToStr(detailID, "") = "" Then
                 sql = "insert into detail (taskID,UserID,complete) values (" & taskid & "," & Session("userInfo")("ID") & ",true)"
             Else
                 sql = "update detail set complete = true,timeMark = Now where taskID = " & taskid & " and UserID = " & Session("userInfo")("ID")
             End If
-            massDone = True
+            markedDone = True
         Else
             sql = "update detail set complete = false,timeMark = Now where taskID = " & taskid & " and UserID = " & Session("userInfo")("ID")
         End If
@@ -211,7 +210,7 @@ Public Class taskDetail
             fillDetail(taskid)
             Response.Write("<script>try{parent.listframe.dg_reload();}catch(e){}</script>")
 
-            If massDone And Talk1.Visible AndAlso Not Talk1.IsMaker Then
+            If markedDone And Talk1.Visible AndAlso Not Talk1.IsMaker Then
                 Dim maker As String = lblMaker.CssClass
 
                 If CBool(Vars("enSms") And Vars("smsFinishNotify")) Then
