@@ -65,9 +65,9 @@ Public Class ListOthersRcs
 
 #Region "数据库绑定"
     Public Sub BindDG(ByVal idx As Integer)
-        Dim sqlstr As String
-        Dim sql_head As String = "ID,subject,startTime,complete,UserID,(select [name] from users where ID = maintab.UserID) as username"
         Dim sql As String
+        Dim fields As String = "ID,subject,startTime,complete,UserID,(select [name] from users where ID = maintab.UserID) as username"
+        Dim condition As String
         Dim userID As String
         Dim dt As DataTable
         Dim pageCount As Integer
@@ -75,13 +75,13 @@ Public Class ListOthersRcs
 
         userID = dplUsers.SelectedValue
         If userID <> "" Then
-            sql = "UserID = " & userID
+            condition = "UserID = " & userID
         Else
-            Dim ida As String = ""
+            Dim ids As String = ""
             For Each dr As DataRow In Session("browseUsers").Rows
-                ida = ida & dr("ID") & ","
+                ids = ids & dr("ID") & ","
             Next
-            sql = "UserID in (" & ida.TrimEnd(",") & ")"
+            condition = "UserID in (" & ids.TrimEnd(",") & ")"
         End If
         If Me.cbFilter.Checked And (Me.tbStart.Text <> "" Or Me.tbEnd.Text <> "") Then
             Dim stime As Date
@@ -107,19 +107,19 @@ Public Class ListOthersRcs
             Else
                 etime = Date.MaxValue
             End If
-            sql = sql & " and startTime between #" & stime.ToString & "# and #" & etime.ToString & "#"
+            condition = condition & " and startTime between #" & stime.ToString & "# and #" & etime.ToString & "#"
         End If
 
         Select Case idx
             Case 0
-                sqlstr = "select " & sql_head & " from calendar maintab where " & sql & " and class <> '私事' and complete = false" & IIf(ViewState("filter") <> "", " and " & ViewState("filter"), "") & " order by startTime"
+                sql = "select " & fields & " from calendar maintab where " & condition & " and class <> '私事' and complete = false" & IIf(ViewState("filter") <> "", " and " & ViewState("filter"), "") & " order by startTime"
             Case 1
-                sqlstr = "select " & sql_head & " from calendar maintab where " & sql & " and class <> '私事' and complete = true" & IIf(ViewState("filter") <> "", " and " & ViewState("filter"), "") & " order by startTime desc"
+                sql = "select " & fields & " from calendar maintab where " & condition & " and class <> '私事' and complete = true" & IIf(ViewState("filter") <> "", " and " & ViewState("filter"), "") & " order by startTime desc"
             Case Else
                 DisplayAlert("程序出现意外错误!")
                 Return
         End Select
-        dt = DB.SelectToDT(sqlstr)
+        dt = DB.SelectToDT(sql)
         If dt Is Nothing Then ToShowMsg("读取数据库出错!", "err")
 
 
@@ -130,14 +130,14 @@ Public Class ListOthersRcs
         dgMyCalendar.DataSource = dt
         dgMyCalendar.DataBind()
         Dim varr() As String = Vars("browseMode").Split("|")
-        Dim str_cascade As String = IIf(varr.Length > 1 AndAlso varr(1) = "1", "及同级", "")
+        Dim withPeers As String = IIf(varr.Length > 1 AndAlso varr(1) = "1", "及同级", "")
         Select Case varr(0)
             Case "0"
-                ViewState("title") = "我的下属" & str_cascade & "的日程"
+                ViewState("title") = "我的下属" & withPeers & "的日程"
             Case "1"
-                ViewState("title") = IIf(dplUsers.SelectedValue = "", "我的直接下属" & str_cascade & "的日程", dplUsers.SelectedItem.Text & "的日程")
+                ViewState("title") = IIf(dplUsers.SelectedValue = "", "我的直接下属" & withPeers & "的日程", dplUsers.SelectedItem.Text & "的日程")
             Case "2"
-                ViewState("title") = IIf(dplUsers.SelectedValue = "", "我的所有下属" & str_cascade & "的日程", dplUsers.SelectedItem.Text & "的日程")
+                ViewState("title") = IIf(dplUsers.SelectedValue = "", "我的所有下属" & withPeers & "的日程", dplUsers.SelectedItem.Text & "的日程")
             Case "3"
                 ViewState("title") = IIf(dplUsers.SelectedValue = "", "其他所有人的日程", dplUsers.SelectedItem.Text & "的日程")
         End Select
