@@ -100,8 +100,8 @@ Partial Public Class mail
                 Dim subject As String = tbSubject.Text.Trim
                 If subject = "" Then subject = "[无主题]"
                 mailAccount = bc.MySub.objToStr(Session("userInfo")("Mail"), "")
-                Dim obj As New bc.MailTask(addrs.Text.Trim, content.Value, subject, Session("userInfo")("Name"), Nothing, mailAccount)
-                msg = obj.SendMail
+                Dim mailTask As New bc.MailTask(addrs.Text.Trim, content.Value, subject, Session("userInfo")("Name"), Nothing, mailAccount)
+                msg = mailTask.SendMail
 
             Catch ex As Exception
                 msg = ex.Message
