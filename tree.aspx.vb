@@ -17,12 +17,12 @@ Partial Public Class tree
             Dim newOrgName As String = IIf(Vars("comAbbName") = "", "公司", Vars("comAbbName"))
             tvOrg.Nodes(0).Text = newOrgName
             tvOrg.Nodes(0).Checked = True
-            intiTree(tvOrg.Nodes(0).Nodes, "0")
+            initTree(tvOrg.Nodes(0).Nodes, "0")
         End If
 
     End Sub
 
-    Public Sub intiTree(ByRef Nds As TreeNodeCollection, ByVal parentID As String)
+    Public Sub initTree(ByRef Nds As TreeNodeCollection, ByVal parentID As String)
         Nds.Clear()
         Dim Dv As DataView
         ' When opened from task creation, only the users held in session are listed.
@@ -55,7 +55,7 @@ Partial Public Class tree
 
             Nds.Add(tmpNode)
             ' Recurse into the node just added. It may remove itself, so Nds.Count can drop again.
-            Me.intiTree(Nds(Nds.Count - 1).Nodes, DRV("ID"))
+            Me.initTree(Nds(Nds.Count - 1).Nodes, DRV("ID"))
         Next
         ' Runs after the children are built, so a unit with no users whose sub-units were all
         ' pruned is removed too.
