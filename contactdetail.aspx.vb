@@ -88,21 +88,21 @@ Public Class contactDetail
         lblQQ.Text = textOrSpace(dt.Rows(0)("qq"))
         lblClass.Text = textOrSpace(dt.Rows(0)("class"))
         content.InnerHtml = objToStr(dt.Rows(0)("comment"), "&nbsp;")
-        Dim tog As Object
-        tog = dt.Rows(0)("photo")
-        If IsDBNull(tog) Then
+        Dim photo As Object
+        photo = dt.Rows(0)("photo")
+        If IsDBNull(photo) Then
             imgPict.ImageUrl = "images/nopict.gif"
-        ElseIf tog = "" Then
+        ElseIf photo = "" Then
             imgPict.ImageUrl = "images/nopict.gif"
         Else
-            imgPict.ImageUrl = "img.aspx?rule=120&src=images\photo\" & tog
-            Dim ha As New HtmlControls.HtmlAnchor
-            ha.HRef = "images/photo/" & tog
-            ha.Target = "_blank"
+            imgPict.ImageUrl = "img.aspx?rule=120&src=images\photo\" & photo
+            Dim photoLink As New HtmlControls.HtmlAnchor
+            photoLink.HRef = "images/photo/" & photo
+            photoLink.Target = "_blank"
             imgPict.Style.Item("border") = "0"
-            imgPict.Parent.Controls.Add(ha)
+            imgPict.Parent.Controls.Add(photoLink)
             imgPict.Parent.Controls.Remove(imgPict)
-            ha.Controls.Add(imgPict)
+            photoLink.Controls.Add(imgPict)
         End If
         ViewState("title") = "联系人：" & objToStr(dt.Rows(0)("name"), "")
     End Sub
