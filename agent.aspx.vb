@@ -49,9 +49,9 @@ Public Class agent
             'http://www.smsbird.cn:8000/UserInterface/GetUserInfo.asp?UserName=****&Password=****
 
             Dim req As HttpWebRequest
-            Dim str As String = "http://www.smsbird.cn:8000/UserInterface/GetUserInfo.asp?UserName=" & Server.UrlEncode(uid) & "&Password=" & Server.UrlEncode(pwd)
+            Dim url As String = "http://www.smsbird.cn:8000/UserInterface/GetUserInfo.asp?UserName=" & Server.UrlEncode(uid) & "&Password=" & Server.UrlEncode(pwd)
 
-            req = CType(WebRequest.Create(str), HttpWebRequest)
+            req = CType(WebRequest.Create(url), HttpWebRequest)
             req.Method = "GET"
 
             Using wr As HttpWebResponse = CType(req.GetResponse, HttpWebResponse)
@@ -112,24 +112,24 @@ Public Class agent
             '</ maxchars_xlt >
             '</root >
             Dim req As HttpWebRequest
-            Dim str As String = "http://211.147.244.114:9801/CASServer/SmsAPI/QueryUserInfo.jsp?userid=" & HttpUtility.UrlEncode(uid, Encoding.UTF8) & "&password=" & HttpUtility.UrlEncode(pwd, Encoding.UTF8)
+            Dim url As String = "http://211.147.244.114:9801/CASServer/SmsAPI/QueryUserInfo.jsp?userid=" & HttpUtility.UrlEncode(uid, Encoding.UTF8) & "&password=" & HttpUtility.UrlEncode(pwd, Encoding.UTF8)
 
-            req = CType(WebRequest.Create(str), HttpWebRequest)
+            req = CType(WebRequest.Create(url), HttpWebRequest)
             req.Method = "GET"
 
             Dim wr As HttpWebResponse = CType(req.GetResponse, HttpWebResponse)
 
-            Dim xmls As XmlDocument = New XmlDocument 'XmlDataDocument
-            xmls.XmlResolver = Nothing
+            Dim xmlDoc As XmlDocument = New XmlDocument 'XmlDataDocument
+            xmlDoc.XmlResolver = Nothing
 
             Try
-                xmls.Load(wr.GetResponseStream())
+                xmlDoc.Load(wr.GetResponseStream())
             Finally
                 wr.Close()
             End Try
 
             Try
-                Dim root As XmlElement = CType(xmls.GetElementsByTagName("root")(0), XmlElement)
+                Dim root As XmlElement = CType(xmlDoc.GetElementsByTagName("root")(0), XmlElement)
                 If root.GetAttribute("return") = "0" Then
                     Dim sb As StringBuilder = New StringBuilder("<ul style='list-style-type:square;margin:0 0 0 22px'>")
                     Dim xmlelem As XmlElement = CType(root.GetElementsByTagName("NAME")(0), XmlElement)
@@ -163,25 +163,25 @@ Public Class agent
             ' 返回示例:200,777,97,元
 
             Dim req As HttpWebRequest
-            Dim str As String = "http://api.52ao.com/m/?user=" & HttpUtility.UrlEncode(uid, Encoding.GetEncoding("GBK"))
-            str = str & "&pass=" & HttpUtility.UrlEncode(FormsAuthentication.HashPasswordForStoringInConfigFile(pwd, "MD5"), Encoding.GetEncoding("GBK"))
-            str &= "&encode=GBK"
+            Dim url As String = "http://api.52ao.com/m/?user=" & HttpUtility.UrlEncode(uid, Encoding.GetEncoding("GBK"))
+            url = url & "&pass=" & HttpUtility.UrlEncode(FormsAuthentication.HashPasswordForStoringInConfigFile(pwd, "MD5"), Encoding.GetEncoding("GBK"))
+            url &= "&encode=GBK"
 
-            req = CType(WebRequest.Create(str), HttpWebRequest)
+            req = CType(WebRequest.Create(url), HttpWebRequest)
             req.Method = "GET"
 
-            Dim rst() As String
+            Dim parts() As String
             Dim html As String
             Try
                 Using wr As HttpWebResponse = CType(req.GetResponse, HttpWebResponse)
                     Using s As Stream = wr.GetResponseStream()
                         Using sr As StreamReader = New StreamReader(s, Encoding.Default)
                             html = sr.ReadToEnd
-                            rst = html.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
+                            parts = html.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
 
-                            Select Case rst(0)
+                            Select Case parts(0)
                                 Case "200"
-                                    Response.Write("<ul style='list-style-type:square;margin:0 0 0 22px'><li>账户名：" & Server.HtmlEncode(uid) & "</li><li>短信余额：" & rst(1) & "条</li></ul>")
+                                    Response.Write("<ul style='list-style-type:square;margin:0 0 0 22px'><li>账户名：" & Server.HtmlEncode(uid) & "</li><li>短信余额：" & parts(1) & "条</li></ul>")
                                 Case "101"
                                     Response.Write("用户名或密码错误！")
                                 Case Else
