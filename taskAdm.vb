@@ -59,7 +59,7 @@ Public Class taskAdm
 
     Sub FillView(ByVal theId As String)
         Dim dtTask As DataTable = DB.SelectToDT("select * from wf where ID = " & theId)
-        Dim strFName As String, sDateEnd As Object, Lev As String
+        Dim subject As String, sDateEnd As Object, Lev As String
         Dim dv As DataView, tr As HtmlTableRow, td As HtmlTableCell
         If dtTask Is Nothing Then ToShowMsg("数据读取错误！", "err")
         If dtTask.Rows.Count = 0 Then ToShowMsg("该任务不存在，可能已被删除！", "info")
@@ -71,8 +71,8 @@ Public Class taskAdm
 
         lblNum.Text = theId
 
-        strFName = dtTask.Rows(0).Item("subject")
-        lblSubj.Text = strFName
+        subject = dtTask.Rows(0).Item("subject")
+        lblSubj.Text = subject
 
         taskCont.InnerHtml = dtTask.Rows(0).Item("taskCont")
 
@@ -94,7 +94,7 @@ Public Class taskAdm
             Dim dt As DataTable = DB.SelectToDT("select * from detail where taskID = " & taskid & " and UserID in (" & strUsers.Trim("|"c).Replace("|", ",") & ") order by timeMark")
             If dt Is Nothing Then ToShowMsg("数据读取错误！", "err")
             dv = New DataView(dt)
-            strFName = "关于任务：" & strFName.Replace("'", "＇").Replace("""", "〃")
+            subject = "关于任务：" & subject.Replace("'", "＇").Replace("""", "〃")
             For Each nCurUser In strUserID
                 If nCurUser = "" Then Continue For  '跳过空
                 dv.RowFilter = "UserID=" & nCurUser & " and complete = true"
@@ -140,9 +140,7 @@ Public Class taskAdm
                 td = New HtmlTableCell
                 td.Align = "center"
                 '带回复标记链接
-                Dim sImageHTML As String
-                sImageHTML = MakeImIcons(nCurUser, strFName)
-                td.Controls.Add(New LiteralControl(sImageHTML))
+                td.Controls.Add(New LiteralControl(MakeImIcons(nCurUser, subject)))
 
                 '加“未完成”链接
                 If dv.Count > 0 Then
